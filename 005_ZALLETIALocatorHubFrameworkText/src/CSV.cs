@@ -88,7 +88,7 @@ namespace ZALLETIA.LocatorHub.Framework.Text
                 else if ((textQualifierPos < columnSeparatorPos) | (columnSeparatorPos == -1))
                 {
                     if (textQualifierPos > 0)
-                        resultBuffer.Append(tempRow.Substring(0, textQualifierPos - 1).Trim());
+                        resultBuffer.Append(tempRow.Substring(0, textQualifierPos).Trim());
 
                     // Doubled text qualifier
                     if (tempRow.Substring(textQualifierPos + textQualifier.Length, textQualifier.Length) == textQualifier)
