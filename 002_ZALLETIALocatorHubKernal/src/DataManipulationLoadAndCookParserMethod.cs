@@ -51,7 +51,7 @@ namespace ZALLETIA.LocatorHub.Kernal
                 List<DataType> types = new List<DataType>() ;
                 foreach (string s in inNumberStripColumns)
                 {
-                    types.Add(DataType.VarCharN);
+                    types.Add(DataType.sqlUnicodeVarchar);
                 }
                 // Types must line up with chosencols: one VarCharN per strip column, then the
                 // given ID column types in the same order.
@@ -76,7 +76,7 @@ namespace ZALLETIA.LocatorHub.Kernal
                     inRecordCount = LoadDataBySelectWithIdentity(inWriteConnection, inReadConnection,
                         "SELECT DISTINCT " + inSourceColumns[i]
                         + ", " + inReadConnection.FieldShortCut(inSourceBinaryTypes[i].ToString(), "BINTYPE") + " FROM " + inNumberStripTable, null,
-                        inTempTable, new string[] { "NAMETEXT", "BINTYPE" } , "ID", "SEQ_" + inTempTable, inCommitSize, inRecordCount, new DataType[] { DataType.VarCharN, DataType.Integer },
+                        inTempTable, new string[] { "NAMETEXT", "BINTYPE" } , "ID", "SEQ_" + inTempTable, inCommitSize, inRecordCount, new DataType[] { DataType.sqlUnicodeVarchar, DataType.sqlInt },
                         inTask, "LOCATION");
                 }
                 else
@@ -84,7 +84,7 @@ namespace ZALLETIA.LocatorHub.Kernal
                     inRecordCount = LoadDataBySelectWithIdentity(inWriteConnection, inReadConnection,
                         "SELECT DISTINCT " + inSourceColumns[i]
                         + ", " + inReadConnection.FieldShortCut(inSourceBinaryTypes[i].ToString(), "BINTYPE") + " FROM " + inSourceTable, null,
-                        inTempTable, new string[] { "NAMETEXT", "BINTYPE" }, "ID", "SEQ_" + inTempTable, inCommitSize, inRecordCount, new DataType[] { DataType.VarCharN, DataType.Integer },
+                        inTempTable, new string[] { "NAMETEXT", "BINTYPE" }, "ID", "SEQ_" + inTempTable, inCommitSize, inRecordCount, new DataType[] { DataType.sqlUnicodeVarchar, DataType.sqlInt },
                         inTask, "LOCATION");
                 }
             }
@@ -97,7 +97,7 @@ namespace ZALLETIA.LocatorHub.Kernal
                 + " WHERE " + inReadConnection.FunctionName(FunctionConversion.Length) +
                 "(NAMETEXT)>0 GROUP BY NAMETEXT",
                 null,
-                inTempMergeTable, new string[] { "NAMETEXT", "BINTYPE" } , "ID", "SEQ_" + inTempMergeTable, inCommitSize, inRecordCount, new DataType[] { DataType.VarCharN, DataType.Integer },
+                inTempMergeTable, new string[] { "NAMETEXT", "BINTYPE" } , "ID", "SEQ_" + inTempMergeTable, inCommitSize, inRecordCount, new DataType[] { DataType.sqlUnicodeVarchar, DataType.sqlInt },
                 inTask, inTempTable);
 
             // Expands each merged name into clean and fuzzy variants. inCommitSize is passed as
@@ -148,9 +148,9 @@ namespace ZALLETIA.LocatorHub.Kernal
 				{
 					selectStatement = selectStatement + ", ";
 				}
-				selectStatement = selectStatement + inReadConnection.FunctionExpansion(FunctionConversion.BlankNull, new string[] { alphanames[i] + ".ID", "-1" });
+				selectStatement = selectStatement + inReadConnection.FunctionExpansion(FunctionConversion.IsNull, new string[] { alphanames[i] + ".ID", "-1" });
 				// this must be a number as its an ID
-				typesPassed.Add(DataType.Integer);
+				typesPassed.Add(DataType.sqlInt);
 
 				// A pivot column such as "{T0}.COL" refers to the k-th joined extra table. The
 				// placeholder is rewritten to the TA to TG alias, and the output column is named
@@ -266,7 +266,7 @@ namespace ZALLETIA.LocatorHub.Kernal
                 selectStatement,
                 null,
                 inTermTableName, new string[] { "ID", "BUNDLEREC" }, inCommitSize, inRecordCount,
-                new DataType[] { DataType.Integer, DataType.VarCharN }, inTask, "GENERIC_COMPRESSOR");
+                new DataType[] { DataType.sqlInt, DataType.sqlUnicodeVarchar }, inTask, "GENERIC_COMPRESSOR");
             }
             else
             {
@@ -274,10 +274,10 @@ namespace ZALLETIA.LocatorHub.Kernal
                 selectStatement,
                 null,
                 inTermTableName, new string[] { "ID", "BUNDLEREC" }, inCommitSize, inRecordCount,
-                new DataType[] { DataType.Integer, DataType.VarCharN }, inTask, "GENERIC_COMPRESSOR", "ID", inPartitionSize,
+                new DataType[] { DataType.sqlInt, DataType.sqlUnicodeVarchar }, inTask, "GENERIC_COMPRESSOR", "ID", inPartitionSize,
                 new DataColumnDefinition[] {
-                    new DataColumnDefinition(false, "ID", DataType.Integer, -1, -1, -1, ""),
-                    new DataColumnDefinition(true, "BUNDLEREC", DataType.VarCharN, 1000, -1, -1, "")
+                    new DataColumnDefinition(false, "ID", DataType.sqlInt, -1, -1, -1, ""),
+                    new DataColumnDefinition(true, "BUNDLEREC", DataType.sqlUnicodeVarchar, 1000, -1, -1, "")
                 },  new string[] { "ID" }, "", inDataTableSpace, true, true);
             }
 
@@ -308,7 +308,7 @@ namespace ZALLETIA.LocatorHub.Kernal
 
             inConn.StartTransaction();
 
-            PreparedCommand inData = inConn.ConstructPreparedCommand("INSERT INTO " + inDestTableName + " (ID, RID, CLEAN_TEXT, MDX_TEXT, BINTYPE) VALUES (::COL0, ::COL1, ::COL2, ::COL3, ::COL4)", new DataType[] { DataType.Integer, DataType.Integer, DataType.VarCharN, DataType.VarCharN, DataType.Integer});
+            PreparedCommand inData = inConn.ConstructPreparedCommand("INSERT INTO " + inDestTableName + " (ID, RID, CLEAN_TEXT, MDX_TEXT, BINTYPE) VALUES (::COL0, ::COL1, ::COL2, ::COL3, ::COL4)", new DataType[] { DataType.sqlInt, DataType.sqlInt, DataType.sqlUnicodeVarchar, DataType.sqlUnicodeVarchar, DataType.sqlInt});
 
             try
             {

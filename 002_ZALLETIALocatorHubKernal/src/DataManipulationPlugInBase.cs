@@ -45,7 +45,7 @@ namespace ZALLETIA.LocatorHub.Kernal
 
             inConn.StartTransaction();
             using (PreparedCommand insertCommand = inConn.ConstructPreparedCommand(
-                            "INSERT INTO " + inDestTableName + " (ID, RID, CLEAN_TEXT, MDX_TEXT, BINTYPE) VALUES (::COL0, ::COL1, ::COL2, ::COL3, ::COL4)", DataType.Integer, DataType.Integer, DataType.VarChar, DataType.VarChar, DataType.Integer
+                            "INSERT INTO " + inDestTableName + " (ID, RID, CLEAN_TEXT, MDX_TEXT, BINTYPE) VALUES (::COL0, ::COL1, ::COL2, ::COL3, ::COL4)", DataType.sqlInt, DataType.sqlInt, DataType.sqlVarchar, DataType.sqlVarchar, DataType.sqlInt
                                                                    ))
             {
                 using (IDataReader reader = inReadConn.ExecuteDataReader(selectStatement, inArgs))
@@ -790,11 +790,11 @@ namespace ZALLETIA.LocatorHub.Kernal
         {
             if (!dataConnection.TableExists(tableName))
             {
-                DataColumnDefinition[] columnDefinitions = new DataColumnDefinition[]{new DataColumnDefinition(false, "CREATED_DATE", DataType.DateTime, -1, -1, -1,""),
-                                                                                              new DataColumnDefinition(false, "GAZ_NAME", DataType.VarChar, 100, -1, -1,""),
-                                                                                              new DataColumnDefinition(true, "GAZ_DESCRIPTION", DataType.VarChar, 500, -1, -1,""),
-                                                                                              new DataColumnDefinition(false, "GAZ_ID", DataType.VarChar, 100, -1, -1,"") ,
-                                                                                              new DataColumnDefinition(false, "LAST_MODIFIED_DATE", DataType.DateTime, 20, -1, -1,"") };
+                DataColumnDefinition[] columnDefinitions = new DataColumnDefinition[]{new DataColumnDefinition(false, "CREATED_DATE", DataType.sqlDate, -1, -1, -1,""),
+                                                                                              new DataColumnDefinition(false, "GAZ_NAME", DataType.sqlVarchar, 100, -1, -1,""),
+                                                                                              new DataColumnDefinition(true, "GAZ_DESCRIPTION", DataType.sqlVarchar, 500, -1, -1,""),
+                                                                                              new DataColumnDefinition(false, "GAZ_ID", DataType.sqlVarchar, 100, -1, -1,"") ,
+                                                                                              new DataColumnDefinition(false, "LAST_MODIFIED_DATE", DataType.sqlDate, 20, -1, -1,"") };
 
                 // The table is created under the upper-case name while the existence check uses
                 // the name as given.

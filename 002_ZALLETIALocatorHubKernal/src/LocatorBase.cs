@@ -154,7 +154,7 @@ namespace ZALLETIA.LocatorHub.Kernal
 
                 lc = new LocatorCapabilities();
                 lc.CoordinateSystem = this.CoordinateSystem;
-                lc.TypeOfResult = CapabilitiesResultCodes.Success;
+                lc.TypeOfResult = CapabilitiesResultCodes.CapabilitiesListed;
                 foreach (TargetElementDefinition def in _SupportedTargetElements)
                 {
                     lc.TargetElements.Add(def);
@@ -236,7 +236,7 @@ namespace ZALLETIA.LocatorHub.Kernal
                 {
                     result = new FetchRecordResult();
                     result.ReturnedCoordinateSystem = inReturnCoordinateSystem;
-                    result.TypeOfResult = FetchRecordResultCodes.InvalidTargetElementOrKeyDataset;
+                    result.TypeOfResult = FetchRecordResultCodes.UnrecognisedTarget;
 
                     return result;
                 }
@@ -266,7 +266,7 @@ namespace ZALLETIA.LocatorHub.Kernal
                     // the clone reads this value as the source system, so it must be set before
                     // projecting.
                     result.ReturnedCoordinateSystem = this.CoordinateSystem;
-                    result.CoordinateSystemStatus = (CoordinateProjectionStatus.NoProjectionNecessary);
+                    result.CoordinateSystemStatus = (CoordinateProjectionStatus.NotRequired);
                     if (inReturnCoordinateSystem != this.CoordinateSystem)
                     {
                         result = CloneAndProjectFetchedRecord(result, inReturnCoordinateSystem);
@@ -342,7 +342,7 @@ namespace ZALLETIA.LocatorHub.Kernal
                 {
                     result = new GeocodeResult();
                     result.ReturnedCoordinateSystem = inReturnCoordinateSystem;
-                    result.TypeOfResult = GeoCodeResultCodes.InvalidTargetElementOrKeyDataset;
+                    result.TypeOfResult = GeoCodeResultCodes.UnrecognisedTarget;
                     return result;
                 }
 
@@ -362,10 +362,10 @@ namespace ZALLETIA.LocatorHub.Kernal
 
                 // Only a successful geocode is stamped, rounded and projected; any other code
                 // keeps the coordinate system set by the target or the cancel branch.
-                if (result.TypeOfResult == GeoCodeResultCodes.Success)
+                if (result.TypeOfResult == GeoCodeResultCodes.GeocodeSuccessful)
                 {
                     result.ReturnedCoordinateSystem = this.CoordinateSystem;
-                    result.CoordinateSystemStatus = (CoordinateProjectionStatus.NoProjectionNecessary);
+                    result.CoordinateSystemStatus = (CoordinateProjectionStatus.NotRequired);
                     // The score is rounded to two places before projection, e.g. 87.456 becomes
                     // 87.46, so a projected result carries the rounded score.
                     result.GeocodedRecordScore = Math.Round(result.GeocodedRecordScore, 2);
@@ -440,7 +440,7 @@ namespace ZALLETIA.LocatorHub.Kernal
                 {
                     result = new MatchResult();
                     result.ReturnedCoordinateSystem = inReturnCoordinateSystem;
-                    result.TypeOfResult = MatchResultCodes.InvalidTargetElementOrKeyDataset;
+                    result.TypeOfResult = MatchResultCodes.UnrecognisedTarget;
                     return result;
                 }
 
@@ -462,7 +462,7 @@ namespace ZALLETIA.LocatorHub.Kernal
                 if (result.MatchedRecord != null)
                 {
                     result.ReturnedCoordinateSystem = this.CoordinateSystem;
-                    result.CoordinateSystemStatus = (CoordinateProjectionStatus.NoProjectionNecessary);
+                    result.CoordinateSystemStatus = (CoordinateProjectionStatus.NotRequired);
                     if (inReturnCoordinateSystem != this.CoordinateSystem)
                     {
                         result = CloneAndProjectMatchedRecord(result, inReturnCoordinateSystem);
@@ -535,7 +535,7 @@ namespace ZALLETIA.LocatorHub.Kernal
                 {
                     result = new RectifyResult();
                     result.ReturnedCoordinateSystem = inReturnCoordinateSystem;
-                    result.TypeOfResult = RectifyResultCodes.InvalidTargetElementOrKeyDataset;
+                    result.TypeOfResult = RectifyResultCodes.UnrecognisedTarget;
                     return result;
                 }
 
@@ -556,7 +556,7 @@ namespace ZALLETIA.LocatorHub.Kernal
                 if (result.MatchedRecord != null)
                 {
                     result.ReturnedCoordinateSystem = this.CoordinateSystem;
-                    result.CoordinateSystemStatus = (CoordinateProjectionStatus.NoProjectionNecessary);
+                    result.CoordinateSystemStatus = (CoordinateProjectionStatus.NotRequired);
                     if (inReturnCoordinateSystem != this.CoordinateSystem)
                     {
                         result = CloneAndProjectRectifyRecord(result, inReturnCoordinateSystem);
@@ -631,7 +631,7 @@ namespace ZALLETIA.LocatorHub.Kernal
                     result = new ReverseGeocodeResult();
                     result.ReturnedCoordinateSystem = returnCoordinateSystem;
                     // An unknown target is reported as a general reverse geocode failure.
-                    result.TypeOfResult = ReverseGeocodeResultCodes.ReverseGeocodeFailure;
+                    result.TypeOfResult = ReverseGeocodeResultCodes.GeneralErrorResult;
                     return result;
                 }
 
@@ -644,7 +644,7 @@ namespace ZALLETIA.LocatorHub.Kernal
                     {
                         result = new ReverseGeocodeResult();
                         result.ReturnedCoordinateSystem = returnCoordinateSystem;
-                        result.TypeOfResult = ReverseGeocodeResultCodes.ConvertionMechanismNotAccessibleOrProjectionFaliure;
+                        result.TypeOfResult = ReverseGeocodeResultCodes.InputPointCoordinateConversionFailed;
                         return result;
                     }
                     else
@@ -674,14 +674,14 @@ namespace ZALLETIA.LocatorHub.Kernal
                     result = new ReverseGeocodeResult();
                     // A cancelled reverse geocode is reported as a failure, since no separate
                     // cancel code is used here.
-                    result.TypeOfResult = ReverseGeocodeResultCodes.ReverseGeocodeFailure;
+                    result.TypeOfResult = ReverseGeocodeResultCodes.GeneralErrorResult;
                     result.ReturnedCoordinateSystem = returnCoordinateSystem;
                 }
 
                 if (result.TableData != null)
                 {
                     result.ReturnedCoordinateSystem = this.CoordinateSystem;
-                    result.CoordinateSystemStatus = CoordinateProjectionStatus.NoProjectionNecessary;
+                    result.CoordinateSystemStatus = CoordinateProjectionStatus.NotRequired;
                     if (returnCoordinateSystem != this.CoordinateSystem)
                     {
                         result = CloneAndProjectReverseGeocodeResult(result, returnCoordinateSystem, distanceUnits);
@@ -750,7 +750,7 @@ namespace ZALLETIA.LocatorHub.Kernal
             // marked, rather than failing the call.
             if (_CoordinateConversion == null)
             {
-                result.CoordinateSystemStatus = CoordinateProjectionStatus.ConversionMechanismNotAvailable;
+                result.CoordinateSystemStatus = CoordinateProjectionStatus.NoProjectionEngineSupport;
                 return result;
             }
 
@@ -762,7 +762,7 @@ namespace ZALLETIA.LocatorHub.Kernal
                 newResult.DuplicateLocationsMaximumEnclosingCount = result.DuplicateLocationsMaximumEnclosingCount;
                 newResult.Limit = result.Limit;
                 newResult.LimitReason = result.LimitReason;
-                newResult.CoordinateSystemStatus = CoordinateProjectionStatus.PostRequestClientSideProjectionOccured;
+                newResult.CoordinateSystemStatus = CoordinateProjectionStatus.Transformed;
                 newResult.ReturnedCoordinateSystem = returnCoordinateSystem;
                 // A new table with the same columns is created and filled, so the target's table
                 // is left unchanged.
@@ -796,7 +796,7 @@ namespace ZALLETIA.LocatorHub.Kernal
 
             catch (Exception)
             {
-                result.CoordinateSystemStatus = CoordinateProjectionStatus.ProjectionFailed;
+                result.CoordinateSystemStatus = CoordinateProjectionStatus.NotPossible;
                 result.ReturnedCoordinateSystem = originalCoordinateSystem;
                 return result;
             }
@@ -904,7 +904,7 @@ namespace ZALLETIA.LocatorHub.Kernal
 
                 if (_LastTrace != null)
                 {
-                    _LastTrace.InitialiseTrace(TypeOfLocatorOperation.MergableGeocode, inMatchTerm, inQuery, inUseFuzzySearch);
+                    _LastTrace.InitialiseTrace(TypeOfLocatorOperation.MergeableGeocode, inMatchTerm, inQuery, inUseFuzzySearch);
                 }
 
                 target = InstantiateTarget(inMatchTerm);
@@ -912,7 +912,7 @@ namespace ZALLETIA.LocatorHub.Kernal
                 if (target == null)
                 {
                     result = new MergeableResult();
-                    result.TypeOfResult = MergeableResultCodes.InvalidTargetElementOrKeyDataset;
+                    result.TypeOfResult = MergeableResultCodes.UnrecognisedTarget;
                     return result;
                 }
 
@@ -999,7 +999,7 @@ namespace ZALLETIA.LocatorHub.Kernal
 
                 if (_LastTrace != null)
                 {
-                    _LastTrace.InitialiseTrace(TypeOfLocatorOperation.MergableRectify, inMatchTerm, inQuery, inUseFuzzySearch);
+                    _LastTrace.InitialiseTrace(TypeOfLocatorOperation.MergeableRectify, inMatchTerm, inQuery, inUseFuzzySearch);
                 }
 
                 target = InstantiateTarget(inMatchTerm);
@@ -1007,7 +1007,7 @@ namespace ZALLETIA.LocatorHub.Kernal
                 if (target == null)
                 {
                     result = new MergeableResult();
-                    result.TypeOfResult = MergeableResultCodes.InvalidTargetElementOrKeyDataset;
+                    result.TypeOfResult = MergeableResultCodes.UnrecognisedTarget;
                     return result;
                 }
 
@@ -1089,7 +1089,7 @@ namespace ZALLETIA.LocatorHub.Kernal
 
                 if (_LastTrace != null)
                 {
-                    _LastTrace.InitialiseTrace(TypeOfLocatorOperation.MergableMatch, inMatchTerm, inQuery, inUseFuzzySearch, inPickedItem, inCacheID, inPresentationStyle);
+                    _LastTrace.InitialiseTrace(TypeOfLocatorOperation.MergeableMatch, inMatchTerm, inQuery, inUseFuzzySearch, inPickedItem, inCacheID, inPresentationStyle);
                 }
 
                 target = InstantiateTarget(inMatchTerm);
@@ -1097,7 +1097,7 @@ namespace ZALLETIA.LocatorHub.Kernal
                 if (target == null)
                 {
                     result = new MergeableResult();
-                    result.TypeOfResult = MergeableResultCodes.InvalidTargetElementOrKeyDataset;
+                    result.TypeOfResult = MergeableResultCodes.UnrecognisedTarget;
                     return result;
                 }
 
@@ -1173,7 +1173,7 @@ namespace ZALLETIA.LocatorHub.Kernal
 
             if (_CoordinateConversion == null)
             {
-                r.CoordinateSystemStatus = CoordinateProjectionStatus.ConversionMechanismNotAvailable;
+                r.CoordinateSystemStatus = CoordinateProjectionStatus.NoProjectionEngineSupport;
                 return r;
             }
 
@@ -1183,7 +1183,7 @@ namespace ZALLETIA.LocatorHub.Kernal
                 newResults = new MatchResult();
                 newResults.TypeOfResult = r.TypeOfResult;
                 newResults.CustomMessage = r.CustomMessage;
-                newResults.CoordinateSystemStatus = CoordinateProjectionStatus.PostRequestClientSideProjectionOccured;
+                newResults.CoordinateSystemStatus = CoordinateProjectionStatus.Transformed;
                 newResults.ReturnedCoordinateSystem = inReturnCoordinateSystem;
                 newResults.MatchedRecordScore = r.MatchedRecordScore;
 
@@ -1211,7 +1211,7 @@ namespace ZALLETIA.LocatorHub.Kernal
             }
             catch (Exception ex)
             {
-                r.CoordinateSystemStatus = CoordinateProjectionStatus.ProjectionFailed;
+                r.CoordinateSystemStatus = CoordinateProjectionStatus.NotPossible;
                 r.ReturnedCoordinateSystem = originalCoordinateSystem;
                 // Only this projection method records the failure in the trace; the other
                 // projection methods return without logging.
@@ -1232,7 +1232,7 @@ namespace ZALLETIA.LocatorHub.Kernal
 
             if (_CoordinateConversion == null)
             {
-                r.CoordinateSystemStatus = CoordinateProjectionStatus.ConversionMechanismNotAvailable;
+                r.CoordinateSystemStatus = CoordinateProjectionStatus.NoProjectionEngineSupport;
                 return r;
             }
 
@@ -1242,7 +1242,7 @@ namespace ZALLETIA.LocatorHub.Kernal
                 newResults = new RectifyResult();
                 newResults.TypeOfResult = r.TypeOfResult;
                 newResults.CustomMessage = r.CustomMessage;
-                newResults.CoordinateSystemStatus = CoordinateProjectionStatus.PostRequestClientSideProjectionOccured;
+                newResults.CoordinateSystemStatus = CoordinateProjectionStatus.Transformed;
                 newResults.ReturnedCoordinateSystem = inReturnCoordinateSystem;
                 newResults.RectifyRecordScore = r.RectifyRecordScore;
 
@@ -1268,7 +1268,7 @@ namespace ZALLETIA.LocatorHub.Kernal
             }
             catch (Exception)
             {
-                r.CoordinateSystemStatus = CoordinateProjectionStatus.ProjectionFailed;
+                r.CoordinateSystemStatus = CoordinateProjectionStatus.NotPossible;
                 r.ReturnedCoordinateSystem = originalCoordinateSystem;
                 return r;
             }
@@ -1282,7 +1282,7 @@ namespace ZALLETIA.LocatorHub.Kernal
 
             if (_CoordinateConversion == null)
             {
-                r.CoordinateSystemStatus = CoordinateProjectionStatus.ConversionMechanismNotAvailable;
+                r.CoordinateSystemStatus = CoordinateProjectionStatus.NoProjectionEngineSupport;
                 return r;
             }
 
@@ -1292,13 +1292,13 @@ namespace ZALLETIA.LocatorHub.Kernal
             {
                 Point p = _CoordinateConversion.ConvertToCoordinateSystem(r.GeocodedLocation, originalCoordinateSystem, inReturnCoordinateSystem);
                 r.ReturnedCoordinateSystem = inReturnCoordinateSystem;
-                r.CoordinateSystemStatus = CoordinateProjectionStatus.PostRequestClientSideProjectionOccured;
+                r.CoordinateSystemStatus = CoordinateProjectionStatus.Transformed;
                 r.GeocodedRecordScore = r.GeocodedRecordScore;
                 r.GeocodedLocation = p;
             }
             catch (Exception)
             {
-                r.CoordinateSystemStatus = CoordinateProjectionStatus.ProjectionFailed;
+                r.CoordinateSystemStatus = CoordinateProjectionStatus.NotPossible;
                 r.ReturnedCoordinateSystem = originalCoordinateSystem;
                 return r;
             }
@@ -1313,7 +1313,7 @@ namespace ZALLETIA.LocatorHub.Kernal
 
             if (_CoordinateConversion == null)
             {
-                r.CoordinateSystemStatus = CoordinateProjectionStatus.ConversionMechanismNotAvailable;
+                r.CoordinateSystemStatus = CoordinateProjectionStatus.NoProjectionEngineSupport;
                 return r;
             }
 
@@ -1321,7 +1321,7 @@ namespace ZALLETIA.LocatorHub.Kernal
             {
                 result = new FetchRecordResult();
                 result.TypeOfResult = r.TypeOfResult;
-                result.CoordinateSystemStatus = CoordinateProjectionStatus.PostRequestClientSideProjectionOccured;
+                result.CoordinateSystemStatus = CoordinateProjectionStatus.Transformed;
                 result.ReturnedCoordinateSystem = inReturnCoordinateSystem;
                 // The fetched table is rebuilt row by row so the original stays unprojected if
                 // conversion fails partway.
@@ -1350,7 +1350,7 @@ namespace ZALLETIA.LocatorHub.Kernal
             }
             catch (Exception)
             {
-                r.CoordinateSystemStatus = CoordinateProjectionStatus.ProjectionFailed;
+                r.CoordinateSystemStatus = CoordinateProjectionStatus.NotPossible;
                 r.ReturnedCoordinateSystem = originalCoordinateSystem;
                 return r;
             }

@@ -172,12 +172,12 @@ namespace ZALLETIA.LocatorHub.Kernal
                     factors.Add(DistanceUnits.ASCII_mm, (1 / 100.0));
                     factors.Add(DistanceUnits.ASCII_userunits, (1 / 10.0));
                     factors.Add(DistanceUnits.Centimeters, 1.0);
-                    factors.Add(DistanceUnits.Kilometres, 1000.0);
+                    factors.Add(DistanceUnits.Kilometers, 1000.0);
                     factors.Add(DistanceUnits.Meters, (1 / 100.0));
                     factors.Add(DistanceUnits.Inches, 0.0254); //Convert Inches To Metres
                     factors.Add(DistanceUnits.Feet, 0.3048); //Convert Feet To Metres
                     factors.Add(DistanceUnits.Yards, 0.9144); //Convert Yards To Metres
-                    factors.Add(DistanceUnits.StatuteMiles, 1609.344); //Convert StatuteMiles To Metres
+                    factors.Add(DistanceUnits.Miles, 1609.344); //Convert StatuteMiles To Metres
                     factors.Add(DistanceUnits.NauticalMiles, 1852.0); //Convert NauticalMiles To Metres
                     factors.Add(DistanceUnits.Points, 0.0003528);
                     factors.Add(DistanceUnits.Unknown, 1.0);

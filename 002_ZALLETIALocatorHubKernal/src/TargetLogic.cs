@@ -106,7 +106,7 @@ namespace ZALLETIA.LocatorHub.Kernal
             // typically with PerformReverseGeocode.
             ReverseGeocodeResult returnValue = new ReverseGeocodeResult();
             
-            returnValue.TypeOfResult = ReverseGeocodeResultCodes.OperationUnsupported;
+            returnValue.TypeOfResult = ReverseGeocodeResultCodes.MethodNotSupported;
 
             return returnValue;
 
@@ -351,7 +351,7 @@ namespace ZALLETIA.LocatorHub.Kernal
         private LocatorColumnType MapLocatorType(Type inType)
         {
             if (inType == typeof(byte)) return LocatorColumnType.Byte;
-            if (inType == typeof(byte[])) return LocatorColumnType.Blob;
+            if (inType == typeof(byte[])) return LocatorColumnType.ByteArray;
             if (inType == typeof(char)) return LocatorColumnType.Char;
             if (inType == typeof(DateTime)) return LocatorColumnType.DateTime;
             if (inType == typeof(decimal)) return LocatorColumnType.Decimal;
@@ -637,12 +637,12 @@ namespace ZALLETIA.LocatorHub.Kernal
                 foreach (PropertyInfo inf in propertiesType.GetProperties())
                 {
                     // Get any custom attributes of type AbeviationsFilePathAttribute off of the property
-                    Object[] pathAttributeObjectArray = inf.GetCustomAttributes(typeof(AbeviationsFilePathAttribute), true);
+                    Object[] pathAttributeObjectArray = inf.GetCustomAttributes(typeof(AbbeviationsFilePathAttribute), true);
 
                     // If we have any then this is the one we want to use.
                     for (int j = 0; j < pathAttributeObjectArray.Length; j++)
                     {
-                        _ = (AbeviationsFilePathAttribute)pathAttributeObjectArray[j];
+                        _ = (AbbeviationsFilePathAttribute)pathAttributeObjectArray[j];
 
                         path = inf.GetValue(CurrentConfiguration, null).ToString();
 
@@ -769,7 +769,7 @@ namespace ZALLETIA.LocatorHub.Kernal
                 if (rdt.Rows.Count == 1)
                 {
                     returnResult.TableData = this.ConvertDataTableToResultTable(rdt);
-                    returnResult.TypeOfResult = FetchRecordResultCodes.MergeableSingleRecordResult;
+                    returnResult.TypeOfResult = FetchRecordResultCodes.SingleRecord;
 
                     returnResult.ReturnedCoordinateSystem = -1;
                     returnResult.CoordinateSystemStatus = CoordinateProjectionStatus.Unknown;
@@ -778,7 +778,7 @@ namespace ZALLETIA.LocatorHub.Kernal
                 else // No rows, or more than one row
                 {
                     returnResult.TableData = this.ConvertDataTableToResultTable(rdt);
-                    returnResult.TypeOfResult = FetchRecordResultCodes.MergeableMultiRecordResult;
+                    returnResult.TypeOfResult = FetchRecordResultCodes.ManyRecords;
 
                     returnResult.ReturnedCoordinateSystem = -1;
                     returnResult.CoordinateSystemStatus = CoordinateProjectionStatus.Unknown;
@@ -819,7 +819,7 @@ namespace ZALLETIA.LocatorHub.Kernal
                 fakeRow[resultCols[i].ColumnName] = null;
             }
 
-            returnResult.TypeOfResult = FetchRecordResultCodes.MergeableSingleRecordResult;
+            returnResult.TypeOfResult = FetchRecordResultCodes.SingleRecord;
             returnResult.TableData = fakeTable;
 
             return returnResult;
@@ -848,7 +848,7 @@ namespace ZALLETIA.LocatorHub.Kernal
         public ReverseGeocodeResult PerformReverseGeocode(Point point, double maximumSearchRadius, DistanceUnits distanceUnits, int maximumCount)
         {
             ReverseGeocodeResult returnResult = new ReverseGeocodeResult(ReverseGeocodeResultCodes.GeneralErrorResult);
-            ReverseGeocodeLimit broadestLimitEncountered = ReverseGeocodeLimit.NoLimitSet;
+            ReverseGeocodeLimit broadestLimitEncountered = ReverseGeocodeLimit.NotApplicable;
 
 
             // Check distance
@@ -856,14 +856,14 @@ namespace ZALLETIA.LocatorHub.Kernal
             {
                 // Limit exceeded
                 maximumSearchRadius = 1000;
-                broadestLimitEncountered = ReverseGeocodeLimit.MaximumRadiusReductionApplied;
+                broadestLimitEncountered = ReverseGeocodeLimit.LocatorMaximumSearchRadius;
             }
 
             // Check count
             if (maximumCount > 500)
             {
                 maximumCount = 500;
-                broadestLimitEncountered = ReverseGeocodeLimit.MaximumCountReductionApplied;
+                broadestLimitEncountered = ReverseGeocodeLimit.LocatorMaximumCount;
             }
 
             DataConnection conn = ConnectedDatabase();
@@ -986,7 +986,7 @@ namespace ZALLETIA.LocatorHub.Kernal
         protected virtual ReverseGeocodeResult CreateReverseGeocodeResultFromDatatable(double maximumSearchRadius, int maximumCount, int queryCount, ReverseGeocodeLimit limit, DataTable dataTable, out bool requiresExpansion)
         {
             LocatorResultTable locatorResultsTable = new LocatorResultTable(new List<LocatorColumn>(ReverseGeocodeColumnsDictionary.Values).ToArray());
-            ReverseGeocodeResult returnResult = new ReverseGeocodeResult(ReverseGeocodeResultCodes.MultiRecordResult, locatorResultsTable, limit);
+            ReverseGeocodeResult returnResult = new ReverseGeocodeResult(ReverseGeocodeResultCodes.Successful, locatorResultsTable, limit);
             requiresExpansion = false;
             bool foundDuplicateWithinTolerance = false;
             int rowCounter = 0;
@@ -1062,7 +1062,7 @@ namespace ZALLETIA.LocatorHub.Kernal
             }
 
 
-            this.PopulateReverseGeocodeConfidenceScores(locatorResultsTable, idDistance, maximumSearchRadius);
+            PopulateReverseGeocodeConfidenceScores(locatorResultsTable, idDistance, maximumSearchRadius);
 
             return returnResult;
         }
@@ -1210,7 +1210,7 @@ namespace ZALLETIA.LocatorHub.Kernal
                             // Can't do char out of the box because the DataColumn might not be Char after all
                             break;
 
-                        case LocatorColumnType.Blob:
+                        case LocatorColumnType.ByteArray:
                             // Can't do blob out of the box because the DataColumn might not be Blob after all
                             break;
 
@@ -1253,7 +1253,7 @@ namespace ZALLETIA.LocatorHub.Kernal
 
             // SQLite stores these dates as tick counts, so the stored long is rebuilt into a
             // DateTime. Other connections return the value as is.
-            if (this.ConnectedDatabase().TypeOfConnection == ConnectionType.SQLite)
+            if (this.ConnectedDatabase().TypeOfConnection == ConnectionType.SqlLite)
                 return new DateTime(Convert.ToInt64(value));
 
             return value;

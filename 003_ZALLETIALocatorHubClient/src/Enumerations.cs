@@ -58,6 +58,7 @@ namespace ZALLETIA.LocatorHub.Client
     [XmlType(Namespace = "http://www.zalletia.com/locatorhub")]
     public enum FetchRecordResultCodes
     {
+        GeneralErrorResult = 1,
         NoMatchNoResult = 2,
         SingleRecord = 100,
         ManyRecords = 101,
@@ -95,6 +96,7 @@ namespace ZALLETIA.LocatorHub.Client
         LocatorDoesNotExist = 203,
         OperationCancelled = 204,
         MethodNotSupported = 210,
+        GeneralErrorResult = 1,
         InputPointCoordinateConversionFailed = 220,
         Successful = 300
     }
@@ -107,6 +109,7 @@ namespace ZALLETIA.LocatorHub.Client
 
     public enum CoordinateProjectionStatus
     {
+        Unknown = 0,
         NotRequired = 1,
         NotPossible = 2,
         NoProjectionEngineSupport = 3,
@@ -179,6 +182,7 @@ namespace ZALLETIA.LocatorHub.Client
         Point,
         Envelope,
         Boolean,
+        Text,
         Unknown
     }
     #endregion
@@ -217,6 +221,6 @@ namespace ZALLETIA.LocatorHub.Client
         Meters,
         Kilometers,
         DecimalDegrees,
-        Decimeters
+        Decimeters, ASCII_Inch, ASCII_mm, ASCII_userunits
     }
 }

@@ -30,6 +30,7 @@ namespace ZALLETIA.LocatorHub.Framework.Connectivity
 		Unknown = 0,
 		Oracle = 1,
 		SqlServer = 2,
+        BDSODBC = 4, ESRIAccessGeoDatabase = 5, LocatorHubWebService = 6,
         SqlLite = 3
 	};
 

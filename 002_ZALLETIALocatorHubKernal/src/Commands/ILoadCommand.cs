@@ -8,7 +8,7 @@ namespace ZALLETIA.LocatorHub.Kernal.Commands
     /// </summary>
     public interface ILoadCommand<q,t>
     {
-        void Init(Kernal.ConnectionWrapper connections, t properties, q locator);
+        void Init(ConnectionWrapper connections, t properties, q locator);
         void DoWork(DataManipulationTask dataManipulationTask);
         string Description { get; }
 

@@ -29,7 +29,7 @@ namespace ZALLETIA.LocatorHub.Kernal.Diagnostics
         /// index, so a shorter array throws IndexOutOfRangeException. Operation types with no case
         /// write only the operation line.
         /// </summary>
-        public virtual void InitialiseTrace(TypeOfLocatorOperation inOperation, Object[] inParameters)
+        public virtual void InitialiseTrace(TypeOfLocatorOperation inOperation, params Object[] inParameters)
         {
             TraceBuilder = new System.Text.StringBuilder(2000);
             Started = System.DateTime.Now;

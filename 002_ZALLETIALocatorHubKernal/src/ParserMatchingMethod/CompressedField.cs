@@ -246,7 +246,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
         Object CastStringToType(String textString, LocatorColumnType locatorColumnType)
         {
             // If the type is a DateTime we have to use a long value to set it from the string uintil we find a better way.
-            if (String.IsNullOrEmpty(textString) && locatorColumnType != LocatorColumnType.TextInMemory)
+            if (String.IsNullOrEmpty(textString) && locatorColumnType != LocatorColumnType.String)
             {
                 return DBNull.Value;
             }
@@ -256,19 +256,19 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
             {
                 case LocatorColumnType.DateTime:
                     return new DateTime(Convert.ToInt64(textString));
-                case LocatorColumnType.ManyBool:
+                case LocatorColumnType.Boolean:
                     return textString == "1" ? true : false;
-                case LocatorColumnType.ManyByte:
+                case LocatorColumnType.Byte:
                     return Convert.ToByte(Convert.ToInt32(textString));
-                case LocatorColumnType.ManyChar:
+                case LocatorColumnType.Char:
                     return textString[0];
-                case LocatorColumnType.ManyDecimal:
+                case LocatorColumnType.Decimal:
                     return Convert.ToDecimal(textString);
-                case LocatorColumnType.ManyDouble:
+                case LocatorColumnType.Double:
                     return Convert.ToDouble(textString);
-                case LocatorColumnType.ManyInt:
+                case LocatorColumnType.Integer:
                     return Convert.ToInt32(textString);
-                case LocatorColumnType.TextInMemory:
+                case LocatorColumnType.String:
                     return textString;
                 default:
                     return DBNull.Value;
@@ -341,28 +341,28 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
                         case LocatorColumnType.DateTime:
                             _compressedString.Append(Convert.ToDateTime(fieldValues[iValueLoop]).Ticks.ToString());
                             continue;
-                        case LocatorColumnType.ManyBool:
+                        case LocatorColumnType.Boolean:
                             _compressedString.Append(Convert.ToBoolean(fieldValues[iValueLoop]) ? "1" : "0");
                             continue;
-                        case LocatorColumnType.ManyByte:
+                        case LocatorColumnType.Byte:
                             // The value must be a boxed byte; unboxing a boxed int here throws
                             // InvalidCastException.
                             _compressedString.Append(Convert.ToInt32((byte)fieldValues[iValueLoop]));
                             continue;
                         case LocatorColumnType.Text:
-                        case LocatorColumnType.ManyChar:
+                        case LocatorColumnType.Char:
                             _compressedString.Append(Convert.ToString(fieldValues[iValueLoop]));
                             continue;
-                        case LocatorColumnType.ManyDecimal:
+                        case LocatorColumnType.Decimal:
                             _compressedString.Append(Convert.ToDecimal(fieldValues[iValueLoop]).ToString());
                             continue;
-                        case LocatorColumnType.ManyDouble:
+                        case LocatorColumnType.Double:
                             _compressedString.Append(Convert.ToDouble(fieldValues[iValueLoop]).ToString());
                             continue;
-                        case LocatorColumnType.ManyInt:
+                        case LocatorColumnType.Integer:
                             _compressedString.Append(Convert.ToInt32(fieldValues[iValueLoop]).ToString());
                             continue;
-                        case LocatorColumnType.TextInMemory:
+                        case LocatorColumnType.String:
                             break;
                         default:
                             continue;

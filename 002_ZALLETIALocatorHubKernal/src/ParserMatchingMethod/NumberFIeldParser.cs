@@ -295,7 +295,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
         {
             // {P}, {L} and {NEWPIVOT} are placeholders resolved after the WHERE clause is built,
             // so parent conditions can rename their own aliases first.
-            string SQL = "SELECT " + Connection.MaxRecordClause(_MaxAllowedRecords, MaxRecordClausePosition.BeforeSelect, false) + " " + _BindColumnMappings.FieldSelectionList("{P}") + " FROM " + Connection.TableShortCut(_PivotTable, "{P}") + " " + _BindColumnMappings.ConstructInnerJoins("{P}", Connection) + " ";
+            string SQL = "SELECT " + Connection.MaxRecordClause(_MaxAllowedRecords, MaxRecordClausePosition.FollowingSelectStatement, false) + " " + _BindColumnMappings.FieldSelectionList("{P}") + " FROM " + Connection.TableShortCut(_PivotTable, "{P}") + " " + _BindColumnMappings.ConstructInnerJoins("{P}", Connection) + " ";
             string CheckerSQL = "SELECT COUNT(1) FROM " + Connection.TableShortCut(_PivotTable, "{P}") + " ";
             if (Connection.TypeOfConnection == ConnectionType.Oracle)
             {
@@ -325,7 +325,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
                 // Each number is searched for as ",n," inside NUMPATTERN, so "5" does not match
                 // within "15"; any one number is enough.
                 AreaMatch += (AreaMatch == "" ? "" : " OR ") + (Connection.TypeOfConnection == ConnectionType.Oracle ? "(CHARINDEX('," + SafeNumber + ",',{P}.NUMPATTERN) > 0)" :
-                    "(" + Connection.FunctionExpansion(FunctionConversion.FindStringOcurrances, "{P}.NUMPATTERN", "'," + SafeNumber + ",'") + ">0)");
+                    "(" + Connection.FunctionExpansion(FunctionConversion.InStr, "{P}.NUMPATTERN", "'," + SafeNumber + ",'") + ">0)");
             }
             AreaMatch = "(" + AreaMatch + ")";
 
@@ -374,7 +374,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
                 PickList = PickList.Parent;
             }
             // If no parent added a condition, "AND ()" is produced, which is not valid SQL.
-            WhereClause += "WHERE " + AreaMatch + " AND (" + ConditionForAll + ") " + (string.IsNullOrEmpty(_ExtraSelectResultItemClause) ? "" : " AND " + _ExtraSelectResultItemClause + " ") + " " + Connection.MaxRecordClause(_MaxAllowedRecords, MaxRecordClausePosition.AfterFinishAll, true);
+            WhereClause += "WHERE " + AreaMatch + " AND (" + ConditionForAll + ") " + (string.IsNullOrEmpty(_ExtraSelectResultItemClause) ? "" : " AND " + _ExtraSelectResultItemClause + " ") + " " + Connection.MaxRecordClause(_MaxAllowedRecords, MaxRecordClausePosition.WhereClause, true);
             SQL += WhereClause;
             SQL = SQL.Replace("{P}", "P").Replace("{L}", "L").Replace("{NEWPIVOT}", "P");
 
@@ -383,7 +383,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
             if (_CheckOverVague && !Framework.Text.TextAlgorithm.ContainsAny(inItem.NextParseString, _MissingSet))
             {
                 //Count the candidates without the number condition - too many means the query is over vague.
-                string CountMissValues = CheckerSQL + " WHERE (" + ConditionForAll + ") " + (string.IsNullOrEmpty(_ExtraSelectResultItemClause) ? "" : " AND " + _ExtraSelectResultItemClause + " ") + " " + Connection.MaxRecordClause(this._MaxMissingSetCount, MaxRecordClausePosition.AfterFinishAll, true);
+                string CountMissValues = CheckerSQL + " WHERE (" + ConditionForAll + ") " + (string.IsNullOrEmpty(_ExtraSelectResultItemClause) ? "" : " AND " + _ExtraSelectResultItemClause + " ") + " " + Connection.MaxRecordClause(this._MaxMissingSetCount, MaxRecordClausePosition.WhereClause, true);
                 CountMissValues = CountMissValues.Replace("{P}", "P").Replace("{L}", "L").Replace("{NEWPIVOT}", "P");
                 DataTable CountMissValuesQueryResult = Target.CachingConnection.ExecuteDataTable(CountMissValues);
 

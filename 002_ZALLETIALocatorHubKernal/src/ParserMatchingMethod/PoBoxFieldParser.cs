@@ -6,8 +6,6 @@ using ZALLETIA.LocatorHub.Framework.Text;
 using System.Data;
 using ZALLETIA.LocatorHub.DataManipulation;
 using ZALLETIA.LocatorHub.Framework.Connectivity;
-using ZALLETIA.LocatorHub.Framework.Data.Dictionaries;
-using ZALLETIA.LocatorHub.Framework.Text.MatchStrings;
 
 namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
 {
@@ -380,7 +378,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
 
             string sql;
             sql =
-                    "SELECT DISTINCT " + Connection.MaxRecordClause(_MaxAllowedRecords, MaxRecordClausePosition.JoiningToTop, false) + " {P}." + _FieldName + " FROM " + Connection.TableShortCut(_PivotTable, "{P}") + " ";
+                    "SELECT DISTINCT " + Connection.MaxRecordClause(_MaxAllowedRecords, MaxRecordClausePosition.FollowingSelectStatement, false) + " {P}." + _FieldName + " FROM " + Connection.TableShortCut(_PivotTable, "{P}") + " ";
             string strWhere;
             string strWherep, rs, strWhereoverall;
 
@@ -440,7 +438,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
             }
 
 
-            strWhere = strWhere + (string.IsNullOrEmpty(strWhereoverall) ? "" : " AND " + strWhereoverall) + " " + Connection.MaxRecordClause(_MaxAllowedRecords, MaxRecordClausePosition.JoinedToFront, true);
+            strWhere = strWhere + (string.IsNullOrEmpty(strWhereoverall) ? "" : " AND " + strWhereoverall) + " " + Connection.MaxRecordClause(_MaxAllowedRecords, MaxRecordClausePosition.WhereClause, true);
             sql = sql + strWhere;
 
             // Placeholders left in the outer query resolve to the plain aliases P and L.
@@ -590,7 +588,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
             string sql;
 
             sql =
-                    "SELECT "+ this.Connection.MaxRecordClause(_MaxAllowedResultSelect,MaxRecordClausePosition.JoiningToTop,false) + " " + _BindColumnMappings.FieldSelectionList("{P}") + "  FROM " + Connection.TableShortCut(_PivotTable, "{P}") + " " + _BindColumnMappings.ConstructInnerJoins("{P}", Connection) + " ";
+                    "SELECT "+ this.Connection.MaxRecordClause(_MaxAllowedResultSelect,MaxRecordClausePosition.FollowingSelectStatement,false) + " " + _BindColumnMappings.FieldSelectionList("{P}") + "  FROM " + Connection.TableShortCut(_PivotTable, "{P}") + " " + _BindColumnMappings.ConstructInnerJoins("{P}", Connection) + " ";
 
 
 
@@ -685,7 +683,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
             }
 
             // If no condition was collected this yields an empty "WHERE ()".
-            strWhere = strWhere + "WHERE (" + strWhereoverall + ") " + (string.IsNullOrEmpty(_ExtraSelectResultItemClause) ? "" : " AND " + _ExtraSelectResultItemClause + " ") + Connection.MaxRecordClause(_MaxAllowedResultSelect, MaxRecordClausePosition.JoinedToFront, true);
+            strWhere = strWhere + "WHERE (" + strWhereoverall + ") " + (string.IsNullOrEmpty(_ExtraSelectResultItemClause) ? "" : " AND " + _ExtraSelectResultItemClause + " ") + Connection.MaxRecordClause(_MaxAllowedResultSelect, MaxRecordClausePosition.WhereClause, true);
             sql = sql + strWhere;
 
 

@@ -227,10 +227,10 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
 
             // The existence check asks for at most one row, because only whether any row exists
             // matters here.
-            String SelectQuery       = "SELECT "+Connection.MaxRecordClause(1,MaxRecordClausePosition.AfterSELECT,false) +" 1 FROM "+Connection.TableShortCut(_PivotTable,"{P}")+" ";
+            String SelectQuery       = "SELECT "+Connection.MaxRecordClause(1,MaxRecordClausePosition.FollowingSelectStatement,false) +" 1 FROM "+Connection.TableShortCut(_PivotTable,"{P}")+" ";
             string WhereClause       = "";
             List<object>  Arguments  = new List<object>(); // Reserved for future revisions
-            WhereClause      = "WHERE "+BuildPostcodeClause(inItem.CurrentMatchString)+Connection.MaxRecordClause(1,MaxRecordClausePosition.EndOfQuery,true); 
+            WhereClause      = "WHERE "+BuildPostcodeClause(inItem.CurrentMatchString)+Connection.MaxRecordClause(1,MaxRecordClausePosition.WhereClause,true); 
             SelectQuery     += WhereClause;
             // The placeholders are resolved to fixed aliases, with {NEWPIVOT} mapped to the same
             // alias P as the pivot table.
@@ -353,7 +353,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
                 }
             }
 
-            string               SelectQuery        = "SELECT "+Connection.MaxRecordClause((long)_MaxAllowedResultSelect,MaxRecordClausePosition.AfterSELECT,false) +" " + _BindColumnMappings.FieldSelectionList("{P}") + "  FROM " + Connection.TableShortCut(_PivotTable, "{P}") + " " + _BindColumnMappings.ConstructInnerJoins("{P}", Connection) + " ";
+            string               SelectQuery        = "SELECT "+Connection.MaxRecordClause((long)_MaxAllowedResultSelect,MaxRecordClausePosition.FollowingSelectStatement,false) +" " + _BindColumnMappings.FieldSelectionList("{P}") + "  FROM " + Connection.TableShortCut(_PivotTable, "{P}") + " " + _BindColumnMappings.ConstructInnerJoins("{P}", Connection) + " ";
             string CountQuery = "SELECT COUNT(1) FROM " + Connection.TableShortCut(_PivotTable, "{P}") + " ";
             if (Connection.TypeOfConnection == ConnectionType.ESRIAccessGeoDatabase)
             {
@@ -428,7 +428,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
             // clauses are wrapped in parentheses, so an OR inside them cannot escape the AND.
             WhereClause = "WHERE (" + WhereClause + ") "
                         + (string.IsNullOrEmpty(_ExtraSelectResultItemClause) ? "" : " AND " + _ExtraSelectResultItemClause + " ")
-                        + Connection.MaxRecordClause((long)_MaxAllowedResultSelect, MaxRecordClausePosition.EndOfQuery, true);
+                        + Connection.MaxRecordClause((long)_MaxAllowedResultSelect, MaxRecordClausePosition.WhereClause, true);
 
             SelectQuery +=  WhereClause;
             SelectQuery = SelectQuery.Replace("{P}", "P").Replace("{L}", "L").Replace("{NEWPIVOT}", "P");

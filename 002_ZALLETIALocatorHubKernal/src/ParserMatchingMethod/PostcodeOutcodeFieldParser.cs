@@ -120,10 +120,10 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
  
             
             // Build the SQL select string to see if there are any records that match the new criteria.
-            string sql="SELECT "+Connection.MaxRecordClause(1, ZALLETIA.LocatorHub.Framework.Connectivity.MaxRecordClausePosition.Head)+" 1 FROM "+this.Connection.TableShortCut(_PivotTable,"{P}")+" ";
+            string sql="SELECT "+Connection.MaxRecordClause(1, ZALLETIA.LocatorHub.Framework.Connectivity.MaxRecordClausePosition.FollowingSelectStatement)+" 1 FROM "+this.Connection.TableShortCut(_PivotTable,"{P}")+" ";
             string whereclause="";
         
-                whereclause="WHERE "+BuildPostcodeClause(inItem.CurrentMatchString)+Connection.MaxRecordClause(1, ZALLETIA.LocatorHub.Framework.Connectivity.MaxRecordClausePosition.Foot, true);
+                whereclause="WHERE "+BuildPostcodeClause(inItem.CurrentMatchString)+Connection.MaxRecordClause(1, ZALLETIA.LocatorHub.Framework.Connectivity.MaxRecordClausePosition.WhereClause, true);
             sql+=whereclause;
 
             // Continue with expansion of clauses

@@ -51,7 +51,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
         {
             // The alias placeholder {P} is used all through the build and becomes "P" only at the
             // end, so mappings and subclasses must use {P} too.
-            string sql =  "SELECT " + Connection.MaxRecordClause(_MaxAllowedResultSelect, MaxRecordClausePosition.PositionAfterKeyword, false) + " " + 
+            string sql =  "SELECT " + Connection.MaxRecordClause(_MaxAllowedResultSelect, MaxRecordClausePosition.FollowingSelectStatement, false) + " " + 
                                _BindColumnMappings.FieldSelectionList("{P}") + " FROM " +
                                Connection.TableShortCut(_PivotTable, "{P}") + " " + _BindColumnMappings.ConstructInnerJoins("{P}",Connection) + " ";
             Dictionary<string, string> parsermatches = new Dictionary<string, string>();

@@ -425,7 +425,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
 			bool wildcarded = (inItem.CurrentMatchString.IndexOfAny(StandardFieldParser.WildcardCharacters) >= 0);
             string q = string.Concat(
                 "SELECT DISTINCT ",
-                Connection.MaxRecordClause((long)this._MaxAllowedRecords, MaxRecordClausePosition.Start, false), 
+                Connection.MaxRecordClause((long)this._MaxAllowedRecords, MaxRecordClausePosition.FollowingSelectStatement, false), 
                 " {L}.CLEAN_TEXT, {L}.ID, {L}.BINTYPE FROM ", 
                 Connection.TableShortCut(this._LookupTable, "{L}"), 
                 " ");
@@ -511,11 +511,11 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
 			if (isPivotClauseUsed == true ) {
                 s = string.Concat(s, " AND EXISTS (SELECT 1 FROM ", Connection.TableShortCut(_PivotTable, "{P}"), " WHERE {L}.ID={P}.",
                     _FieldName, " AND ", pivotSQL, " AND ", 
-                    Connection.FunctionExpansion(FunctionConversion.BitandToComparableString, "{L}.BINTYPE", _LogicalBinaryType.ToString()), 
+                    Connection.FunctionExpansion(FunctionConversion.BitAnd, "{L}.BINTYPE", _LogicalBinaryType.ToString()), 
                     "=", _LogicalBinaryType.ToString(), " ) ");
 			}
 
-            q = q + s + Connection.MaxRecordClause(this._MaxAllowedRecords, MaxRecordClausePosition.End, true);
+            q = q + s + Connection.MaxRecordClause(this._MaxAllowedRecords, MaxRecordClausePosition.WhereClause, true);
 			// Only the plain placeholders are replaced here. Prefixed aliases such as "CCL" stay
 			// as they were written.
 			q = q.Replace("{P}", "P").Replace("{L}", "L").Replace("{NEWPIVOT}", "P");
@@ -661,7 +661,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
 					{
                         sc = string.Concat("{NEWPIVOT}.", _FieldName, " IN (SELECT {L}.ID FROM ", Connection.TableShortCut(_LookupTable, "{L}"), 
 							" ", s, " AND ",
-                            Connection.FunctionExpansion(FunctionConversion.BitandToComparableString, " {L}.BINTYPE", _LogicalBinaryType.ToString()), "=", _LogicalBinaryType.ToString(), ")");
+                            Connection.FunctionExpansion(FunctionConversion.BitAnd, " {L}.BINTYPE", _LogicalBinaryType.ToString()), "=", _LogicalBinaryType.ToString(), ")");
 					}
 
 				f.SelectCondition = sc;
@@ -706,7 +706,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
 
                 string sc = string.Concat("{NEWPIVOT}.", _FieldName, " IN (SELECT {L}.ID FROM ", Connection.TableShortCut(_LookupTable, "{L}"), 
 					" ", s, " AND ",
-                    Connection.FunctionExpansion(FunctionConversion.BitandToComparableString, " {L}.BINTYPE", _LogicalBinaryType.ToString()), "=", _LogicalBinaryType.ToString(), ")");
+                    Connection.FunctionExpansion(FunctionConversion.BitAnd, " {L}.BINTYPE", _LogicalBinaryType.ToString()), "=", _LogicalBinaryType.ToString(), ")");
 
 				f.SelectCondition = sc;
 
@@ -752,7 +752,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
 		private string FuzzyVariationForms(string inText)
 		{
 			string clause = "";
-			string[] variants = TextAlgorithm.GetFuzzyVariations(inText);
+			List<string> variants = TextAlgorithm.GetFuzzyVariations(inText);
 			foreach (string s in variants)
 			{
 				if (string.IsNullOrEmpty(clause) == false) { clause += ","; }
@@ -788,7 +788,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
 
             string q = string.Concat(
                 "SELECT ", 
-                Connection.MaxRecordClause(this._MaxAllowedResultSelect, MaxRecordClausePosition.Start, false), 
+                Connection.MaxRecordClause(this._MaxAllowedResultSelect, MaxRecordClausePosition.FollowingSelectStatement, false), 
                 " ", 
                 _BindColumnMappings.FieldSelectionList("{P}"), 
                 "  FROM ", 
@@ -875,7 +875,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
 				ste = ste.Parent;
 			}
 
-			s += "WHERE (" + SQLOtherSelectLogic + ") " + (string.IsNullOrEmpty(_ExtraSelectResultItemClause) ? "" : " AND " + _ExtraSelectResultItemClause + " ") + Connection.MaxRecordClause(this._MaxAllowedResultSelect, MaxRecordClausePosition.End, true);
+			s += "WHERE (" + SQLOtherSelectLogic + ") " + (string.IsNullOrEmpty(_ExtraSelectResultItemClause) ? "" : " AND " + _ExtraSelectResultItemClause + " ") + Connection.MaxRecordClause(this._MaxAllowedResultSelect, MaxRecordClausePosition.WhereClause, true);
 
 			// Each in-line marker is replaced with the clause from its parser, or removed when
 			// that parser is not in the chain.

@@ -2,9 +2,7 @@ using System;
 using System.Collections.Generic;
 using ZALLETIA.LocatorHub.Client;
 using System.Data;
-using ZALLETIA.LocatorHub.Data;
 using ZALLETIA.LocatorHub.Framework.Text;
-using ZALLETIA.LocatorHub.Framework.Configuration;
 using ZALLETIA.LocatorHub.Kernal.Diagnostics;
 using ZALLETIA.LocatorHub.DataManipulation;
 using ZALLETIA.LocatorHub.Client.Configuration;
@@ -187,7 +185,7 @@ namespace ZALLETIA.LocatorHub.Kernal.PostcodeMatchingMethod
             string lsQuery = Query.Trim();
             if (lsQuery.Length > MaxQueryLength || TextAlgorithm.WordCount(lsQuery) > MaxNumberQueryWords)
             {
-                lres.TypeOfResult = MatchResultCodes.NoMatch;
+                lres.TypeOfResult = MatchResultCodes.NoMatchNoResult;
                 return lres;
             }
 
@@ -196,14 +194,14 @@ namespace ZALLETIA.LocatorHub.Kernal.PostcodeMatchingMethod
             DataTable ltable = this.LookupPostcode(Query);
             if (ltable.Rows.Count == 1)
             {
-                lres.TypeOfResult = MatchResultCodes.UniqueMatchNonAddress;
+                lres.TypeOfResult = MatchResultCodes.SingleMatch;
                 lres.MatchedRecordScore = 100;
                 lres.MatchedRecord = this.ConvertDataTableToMatchedRecord(ltable);
                 return lres;
             }
             else
             {
-                lres.TypeOfResult = MatchResultCodes.NoMatch;
+                lres.TypeOfResult = MatchResultCodes.NoMatchNoResult;
                 return lres;
             }
         }
@@ -221,20 +219,20 @@ namespace ZALLETIA.LocatorHub.Kernal.PostcodeMatchingMethod
             string lsQuery = Query.Trim();
             if (lsQuery.Length > MaxQueryLength || TextAlgorithm.WordCount(lsQuery) > MaxNumberQueryWords)
             {
-                lres.TypeOfResult = RectifyResultCodes.NoMatch;
+                lres.TypeOfResult = RectifyResultCodes.NoMatchNoResult;
                 return lres;
             }
             DataTable ltable = this.LookupPostcode(Query);
             if (ltable.Rows.Count == 1)
             {
-                lres.TypeOfResult = RectifyResultCodes.UniqueRectifyNonAddress;
+                lres.TypeOfResult = RectifyResultCodes.SingleMatch;
                 lres.RectifyRecordScore = 100;
                 lres.MatchedRecord = this.ConvertDataTableToMatchedRecord(ltable);
                 return lres;
             }
             else
             {
-                lres.TypeOfResult = RectifyResultCodes.NoMatch;
+                lres.TypeOfResult = RectifyResultCodes.NoMatchNoResult;
                 return lres;
             }
         }
@@ -252,14 +250,14 @@ namespace ZALLETIA.LocatorHub.Kernal.PostcodeMatchingMethod
             string lsQuery = Query.Trim();
             if (lsQuery.Length > MaxQueryLength || TextAlgorithm.WordCount(lsQuery) > MaxNumberQueryWords)
             {
-                lres.TypeOfResult = GeoCodeResultCodes.NoMatch;
+                lres.TypeOfResult = GeoCodeResultCodes.NoMatchNoResult;
                 return lres;
             }
 
             DataTable ltable = this.LookupPostcode(Query);
             if (ltable.Rows.Count == 1)
             {
-                lres.TypeOfResult = GeoCodeResultCodes.UniqueGeocode;
+                lres.TypeOfResult = GeoCodeResultCodes.GeocodeSuccessful;
                 lres.GeocodedRecordScore = 100;
                 // The point comes from the locator point column that LookupPostcode fills. That
                 // column is only set when both X and Y were non-null, otherwise it holds DBNull.
@@ -268,7 +266,7 @@ namespace ZALLETIA.LocatorHub.Kernal.PostcodeMatchingMethod
             }
             else
             {
-                lres.TypeOfResult = GeoCodeResultCodes.NoMatch;
+                lres.TypeOfResult = GeoCodeResultCodes.NoMatchNoResult;
                 return lres;
             }
         }
@@ -286,7 +284,7 @@ namespace ZALLETIA.LocatorHub.Kernal.PostcodeMatchingMethod
             string lsQuery = Query.Trim();
             if (lsQuery.Length > MaxQueryLength || TextAlgorithm.WordCount(lsQuery) > MaxNumberQueryWords)
             {
-                lres.TypeOfResult = MergeableResultCodes.NoMatch;
+                lres.TypeOfResult = MergeableResultCodes.NoMatchNoResult;
                 return lres;
             }
 
@@ -296,13 +294,13 @@ namespace ZALLETIA.LocatorHub.Kernal.PostcodeMatchingMethod
             ltable = ConvertSimpleResultTableToMergeableTable(ltable);
             if (ltable.Rows.Count == 1)
             {
-                lres.TypeOfResult = MergeableResultCodes.UniqueResult;
+                lres.TypeOfResult = MergeableResultCodes.ReturnedMatchData;
                 lres.TableData = this.ConvertDataTableToResultTable(ltable);
                 return lres;
             }
             else
             {
-                lres.TypeOfResult = MergeableResultCodes.NoMatch;
+                lres.TypeOfResult = MergeableResultCodes.NoMatchNoResult;
                 return lres;
             }
         }
@@ -320,7 +318,7 @@ namespace ZALLETIA.LocatorHub.Kernal.PostcodeMatchingMethod
             string lsQuery = Query.Trim();
             if (lsQuery.Length > MaxQueryLength || TextAlgorithm.WordCount(lsQuery) > MaxNumberQueryWords)
             {
-                lres.TypeOfResult = MergeableResultCodes.NoMatch;
+                lres.TypeOfResult = MergeableResultCodes.NoMatchNoResult;
                 return lres;
             }
 
@@ -328,13 +326,13 @@ namespace ZALLETIA.LocatorHub.Kernal.PostcodeMatchingMethod
             ltable = ConvertSimpleResultTableToMergeableTable(ltable);
             if (ltable.Rows.Count == 1)
             {
-                lres.TypeOfResult = MergeableResultCodes.UniqueResult;
+                lres.TypeOfResult = MergeableResultCodes.ReturnedMatchData;
                 lres.TableData = this.ConvertDataTableToResultTable(ltable);
                 return lres;
             }
             else
             {
-                lres.TypeOfResult = MergeableResultCodes.NoMatch;
+                lres.TypeOfResult = MergeableResultCodes.NoMatchNoResult;
                 return lres;
             }
         }
@@ -352,7 +350,7 @@ namespace ZALLETIA.LocatorHub.Kernal.PostcodeMatchingMethod
             string lsQuery = Query.Trim();
             if (lsQuery.Length > MaxQueryLength || TextAlgorithm.WordCount(lsQuery) > MaxNumberQueryWords)
             {
-                lres.TypeOfResult = MergeableResultCodes.NoMatch;
+                lres.TypeOfResult = MergeableResultCodes.NoMatchNoResult;
                 return lres;
             }
 
@@ -360,13 +358,13 @@ namespace ZALLETIA.LocatorHub.Kernal.PostcodeMatchingMethod
             ltable = ConvertSimpleResultTableToMergeableTable(ltable);
             if (ltable.Rows.Count == 1)
             {
-                lres.TypeOfResult = MergeableResultCodes.UniqueResult;
+                lres.TypeOfResult = MergeableResultCodes.ReturnedMatchData;
                 lres.TableData = this.ConvertDataTableToResultTable(ltable);
                 return lres;
             }
             else
             {
-                lres.TypeOfResult = MergeableResultCodes.NoMatch;
+                lres.TypeOfResult = MergeableResultCodes.NoMatchNoResult;
                 return lres;
             }
         }
@@ -392,7 +390,7 @@ namespace ZALLETIA.LocatorHub.Kernal.PostcodeMatchingMethod
         public virtual List<LocatorColumn> TargetLocatorFields()
         {
             List<LocatorColumn> lfields = new List<LocatorColumn>();
-            lfields.Add(new LocatorColumn("POSTCODE", LocatorColumnType.PostcodeField));
+            lfields.Add(new LocatorColumn("POSTCODE", LocatorColumnType.String));
             return lfields;
         }
         
@@ -419,7 +417,7 @@ namespace ZALLETIA.LocatorHub.Kernal.PostcodeMatchingMethod
             // column, and on zero rows it returns a "No Match" placeholder row instead of empty
             // table data.
             bool lbHullFundmentalSearch = false;
-            if (recordIdType == RecordIdentifierType.RecordId)
+            if (recordIdType == RecordIdentifierType.LocatorId)
             {
                 // Reserved record ids are only recognised when the id type is RecordId. The same
                 // text under another id type is looked up as a postcode.
@@ -428,7 +426,7 @@ namespace ZALLETIA.LocatorHub.Kernal.PostcodeMatchingMethod
                     return this.FetchDataSetRegistration();
                 }
             }
-            if (recordIdType == RecordIdentifierType.RecordId)
+            if (recordIdType == RecordIdentifierType.LocatorId)
             {
                 if (recordId.StartsWith("$$_LOCATORHUB_FETCH_SCHEMA"))
                 {
@@ -438,7 +436,7 @@ namespace ZALLETIA.LocatorHub.Kernal.PostcodeMatchingMethod
 
             string[] lParts;
 
-            if (recordIdType == RecordIdentifierType.RecordId)
+            if (recordIdType == RecordIdentifierType.LocatorId)
             {
                 if (recordId.StartsWith("$$_LOCATORHUB_FLAT") || recordId.StartsWith("$$_LOCATORHUB_FUZZY_FLAT"))
                 {
@@ -470,18 +468,18 @@ namespace ZALLETIA.LocatorHub.Kernal.PostcodeMatchingMethod
             if (ltable.Rows.Count == 1)
             {
                 lResult.TableData = ConvertDataTableToResultTable(ltable);
-                lResult.TypeOfResult = FetchRecordResultCodes.UniqueObject;
+                lResult.TypeOfResult = FetchRecordResultCodes.SingleRecord;
                 return lResult;
             }
             else if (ltable.Rows.Count > 1)
             {
                 lResult.TableData = ConvertDataTableToResultTable(ltable);
-                lResult.TypeOfResult = FetchRecordResultCodes.MultipleObjects;
+                lResult.TypeOfResult = FetchRecordResultCodes.ManyRecords;
                 return lResult;
             }
             else
             {
-                lResult.TypeOfResult = FetchRecordResultCodes.NoObject;
+                lResult.TypeOfResult = FetchRecordResultCodes.NoMatchNoResult;
                 if (lbHullFundmentalSearch)
                 {
                     DataTable ltable2 = DefaultLocatorTable();
