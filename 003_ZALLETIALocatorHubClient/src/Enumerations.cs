@@ -41,6 +41,10 @@ namespace ZALLETIA.LocatorHub.Client
         CustomMessage = 3,
         SingleMatch = 4,
         /// <summary>
+        /// Not a hub answer: what a caller holds before any match has failed.
+        /// </summary>
+        NoFailure = 5,
+        /// <summary>
         /// Declaration order does not matter here; each code keeps its explicit value, the same as
         /// the same-named codes in the other result enums.
         /// </summary>
@@ -113,7 +117,11 @@ namespace ZALLETIA.LocatorHub.Client
         /// <summary>
         /// Takes the value 4, following NoProjectionEngineSupport.
         /// </summary>
-        Transformed
+        Transformed,
+        /// <summary>
+        /// The status of a result whose coordinate system is not known (-1).
+        /// </summary>
+        Unknown
     }
 
     [Serializable]
@@ -179,6 +187,10 @@ namespace ZALLETIA.LocatorHub.Client
         Point,
         Envelope,
         Boolean,
+        /// <summary>
+        /// Text kept apart from String by the kernel's compressed fields.
+        /// </summary>
+        Text,
         Unknown
     }
     #endregion

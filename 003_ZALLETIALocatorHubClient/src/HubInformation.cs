@@ -69,9 +69,9 @@ namespace ZALLETIA.LocatorHub.Client {
         }
 
         public HubInformation(string inUrl, Configuration.AuthenticationMode authenticationMode) {
+            this._Hub = new Hub.LocatorHub();
+            this._Hub.Url = inUrl;
             if (authenticationMode == Configuration.AuthenticationMode.CurrentWindows) {
-                this._Hub = new Hub.LocatorHub();
-                this._Hub.Url = inUrl;
                 this._Hub.Credentials = CredentialCache.DefaultCredentials;
             }
         }

@@ -83,7 +83,7 @@ namespace ZALLETIA.LocatorHub.Client
         {
             // A Type connection loads the plug-in in-process; any other connection type goes to
             // the hub web service.
-            if (inConfig.TypeOfConnection == TypeOfLocatorConnection.Type)
+            if (inConfig.TypeOfConnection == TypeOfLocatorConnection.DirectConnect)
             {
                 TypeLoadDefinition loadDef = new TypeLoadDefinition(inConfig.AssemblyFolder, inConfig.AssemblyName, inConfig.TypeName);
 

@@ -124,7 +124,7 @@ namespace ZALLETIA.LocatorHub.Client
             }
 
             // lets deal with the caching first
-            if (theConfig.TypeOfConnection == TypeOfLocatorConnection.ServerBased)
+            if (theConfig.TypeOfConnection == TypeOfLocatorConnection.DirectConnect)
             {
                 CacheProviderConfigSection theCacheConfig = (CacheProviderConfigSection)System.Configuration.ConfigurationManager.GetSection("LocatorCacheProvider");
                 if (theCacheConfig == null)
@@ -305,7 +305,7 @@ namespace ZALLETIA.LocatorHub.Client
             }
 
             // lets deal with the caching first
-            if (inConfig.TypeOfConnection == TypeOfLocatorConnection.ServerBased)
+            if (inConfig.TypeOfConnection == TypeOfLocatorConnection.DirectConnect)
             {
                 // A server based locator needs the cache section here too, matching
                 // OpenLocator(string).
@@ -465,7 +465,7 @@ namespace ZALLETIA.LocatorHub.Client
             {
                 return new CacheEngine.DefaultDesktopCache();
             }
-            else if (inConfig.TypeOfCache == ChoiceOfCacheProvider.DefaultForWebBasedApp)
+            else if (inConfig.TypeOfCache == ChoiceOfCacheProvider.DefaultForWebApp)
             { 
                 return new CacheEngine.DefaultWebCache();
             }

@@ -202,6 +202,8 @@ namespace ZALLETIA.LocatorHub.Client
             // Unknown and unlisted types return null.
             switch (inType)
             {
+                case LocatorColumnType.Boolean:
+                    return typeof(Boolean);
                 case LocatorColumnType.Byte:
                     return typeof(Byte);
                 case LocatorColumnType.ByteArray:
