@@ -4,7 +4,7 @@ using System.Data.SQLite;
 namespace ZALLETIA.LocatorHub.Framework.Connectivity
 
 {
-    [SQLiteFunction(Name = "CHARINDEX2", Arguments = 2, FuncType = FunctionType.Scalar)]
+    [SQLiteFunction(Name = "CHARINDEX", Arguments = 2, FuncType = FunctionType.Scalar)]
     class CharIndex : SQLiteFunction
     {
 

@@ -206,7 +206,7 @@ namespace ZALLETIA.LocatorHub.Framework.Connectivity
         /// pasted in as SQL text, not parameters, so they must already be valid SQL fragments or
         /// quoted literals. An unmapped function or dialect returns an empty string.
         /// </summary>
-        public string FunctionExpansion (FunctionConversion inFunction, string[] FunctionArguments)
+        public string FunctionExpansion (FunctionConversion inFunction, params string[] FunctionArguments)
         {
 
             //check we are expanding for Oracle or SqlServer
@@ -1679,8 +1679,6 @@ namespace ZALLETIA.LocatorHub.Framework.Connectivity
                     d = GetTableIndexes(TableName);
 
                     indexes = new List<IndexDefinition>();
-                    IndexDefinition index;
-                    List<string> indexColumns;
 
                     foreach (DataRow r in d.Rows)
                     {
@@ -2377,7 +2375,7 @@ namespace ZALLETIA.LocatorHub.Framework.Connectivity
         /// <summary>
         /// Fills a single DataTable with the first result set. Unknown dialects get null.
         /// </summary>
-        public DataTable ExecuteDataTable(string SqlStatement, object[] Parameters)
+        public DataTable ExecuteDataTable(string SqlStatement, params object[] Parameters)
         {
 
             //A function that opens a command and returns the data in the command as a datatable
@@ -2634,7 +2632,7 @@ namespace ZALLETIA.LocatorHub.Framework.Connectivity
         /// <param name="inSql"></param>
         /// <param name="fieldTypes"></param>
         /// <returns></returns>
-        public PreparedCommand ConstructPreparedCommand (string inSql, DataType[] fieldTypes)
+        public PreparedCommand ConstructPreparedCommand (string inSql, params DataType[] fieldTypes)
         {
              //Depending on the database connection, build appropriate table insert SQL
             IDbCommand SqlToRun = BuildPreparedCommand(inSql, fieldTypes);
@@ -2650,7 +2648,7 @@ namespace ZALLETIA.LocatorHub.Framework.Connectivity
         /// other combination returns an empty string, so callers usually ask for both positions and
         /// place each result.
         /// </summary>
-        public string MaxRecordClause(long numRecords, MaxRecordClausePosition inPosition, bool bIncludeAnd)
+        public string MaxRecordClause(long numRecords, MaxRecordClausePosition inPosition, bool bIncludeAnd = false)
         {
             switch (TypeOfConnection)
             {
@@ -2664,7 +2662,7 @@ namespace ZALLETIA.LocatorHub.Framework.Connectivity
                     break;
 
                 case ConnectionType.SqlServer:
-                    if (inPosition == MaxRecordClausePosition.AfterSelect)
+                    if (inPosition == MaxRecordClausePosition.FollowingSelectStatement)
                     {
                         return "TOP " + numRecords.ToString();
                     }

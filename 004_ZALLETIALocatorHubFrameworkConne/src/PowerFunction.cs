@@ -11,7 +11,7 @@ namespace ZALLETIA.LocatorHub.Framework.Connectivity
             public override object Invoke(object[] args)
             {
 
-                return Convert.ToString(Math.Pow(Convert.ToDouble(args[0]), Convert.ToDouble(args[1])));
+                return Math.Pow(Convert.ToDouble(args[0]), Convert.ToDouble(args[1]));
 
             }
     

@@ -54,7 +54,7 @@ namespace ZALLETIA.LocatorHub.Framework.Connectivity {
 
 
 		//***********************************************************************
-		public void ExecuteNonQuery(object[] Parameters) {
+		public void ExecuteNonQuery(params object[] Parameters) {
 			try {
 				UpdateParameters(Parameters);
 				_Command.ExecuteNonQuery();
@@ -163,7 +163,7 @@ namespace ZALLETIA.LocatorHub.Framework.Connectivity {
 				}
 			}
 			else {
-				SqlCommand cmd = (SqlCommand)_Command;
+				var cmd = (System.Data.Common.DbCommand)_Command;
 				for (int i = 0; i < Parameters.Length; i++) {
 					cmd.Parameters[i].Value = Parameters[i];
 				}

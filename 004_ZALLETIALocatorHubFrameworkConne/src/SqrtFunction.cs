@@ -11,7 +11,7 @@ namespace ZALLETIA.LocatorHub.Framework.Connectivity
         public override object Invoke(object[] args)
         {
 
-            return Convert.ToString(Math.Sqrt(Convert.ToDouble(args[0])));
+            return Math.Sqrt(Convert.ToDouble(args[0]));
 
         }
 
