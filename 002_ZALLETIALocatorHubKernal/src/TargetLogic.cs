@@ -610,6 +610,8 @@ namespace ZALLETIA.LocatorHub.Kernal
                     if (!String.IsNullOrEmpty(dconn))
                     {
                         _Conn = DataConnection.OpenDatabaseConnection(dconn);
+                        if (_LastTrace != null)
+                            _LastTrace.EndOpenDatabase();
                     }
                 }
                 catch (Exception ex)

@@ -129,6 +129,7 @@ namespace ZALLETIA.Tests.Kernal
                     Assert.Contains("Operation : Geocode", trace);
                     Assert.Contains("ZZ2 4BY", trace);
                     Assert.Contains("FROM POSTCODES WHERE POSTCODE IN", trace);
+                    Assert.DoesNotContain("Opening Database Connection : 0 seconds", trace);
                 }
             }
             finally
