@@ -60,6 +60,7 @@ namespace ZALLETIA.LocatorHub.Client {
                 this._Hub.Url = inUrl;
                 break;
             default:
+                this._Hub.Url = inUrl;
                 break;
             }
         }
