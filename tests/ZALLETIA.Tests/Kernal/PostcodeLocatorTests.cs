@@ -141,8 +141,13 @@ namespace ZALLETIA.Tests.Kernal
         [Fact]
         public void TheExampleProgramRunsTheOperationNamedOnItsCommandLine()
         {
-            string exe = Path.GetFullPath(Path.Combine(Here, "../../../../examples/LocatorExample/bin/Debug/LocatorExample.exe"));
-            ProcessStartInfo start = new ProcessStartInfo("mono", "\"" + exe + "\" POSTCODES match POSTCODE \"zz1 1ad\"");
+            ExampleMatches(Path.GetFullPath(Path.Combine(Here, "../../../../examples/LocatorExample/bin/Debug/LocatorExample.exe")), "POSTCODES");
+        }
+
+        /// <summary>The example program finds "zz1 1ad" on the locator of its app.config named.</summary>
+        internal static void ExampleMatches(string exe, string locatorId)
+        {
+            ProcessStartInfo start = new ProcessStartInfo("mono", "\"" + exe + "\" " + locatorId + " match POSTCODE \"zz1 1ad\"");
             start.UseShellExecute = false;
             start.RedirectStandardOutput = true;
             using (Process program = Process.Start(start))
