@@ -87,7 +87,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                 if (temp == null)
                 {
                     temp = new MatchResult();
-                    temp.TypeOfResult = MatchResultCodes.CustomErrMessage;
+                    temp.TypeOfResult = MatchResultCodes.CustomMessage;
                     temp.CustomMessage = _CustomMessage;
                     return temp;
                 }
@@ -111,21 +111,21 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             if (dataset == null)
             {
                 match = new MatchResult();
-                match.TypeOfResult = MatchResultCodes.LocatorCacheTimedOut;
+                match.TypeOfResult = MatchResultCodes.CachedQueryResultsTimedOut;
                 return match;
             }
             int index = 0;
             if (!Int32.TryParse(inPickedItem, out index))
             {
                 match = new MatchResult();
-                match.TypeOfResult = MatchResultCodes.NoResults;
+                match.TypeOfResult = MatchResultCodes.NoMatchNoResult;
                 return match;
             }
             // check for valid index
             if (index >= dataset.Tables["RESULTS"].Rows.Count || index < 0)
             {
                 match = new MatchResult();
-                match.TypeOfResult = MatchResultCodes.NoResults;
+                match.TypeOfResult = MatchResultCodes.NoMatchNoResult;
                 return match;
             }
             DataRow picked = dataset.Tables["RESULTS"].Rows[index];
@@ -162,7 +162,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             if (!String.IsNullOrEmpty(_CustomMessage))
             {
                 match = new MatchResult();
-                match.TypeOfResult = MatchResultCodes.CustomErrMessage;
+                match.TypeOfResult = MatchResultCodes.CustomMessage;
                 match.CustomMessage = _CustomMessage;
                 return match;
             }
@@ -184,38 +184,35 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             if (!String.IsNullOrEmpty(_CustomMessage))
             {
                 result = new RectifyResult();
-                result.TypeOfResult = RectifyResultCodes.CustomErrMessage;
+                result.TypeOfResult = RectifyResultCodes.CustomMessage;
                 result.CustomMessage = _CustomMessage;
                 return result;
             }
             result = new RectifyResult();
             switch (match.TypeOfResult)
             {
-                case MatchResultCodes.PickItemResults:
-                case MatchResultCodes.PickOutOfRange:
-                    result.TypeOfResult = RectifyResultCodes.PickItemResults;
+                case MatchResultCodes.PickList:
+                case MatchResultCodes.NoMatchTooVague:
+                    result.TypeOfResult = RectifyResultCodes.NoMatchTooVague;
                     break;
-                case MatchResultCodes.NoResults:
-                    result.TypeOfResult = RectifyResultCodes.NoResults;
+                case MatchResultCodes.NoMatchNoResult:
+                    result.TypeOfResult = RectifyResultCodes.NoMatchNoResult;
                     break;
-                case MatchResultCodes.RecordMatched:
-                    result.TypeOfResult = RectifyResultCodes.RecordMatched;
+                case MatchResultCodes.SingleMatch:
+                    result.TypeOfResult = RectifyResultCodes.SingleMatch;
                     result.MatchedRecord = match.MatchedRecord;
                     result.RectifyRecordScore = match.MatchedRecordScore;
                     break;
                 case MatchResultCodes.Error:
                     result.TypeOfResult = RectifyResultCodes.Error;
                     break;
-                case MatchResultCodes.LocatorCacheTimedOut:
-                    result.TypeOfResult = RectifyResultCodes.CustomErrMessage;
+                case MatchResultCodes.CachedQueryResultsTimedOut:
+                    result.TypeOfResult = RectifyResultCodes.CustomMessage;
                     result.CustomMessage = " Internal Error. Cache Timed Out.";
                     break;
-                case MatchResultCodes.CustomErrMessage:
-                    result.TypeOfResult = RectifyResultCodes.CustomErrMessage;
+                case MatchResultCodes.CustomMessage:
+                    result.TypeOfResult = RectifyResultCodes.CustomMessage;
                     result.CustomMessage = match.CustomMessage;
-                    break;
-                case MatchResultCodes.TooManyResults:
-                    result.TypeOfResult = RectifyResultCodes.TooManyItemResults;
                     break;
                 case MatchResultCodes.NotLicencedError:
                     result.TypeOfResult = RectifyResultCodes.NotLicencedError;
@@ -248,22 +245,22 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             if (!String.IsNullOrEmpty(_CustomMessage))
             {
                 result = new GeocodeResult();
-                result.TypeOfResult = GeoCodeResultCodes.CustomErrMessage;
+                result.TypeOfResult = GeoCodeResultCodes.CustomMessage;
                 result.CustomMessage = _CustomMessage;
                 return result;
             }
             result = new GeocodeResult();
             switch (match.TypeOfResult)
             {
-                case MatchResultCodes.PickItemResults:
-                case MatchResultCodes.PickOutOfRange:
-                    result.TypeOfResult = GeoCodeResultCodes.PickItemResults;
+                case MatchResultCodes.PickList:
+                case MatchResultCodes.NoMatchTooVague:
+                    result.TypeOfResult = GeoCodeResultCodes.NoMatchTooVague;
                     break;
-                case MatchResultCodes.NoResults:
-                    result.TypeOfResult = GeoCodeResultCodes.NoResults;
+                case MatchResultCodes.NoMatchNoResult:
+                    result.TypeOfResult = GeoCodeResultCodes.NoMatchNoResult;
                     break;
-                case MatchResultCodes.RecordMatched:
-                    result.TypeOfResult = GeoCodeResultCodes.RecordMatched;
+                case MatchResultCodes.SingleMatch:
+                    result.TypeOfResult = GeoCodeResultCodes.GeocodeSuccessful;
                     // A matched record is expected to carry its point under LOCATOR_POINT;
                     // FetchRecordLookupTag stores DBNull there when the easting or northing is
                     // missing.
@@ -273,16 +270,13 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                 case MatchResultCodes.Error:
                     result.TypeOfResult = GeoCodeResultCodes.Error;
                     break;
-                case MatchResultCodes.LocatorCacheTimedOut:
-                    result.TypeOfResult = GeoCodeResultCodes.CustomErrMessage;
+                case MatchResultCodes.CachedQueryResultsTimedOut:
+                    result.TypeOfResult = GeoCodeResultCodes.CustomMessage;
                     result.CustomMessage = " Internal Error. Cache Timed Out.";
                     break;
-                case MatchResultCodes.CustomErrMessage:
-                    result.TypeOfResult = GeoCodeResultCodes.CustomErrMessage;
+                case MatchResultCodes.CustomMessage:
+                    result.TypeOfResult = GeoCodeResultCodes.CustomMessage;
                     result.CustomMessage = match.CustomMessage;
-                    break;
-                case MatchResultCodes.TooManyResults:
-                    result.TypeOfResult = GeoCodeResultCodes.TooManyItemResults;
                     break;
                 case MatchResultCodes.NotLicencedError:
                     result.TypeOfResult = GeoCodeResultCodes.NotLicencedError;
@@ -305,7 +299,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
         {
             _CustomMessage = ""; // reset custom message
             DataTable inDt = null;
-            if (inRecordIdType == RecordIdentifierType.LocatorID || inRecordIdType == RecordIdentifierType.LocatorFamilyId)
+            if (inRecordIdType == RecordIdentifierType.LocatorId || inRecordIdType == RecordIdentifierType.LocatorFamilyId)
             {
                 inDt = FetchRecordLookupTag(inRecordId, inRecordIdType);
             }
@@ -324,14 +318,14 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                 //Record
                 outResult = new FetchRecordResult();
                 outResult.TableData = ConvertDataTableToResultTable(inDt);
-                outResult.TypeOfResult = FetchRecordResultCodes.LocatorRecord;
+                outResult.TypeOfResult = FetchRecordResultCodes.SingleRecord;
                 return outResult;
             }
             if (inDt.Rows.Count > 1)
             {
                 outResult = new FetchRecordResult();
                 outResult.TableData = ConvertDataTableToResultTable(inDt);
-                outResult.TypeOfResult = FetchRecordResultCodes.ResultsTable;
+                outResult.TypeOfResult = FetchRecordResultCodes.ManyRecords;
                 return outResult;
             }
             outResult = new FetchRecordResult();
@@ -377,12 +371,12 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                 case "No Match Found":
                     if (dom.SelectNodes("//GAZOPS_VAGUE").Count > 0)
                     {
-                        result.TypeOfResult = MatchResultCodes.PickOutOfRange;
+                        result.TypeOfResult = MatchResultCodes.NoMatchTooVague;
                         return result;
                     }
                     else
                     {
-                        result.TypeOfResult = MatchResultCodes.NoResults;
+                        result.TypeOfResult = MatchResultCodes.NoMatchNoResult;
                         return result;
                     }
                 case "success":
@@ -393,10 +387,10 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                         if (fetched.Rows.Count == 0)
                         {
                             //serious issue
-                            result.TypeOfResult = MatchResultCodes.NoResults;
+                            result.TypeOfResult = MatchResultCodes.NoMatchNoResult;
                             return result;
                         }
-                        result.TypeOfResult = MatchResultCodes.RecordMatched;
+                        result.TypeOfResult = MatchResultCodes.SingleMatch;
                         result.MatchedRecordScore = Convert.ToDouble(dom.SelectSingleNode("//ADDRESS_MATCH/F[N='GAZOPS_SCORE']/V").InnerText);
                         result.MatchedRecord = ConvertDataRowToMatchedRecord(fetched.Rows[0]);
                         return result;
@@ -444,7 +438,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                         // service cache ID and criteria so far are saved to the cache in a META
                         // table next to a RESULTS table, so MatchNext can continue from the user's
                         // pick without the client resending them.
-                        result.TypeOfResult = MatchResultCodes.PickItemResults;
+                        result.TypeOfResult = MatchResultCodes.PickList;
                         result.PickListItems = new PickItemCollection();
                         DataSet operationSettings = new DataSet();
                         DataTable meta = new DataTable();
@@ -491,12 +485,12 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                 default:
                     if (dom.SelectNodes("//GAZOPS_VAGUE").Count > 0)
                     {
-                        result.TypeOfResult = MatchResultCodes.PickOutOfRange;
+                        result.TypeOfResult = MatchResultCodes.NoMatchTooVague;
                         return result;
                     }
                     else
                     {
-                        result.TypeOfResult = MatchResultCodes.NoResults;
+                        result.TypeOfResult = MatchResultCodes.NoMatchNoResult;
                         return result;
                     }
             }
@@ -513,7 +507,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             string pathSecondPart = "";
             if (inRecordIdType == RecordIdentifierType.LocatorFamilyId)
             {
-                _Result = _Gaz.FetchRecord(eGazopsOperationTypes.FETCH_RECORD, inRecordId, null);
+                _Result = _Gaz.FetchRecord(eGazopsOperationTypes.eGazopsAddress, inRecordId, null);
                 pathSecondPart = "//FETCHED_RECORD";
             }
             else
@@ -749,44 +743,44 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                         case "success":
                             result = new GeocodeResult();
                             result.GeocodedRecordScore = 100;
-                            result.TypeOfResult = GeoCodeResultCodes.RecordMatched;
+                            result.TypeOfResult = GeoCodeResultCodes.GeocodeSuccessful;
                             result.GeocodedLocation = (Point)MakePoint(Convert.ToDouble(document.SelectSingleNode("//GAZOPS_EASTING").InnerText), Convert.ToDouble(document.SelectSingleNode("//GAZOPS_NORTHING").InnerText));
                             return result;
                         case "Invalid Security Token":
                             result = new GeocodeResult();
-                            result.TypeOfResult = GeoCodeResultCodes.CustomErrMessage;
+                            result.TypeOfResult = GeoCodeResultCodes.CustomMessage;
                             result.CustomMessage = "Invalid Security Token. Please check Security Settings";
                             return result;
 
                         case "Not Subscribed":
                             result = new GeocodeResult();
-                            result.TypeOfResult = GeoCodeResultCodes.CustomErrMessage;
+                            result.TypeOfResult = GeoCodeResultCodes.CustomMessage;
                             result.CustomMessage = "Not Subscribed";
                             return result;
 
                         case "Insufficient Clicks":
                             result = new GeocodeResult();
-                            result.TypeOfResult = GeoCodeResultCodes.CustomErrMessage;
+                            result.TypeOfResult = GeoCodeResultCodes.CustomMessage;
                             result.CustomMessage = "Insufficient Clicks";
                             return result;
                         case "Unsupported Operation":
                             result = new GeocodeResult();
-                            result.TypeOfResult = GeoCodeResultCodes.CustomErrMessage;
+                            result.TypeOfResult = GeoCodeResultCodes.CustomMessage;
                             result.CustomMessage = "Unsupported";
                             return result;
                         case "Custom Message":
                             result = new GeocodeResult();
-                            result.TypeOfResult = GeoCodeResultCodes.CustomErrMessage;
+                            result.TypeOfResult = GeoCodeResultCodes.CustomMessage;
                             result.CustomMessage = document.SelectSingleNode("//CUSTOM_MESSAGE").InnerText;
                             return result;
 
                         case "No Match Found":
                             result = new GeocodeResult();
-                            result.TypeOfResult = GeoCodeResultCodes.NoResults;
+                            result.TypeOfResult = GeoCodeResultCodes.NoMatchNoResult;
                             return result;
                         default:
                             result = new GeocodeResult();
-                            result.TypeOfResult = GeoCodeResultCodes.NoResults;
+                            result.TypeOfResult = GeoCodeResultCodes.NoMatchNoResult;
                             return result;
                     }
                     

@@ -4,7 +4,6 @@ using System.Xml;
 
 using ZALLETIA.LocatorHub.Client;
 using ZALLETIA.LocatorHub.Client.Configuration;
-using ZALLETIA.LocatorHub.Kernal.Exceptions;
 using ZALLETIA.LocatorHub.Kernal.Diagnostics;
 using ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod;
 using ZALLETIA.LocatorHub.Kernal;

@@ -60,31 +60,31 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             if (!String.IsNullOrEmpty(_CustomMessage))
             {
                 res = new MatchResult();
-                res.TypeOfResult = MatchResultCodes.MatchedRecordTooPoor;
+                res.TypeOfResult = MatchResultCodes.CustomMessage;
                 res.CustomMessage = _CustomMessage;
                 return res;
             }
             else if (lookup == null)
             {
                 res = new MatchResult();
-                res.TypeOfResult = MatchResultCodes.NoMatchesFound;
+                res.TypeOfResult = MatchResultCodes.NoMatchNoResult;
                 return res;
             }
             else if (lookup.Rows.Count == 1)
             {
                 res = new MatchResult();
-                res.TypeOfResult = MatchResultCodes.OneMatchFound;
+                res.TypeOfResult = MatchResultCodes.SingleMatch;
                 res.MatchedRecordScore = 100;
                 // The single row holds only the lookup columns, so the full record is fetched
                 // again by its LOCATOR_ID, which is the postcode, and treated as a family
                 // identifier.
-                res.MatchedRecord = base.ConvertDataTableToMatchedRecord(FetchRecord(lookup.Rows[0]["LOCATOR_ID"].ToString(), RecordIdentifierType.RecordFamilyIdentifier).TableData.ToDataTable());
+                res.MatchedRecord = base.ConvertDataTableToMatchedRecord(FetchRecord(lookup.Rows[0]["LOCATOR_ID"].ToString(), RecordIdentifierType.LocatorFamilyId).TableData.ToDataTable());
                 return res;
             }
             else if (lookup.Rows.Count > 1)
             {
                 res = new MatchResult();
-                res.TypeOfResult = MatchResultCodes.MultipleMatchesFound;
+                res.TypeOfResult = MatchResultCodes.PickList;
 
                 //Build a list of possible matches
                 PickItemCollection pic = new PickItemCollection();
@@ -120,7 +120,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                 // Only reached when the lookup returns an empty table with no service message, for
                 // example "No Match Found" or an unknown result.
                 res = new MatchResult();
-                res.TypeOfResult = MatchResultCodes.UnspecifiedBadState;
+                res.TypeOfResult = MatchResultCodes.NoMatchNoResult;
                 return res;
             }
 
@@ -142,7 +142,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             if (cachedData == null)
             {
                 result = new MatchResult();
-                result.TypeOfResult = MatchResultCodes.UnableToRehydrateSearchState;
+                result.TypeOfResult = MatchResultCodes.CachedQueryResultsTimedOut;
                 return result;
             }
 
@@ -151,7 +151,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             if (!int.TryParse(inPickedItem, out pickIdx))
             {
                 result = new MatchResult();
-                result.TypeOfResult = MatchResultCodes.UnspecifiedBadState;
+                result.TypeOfResult = MatchResultCodes.NoMatchNoResult;
                 return result;
 
             }
@@ -160,7 +160,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             if (pickIdx >= cachedData.Tables[0].Rows.Count || pickIdx < 0)
             {
                 result = new MatchResult();
-                result.TypeOfResult = MatchResultCodes.UnspecifiedBadState;
+                result.TypeOfResult = MatchResultCodes.NoMatchNoResult;
                 return result;
 
             }
@@ -169,16 +169,16 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
 
             result = new MatchResult();
             result.MatchedRecordScore = 100;
-            result.TypeOfResult = MatchResultCodes.OneMatchFound;
+            result.TypeOfResult = MatchResultCodes.SingleMatch;
             result.CacheIdentifier = "";
             // FetchRecord can set _CustomMessage, so the check after this line replaces the result
             // when the fetch reported a service error.
-            result.MatchedRecord = base.ConvertDataTableToMatchedRecord(FetchRecord(originalMatchRow["LOCATOR_ID"].ToString(), RecordIdentifierType.RecordFamilyIdentifier).TableData.ToDataTable());
+            result.MatchedRecord = base.ConvertDataTableToMatchedRecord(FetchRecord(originalMatchRow["LOCATOR_ID"].ToString(), RecordIdentifierType.LocatorFamilyId).TableData.ToDataTable());
             
             if (!String.IsNullOrEmpty(_CustomMessage))
             {
                 result = new MatchResult();
-                result.TypeOfResult = MatchResultCodes.MatchedRecordTooPoor;
+                result.TypeOfResult = MatchResultCodes.CustomMessage;
                 result.CustomMessage = _CustomMessage;
                 return result;
             }
@@ -199,21 +199,21 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             if (lookup == null)
             {
                 res = new RectifyResult();
-                res.TypeOfResult = RectifyResultCodes.MultipleMatchesFound;
+                res.TypeOfResult = RectifyResultCodes.NoMatchTooVague;
                 return res;
             }
             else if (lookup.Rows.Count == 1)
             {
                 res = new RectifyResult();
-                res.TypeOfResult = RectifyResultCodes.OneMatchFound;
+                res.TypeOfResult = RectifyResultCodes.SingleMatch;
                 res.RectifyRecordScore = 100;
-                res.MatchedRecord = base.ConvertDataTableToMatchedRecord(FetchRecord(lookup.Rows[0]["LOCATOR_ID"].ToString(), RecordIdentifierType.RecordFamilyIdentifier).TableData.ToDataTable());
+                res.MatchedRecord = base.ConvertDataTableToMatchedRecord(FetchRecord(lookup.Rows[0]["LOCATOR_ID"].ToString(), RecordIdentifierType.LocatorFamilyId).TableData.ToDataTable());
                 return res;
             }
             else if (lookup.Rows.Count > 1)
             {
                 res = new RectifyResult();
-                res.TypeOfResult = RectifyResultCodes.MultipleMatchesFound;
+                res.TypeOfResult = RectifyResultCodes.NoMatchTooVague;
 
 
                 return res;
@@ -223,15 +223,14 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             else
             {
                 res = new RectifyResult();
-                res.TypeOfResult = RectifyResultCodes.NoMatchesFound;
+                res.TypeOfResult = RectifyResultCodes.NoMatchNoResult;
                 return res;
             }
         }
 
         /// <summary>
-        /// Only a single row yields a point. The more-than-one branch reports NoMatchesFound and
-        /// the empty-table branch reports MultipleMatchesFound, so callers receive those codes in
-        /// that pairing.
+        /// Only a single row yields a point. The more-than-one branch reports NoMatchTooVague and
+        /// the empty-table branch reports NoMatchNoResult.
         /// </summary>
         public override GeocodeResult Geocode(string inQuery, bool inUseFuzzySearch)
         {
@@ -242,12 +241,12 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
 
             if (lookup == null)
             {
-                res.TypeOfResult = GeoCodeResultCodes.NoMatchesFound;
+                res.TypeOfResult = GeoCodeResultCodes.NoMatchNoResult;
             }
             else
                 if (lookup.Rows.Count == 1)
                 {
-                    res.TypeOfResult = GeoCodeResultCodes.ExactMatchFound;
+                    res.TypeOfResult = GeoCodeResultCodes.GeocodeSuccessful;
                     res.GeocodedRecordScore = 100;
                     // The cast assumes the point column is set. When the service gave no easting
                     // or northing the column holds DBNull and this cast throws.
@@ -257,11 +256,11 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                 else
                     if (lookup.Rows.Count > 1)
                     {
-                        res.TypeOfResult = GeoCodeResultCodes.NoMatchesFound;
+                        res.TypeOfResult = GeoCodeResultCodes.NoMatchTooVague;
                     }
                     else
                     {
-                        res.TypeOfResult = GeoCodeResultCodes.MultipleMatchesFound;
+                        res.TypeOfResult = GeoCodeResultCodes.NoMatchNoResult;
                     }
 
             return res;
@@ -278,8 +277,8 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
 
             // if type record identifyer we always use the LOCATOR_ID field and perform a full match on that
             // Though the REcord IDentifier type record is not really supported...
-            if (inRecordIdType == RecordIdentifierType.RecordIndentifier || 
-                inRecordIdType == RecordIdentifierType.RecordFamilyIdentifier)
+            if (inRecordIdType == RecordIdentifierType.LocatorId || 
+                inRecordIdType == RecordIdentifierType.LocatorFamilyId)
             {
                 lookup = FetchRecordLookupTag(inRecordId, inRecordIdType);
             }
@@ -288,7 +287,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             if (lookup == null)
             {
                 res = new FetchRecordResult();
-                res.TypeOfResult = FetchRecordResultCodes.RecordNotFound;
+                res.TypeOfResult = FetchRecordResultCodes.NoMatchNoResult;
                 return res;
             }
             else if (lookup.Rows.Count == 1)
@@ -297,13 +296,13 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                 // Exactly one row counts as found. An empty table, which covers service errors and
                 // no match, gives RecordNotFound.
                 res.TableData = base.ConvertDataTableToResultTable(lookup);           
-                res.TypeOfResult = FetchRecordResultCodes.ResultsFound;
+                res.TypeOfResult = FetchRecordResultCodes.SingleRecord;
                 return res;
             }
             else
             {
                 res = new FetchRecordResult();
-                res.TypeOfResult = FetchRecordResultCodes.RecordNotFound;
+                res.TypeOfResult = FetchRecordResultCodes.NoMatchNoResult;
                 return res;
             }
 
@@ -502,13 +501,13 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
 
 
              // Both identifier types make the same service call.
-             if (inRecordIdType == RecordIdentifierType.RecordFamilyIdentifier)
+             if (inRecordIdType == RecordIdentifierType.LocatorFamilyId)
              {
-                 xmlResult = _Gaz.FetchRecord(eGazopsOperationTypes.PostcodeMatch, inRecordId, null); 
+                 xmlResult = _Gaz.FetchRecord(eGazopsOperationTypes.eGazopsPostcode, inRecordId, null); 
              }
              else
              {
-                 xmlResult = _Gaz.FetchRecord(eGazopsOperationTypes.PostcodeMatch, inRecordId, null); 
+                 xmlResult = _Gaz.FetchRecord(eGazopsOperationTypes.eGazopsPostcode, inRecordId, null); 
              }
 
             DataTable outTable = base.DefaultLocatorTable();

@@ -54,7 +54,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             if (!string.IsNullOrEmpty(_CustomMessage))
             {
                 MatchResult TempMatch = new MatchResult();
-                TempMatch.TypeOfResult = MatchResultCodes.CustomMessages;
+                TempMatch.TypeOfResult = MatchResultCodes.CustomMessage;
                 TempMatch.CustomMessage = _CustomMessage;
                 return TempMatch;
             }
@@ -63,7 +63,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             else if (tmp == null)
             {
                 MatchResult rtn = new MatchResult();
-                rtn.TypeOfResult = MatchResultCodes.NoMatch;
+                rtn.TypeOfResult = MatchResultCodes.NoMatchNoResult;
                 return rtn;
             }
             // Single table row means its a locator or LocatorBad record.
@@ -71,13 +71,13 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             {
                 // The match result is a single Locator record.
                 MatchResult r = new MatchResult();
-                r.TypeOfResult = MatchResultCodes.UniqueMatchFound;
+                r.TypeOfResult = MatchResultCodes.SingleMatch;
                 // Scores come from the lookup row, not the fetched record, because the fetch skips
                 // GAZOPS_SCORE.
                 r.MatchedRecordScore = Convert.ToDouble(tmp.Rows[0]["GAZOPS_SCORE"]);
                 // FetchRecord clears _CustomMessage itself, so a message raised by this fetch is
                 // not seen here.
-                r.MatchedRecord = ConvertDataTableToMatchedRecord(FetchRecord(tmp.Rows[0]["LOCATOR_ID"].ToString(), RecordIdentifierType.UniqueId).TableData.ToDataTable());
+                r.MatchedRecord = ConvertDataTableToMatchedRecord(FetchRecord(tmp.Rows[0]["LOCATOR_ID"].ToString(), RecordIdentifierType.LocatorId).TableData.ToDataTable());
                 return r;
             }
             // Multiple Locator/LocatorBas records
@@ -85,7 +85,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             {
                 // Create match result
                 MatchResult rtn = new MatchResult();
-                rtn.TypeOfResult = MatchResultCodes.MultiplePicksListed;
+                rtn.TypeOfResult = MatchResultCodes.PickList;
                 PickItemCollection tmpPicks = new PickItemCollection();
                 int i = 0;
                 foreach (DataRow r in tmp.Rows)
@@ -113,7 +113,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             {
                 // Points match but failed due or something changed since query was performed
                 MatchResult rtn = new MatchResult();
-                rtn.TypeOfResult = MatchResultCodes.FailedDueToIntegrityIssue;
+                rtn.TypeOfResult = MatchResultCodes.NoMatchNoResult;
                 return rtn;
             }
         }
@@ -132,7 +132,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                 MyMatch = new MatchResult();
                 // A missing cached dataset means the pick list has expired or been removed since
                 // the first match.
-                MyMatch.TypeOfResult = MatchResultCodes.ArcGISTemporaryFeatureCacheDeleted700;
+                MyMatch.TypeOfResult = MatchResultCodes.CachedQueryResultsTimedOut;
                 return MyMatch;
             }
 
@@ -144,14 +144,14 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             {
                 // cannot convert so return match failure.
                 MyMatch = new MatchResult();
-                MyMatch.TypeOfResult = MatchResultCodes.FailedDueToIntegrityIssue;
+                MyMatch.TypeOfResult = MatchResultCodes.NoMatchNoResult;
                 return MyMatch;
             }
             // range check
             if (rowpick >= ds.Tables[0].Rows.Count || rowpick < 0)
             {
                 MyMatch = new MatchResult();
-                MyMatch.TypeOfResult = MatchResultCodes.FailedDueToIntegrityIssue;
+                MyMatch.TypeOfResult = MatchResultCodes.NoMatchNoResult;
                 return MyMatch;
             }
 
@@ -163,18 +163,18 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
 
             // Fill datastructure properties should this match be selected.
             MyMatch.MatchedRecordScore = Convert.ToDouble(SelectedMatch["GAZOPS_SCORE"]);
-            MyMatch.TypeOfResult = MatchResultCodes.UniqueMatchFound;
+            MyMatch.TypeOfResult = MatchResultCodes.SingleMatch;
             MyMatch.CacheIdentifier = "";// no need for this as this is the end of the process
 
             // now return the selected match result and fetch the record.
-            MyMatch.MatchedRecord = ConvertDataTableToMatchedRecord(FetchRecord(SelectedMatch["LOCATOR_ID"].ToString(), RecordIdentifierType.UniqueId).TableData.ToDataTable());
+            MyMatch.MatchedRecord = ConvertDataTableToMatchedRecord(FetchRecord(SelectedMatch["LOCATOR_ID"].ToString(), RecordIdentifierType.LocatorId).TableData.ToDataTable());
 
             // If there is any custom messages, even if we have a match we should display the message first before
             // allowing the user to proceed with the match result.
             if (!string.IsNullOrEmpty(_CustomMessage))
             {
                 MyMatch = new MatchResult();
-                MyMatch.TypeOfResult = MatchResultCodes.CustomMessages;
+                MyMatch.TypeOfResult = MatchResultCodes.CustomMessage;
                 MyMatch.CustomMessage = _CustomMessage;
                 return MyMatch;
             }
@@ -194,30 +194,30 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             if (tmp == null)
             {
                 RectifyResult rtn = new RectifyResult();
-                rtn.TypeOfResult = RectifyResultCodes.LocatorRecordNotFound;
+                rtn.TypeOfResult = RectifyResultCodes.NoMatchNoResult;
                 return rtn;
             }
             // Single table row means its a locator or LocatorBad record.
             else if (tmp.Rows.Count == 1)
             {
                 RectifyResult r = new RectifyResult();
-                r.TypeOfResult = RectifyResultCodes.RecordFound;
+                r.TypeOfResult = RectifyResultCodes.SingleMatch;
                 r.RectifyRecordScore = Convert.ToDouble(tmp.Rows[0]["GAZOPS_SCORE"]);
-                r.MatchedRecord = ConvertDataTableToMatchedRecord(FetchRecord(tmp.Rows[0]["LOCATOR_ID"].ToString(), RecordIdentifierType.UniqueId).TableData.ToDataTable());
+                r.MatchedRecord = ConvertDataTableToMatchedRecord(FetchRecord(tmp.Rows[0]["LOCATOR_ID"].ToString(), RecordIdentifierType.LocatorId).TableData.ToDataTable());
                 return r;
             }
             // Multiple Locator/LocatorBas records
             else if (tmp.Rows.Count > 1)
             {
                 RectifyResult rtn = new RectifyResult();
-                rtn.TypeOfResult = RectifyResultCodes.LocatorRecordNotFound;
+                rtn.TypeOfResult = RectifyResultCodes.NoMatchNoResult;
                 return rtn;
             }
             else
             {
                 // Points match but failed due or something changed since query was performed
                 RectifyResult rtn = new RectifyResult();
-                rtn.TypeOfResult = RectifyResultCodes.FailedDueToIntegrityIssue;
+                rtn.TypeOfResult = RectifyResultCodes.NoMatchNoResult;
                 return rtn;
             }
         }
@@ -239,23 +239,23 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             // below.
             if (tmp == null)
             {
-                rtn.TypeOfResult = GeoCodeResultCodes.NoMatch;
+                rtn.TypeOfResult = GeoCodeResultCodes.NoMatchNoResult;
             }
             else if (tmp.Rows.Count == 1)
             {
-                rtn.TypeOfResult = GeoCodeResultCodes.FullyMatched;
+                rtn.TypeOfResult = GeoCodeResultCodes.GeocodeSuccessful;
                 rtn.GeocodedRecordScore = Convert.ToDouble(tmp.Rows[0]["GAZOPS_SCORE"]);
                 // Assumes the fetch returned a row; a fetch that ends in RecordNotFound leaves
                 // TableData unset.
-                rtn.GeocodedLocation = (Point)FetchRecord(tmp.Rows[0]["LOCATOR_ID"].ToString(), RecordIdentifierType.UniqueId).TableData.Rows[0]["LOCATOR_POINT"];
+                rtn.GeocodedLocation = (Point)FetchRecord(tmp.Rows[0]["LOCATOR_ID"].ToString(), RecordIdentifierType.LocatorId).TableData.Rows[0]["LOCATOR_POINT"];
             }
             else if (tmp.Rows.Count > 1)
             {
-                rtn.TypeOfResult = GeoCodeResultCodes.NoMatch;
+                rtn.TypeOfResult = GeoCodeResultCodes.NoMatchNoResult;
             }
             else
             {
-                rtn.TypeOfResult = GeoCodeResultCodes.FailedDueToIntegrityIssue;
+                rtn.TypeOfResult = GeoCodeResultCodes.NoMatchNoResult;
             }
             return rtn;
         }
@@ -274,7 +274,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             // Modifiable datatable
             DataTable tmp = null;
             // GazOps fetch can only search by unique and alias ids
-            if (inRecordIdType == RecordIdentifierType.FamilyId || inRecordIdType == RecordIdentifierType.UniqueId)
+            if (inRecordIdType == RecordIdentifierType.LocatorFamilyId || inRecordIdType == RecordIdentifierType.LocatorId)
             {
                 tmp = FetchRecordLookupTag(inRecordId, inRecordIdType);
             }
@@ -282,20 +282,20 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             if (tmp == null)
             {
                 FetchRecordResult rtn = new FetchRecordResult();
-                rtn.TypeOfResult = FetchRecordResultCodes.RecordNotFound;
+                rtn.TypeOfResult = FetchRecordResultCodes.NoMatchNoResult;
                 return rtn;
             }
             else if (tmp.Rows.Count == 1)
             {
                 FetchRecordResult rtn2 = new FetchRecordResult();
                 rtn2.TableData = ConvertDataTableToResultTable(tmp);
-                rtn2.TypeOfResult = FetchRecordResultCodes.RecordsReturned;
+                rtn2.TypeOfResult = FetchRecordResultCodes.SingleRecord;
                 return rtn2;
             }
             else
             {
                 FetchRecordResult rtn = new FetchRecordResult();
-                rtn.TypeOfResult = FetchRecordResultCodes.RecordNotFound;
+                rtn.TypeOfResult = FetchRecordResultCodes.NoMatchNoResult;
                 return rtn;
             }
         }
@@ -399,15 +399,15 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             // User Config to determine search type (StreetName or Place)
             if (_IsPlace)
             {
-                LookupType = eGazopsOperationTypes.PlaceNameNearestTo;
+                LookupType = eGazopsOperationTypes.eGazopsPlaceName;
             }
             else
             {
-                LookupType = eGazopsOperationTypes.StreetNearestTo;
+                LookupType = eGazopsOperationTypes.eGazopsStreet;
             }
 
             // Call the GazopsDLL Method
-            if (inRecordIdType == RecordIdentifierType.UniqueId)
+            if (inRecordIdType == RecordIdentifierType.LocatorId)
             {
                 tmp = _Gaz.FetchRecord(LookupType, inRecordId, null);
             }
