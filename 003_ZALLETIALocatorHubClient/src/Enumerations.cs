@@ -20,6 +20,8 @@ namespace ZALLETIA.LocatorHub.Client
         NoMatchNoResult = 2,
         CustomMessage = 3,
         UnrecognisedTarget = 200,
+        Error = 201,
+        NotLicencedError = 202,
         LocatorDoesNotExist = 203,
         OperationCancelled = 204,
         GeocodeSuccessful = 300
@@ -45,6 +47,13 @@ namespace ZALLETIA.LocatorHub.Client
         /// </summary>
         NoFailure = 5,
         /// <summary>
+        /// A GazOps locator's codes with no hub name: too many items or records, an error, no licence.
+        /// </summary>
+        TooManyItemResults = 6,
+        TooManyRecordResults = 7,
+        Error = 201,
+        NotLicencedError = 202,
+        /// <summary>
         /// Declaration order does not matter here; each code keeps its explicit value, the same as
         /// the same-named codes in the other result enums.
         /// </summary>
@@ -66,6 +75,7 @@ namespace ZALLETIA.LocatorHub.Client
         SingleRecord = 100,
         ManyRecords = 101,
         UnrecognisedTarget = 200,
+        Error = 201,
         LocatorDoesNotExist = 203,
         OperationCancelled = 204
     }
@@ -82,6 +92,8 @@ namespace ZALLETIA.LocatorHub.Client
         CustomMessage = 3,
         SingleMatch = 4,
         UnrecognisedTarget = 200,
+        Error = 201,
+        NotLicencedError = 202,
         LocatorDoesNotExist = 203,
         OperationCancelled = 204
     }
