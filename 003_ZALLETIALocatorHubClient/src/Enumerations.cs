@@ -71,6 +71,7 @@ namespace ZALLETIA.LocatorHub.Client
     [XmlType(Namespace = "http://www.zalletia.com/locatorhub")]
     public enum FetchRecordResultCodes
     {
+        GeneralErrorResult = 1,
         NoMatchNoResult = 2,
         SingleRecord = 100,
         ManyRecords = 101,
@@ -111,6 +112,7 @@ namespace ZALLETIA.LocatorHub.Client
         LocatorDoesNotExist = 203,
         OperationCancelled = 204,
         MethodNotSupported = 210,
+        GeneralErrorResult = 1,
         InputPointCoordinateConversionFailed = 220,
         Successful = 300
     }
@@ -241,6 +243,6 @@ namespace ZALLETIA.LocatorHub.Client
         Meters,
         Kilometers,
         DecimalDegrees,
-        Decimeters
+        Decimeters, ASCII_Inch, ASCII_mm, ASCII_userunits
     }
 }
