@@ -76,7 +76,6 @@ namespace ZALLETIA.LocatorHub.Client
         SingleRecord = 100,
         ManyRecords = 101,
         UnrecognisedTarget = 200,
-        Error = 201,
         LocatorDoesNotExist = 203,
         OperationCancelled = 204
     }

@@ -310,7 +310,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             {
                 //Error
                 outResult = new FetchRecordResult();
-                outResult.TypeOfResult = FetchRecordResultCodes.Error;
+                outResult.TypeOfResult = FetchRecordResultCodes.GeneralErrorResult;
                 return outResult;
             }
             if (inDt.Rows.Count == 1)
@@ -329,7 +329,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                 return outResult;
             }
             outResult = new FetchRecordResult();
-            outResult.TypeOfResult = FetchRecordResultCodes.Error;
+            outResult.TypeOfResult = FetchRecordResultCodes.GeneralErrorResult;
             return outResult;
         }
 
