@@ -1,5 +1,4 @@
 Imports System.Reflection
-Imports ZALLETIA.GazOps.Framework.Types
 Imports ZALLETIA.GazOps.Framework.GazopsCore
 
 ''' <summary>

@@ -1,4 +1,3 @@
-Imports ZALLETIA.GazOps.Framework.Types
 Imports ZALLETIA.GazOps.Framework.GazopsCore
 Imports System.Xml
 

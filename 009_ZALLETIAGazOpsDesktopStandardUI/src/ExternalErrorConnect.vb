@@ -1,5 +1,3 @@
-Imports ZALLETIA.GazOps.Common
-Imports ZALLETIA.GazOps.Common.ErrorHandling
 
 Public Class ExternalErrorConnect
     Public Event ShowErrorMessage(ByVal errMsg As String, ByVal errStack As String)

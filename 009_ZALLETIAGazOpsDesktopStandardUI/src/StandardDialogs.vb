@@ -9,15 +9,15 @@ Imports ZALLETIA.GazOps.Framework.GazopsCore
 ''' calling application's name and storage folder.
 ''' </summary>
 Public Class StandardDialogs
-    Dim mHelp As ZALLETIA.GazOps.Framework.GazopsCore.ShowHelp
+    Dim mHelp As ShowHelp
     Dim msUsingAppName As String
     Dim msUsingAppFolderStorageName As String
-    Dim mErrSink As ZALLETIA.GazOps.Framework.GazopsCore.ExternalErrorConnect
+    Dim mErrSink As ExternalErrorConnect
     ''' <summary>
     ''' Blank application names fall back to fixed defaults. Trim turns Nothing into an empty
     ''' string, so Nothing also gets the default.
     ''' </summary>
-    Public Sub New(ByVal sUsingAppName As String, ByVal sUsingAppFolderStorageName As String, ByVal oHelp As ZALLETIA.GazOps.Framework.GazopsCore.ShowHelp, ByVal oErrorSink As ZALLETIA.GazOps.Framework.GazopsCore.ExternalErrorConnect)
+    Public Sub New(ByVal sUsingAppName As String, ByVal sUsingAppFolderStorageName As String, ByVal oHelp As ShowHelp, ByVal oErrorSink As ExternalErrorConnect)
         MyBase.New()
         mHelp = oHelp
         mErrSink = oErrorSink

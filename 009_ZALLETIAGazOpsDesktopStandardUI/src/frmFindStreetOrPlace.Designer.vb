@@ -1,4 +1,3 @@
-Imports GazopsCore
 Partial Class frmFindStreetOrPlace
     Inherits System.Windows.Forms.Form
 

@@ -1,8 +1,5 @@
 Imports System.Threading
-Imports GazopsUtil
 Imports System.Xml
-Imports GazOpsPropertyBind
-Imports GazopsCore
 Imports ZALLETIA.GazOps.Framework.GazopsCore
 Imports System.ComponentModel
 
@@ -362,9 +359,9 @@ Class frmFindStreetOrPlace
         oQuery.msFetchID = recordID
         oQuery.OpWork = GazWorker.optypes.eFetch
         If mMode = GazopsFormFindStreetMode.FindPlaceName Then
-            oQuery.meFetchType = eGazopsOperationTypes.ePlaceSearch
+            oQuery.meFetchType = eGazopsOperationTypes.eGazopsPlaceName
         Else
-            oQuery.meFetchType = eGazopsOperationTypes.eStreetSearch
+            oQuery.meFetchType = eGazopsOperationTypes.eGazopsStreet
         End If
 
         Dim oProcessing As frmProcessing

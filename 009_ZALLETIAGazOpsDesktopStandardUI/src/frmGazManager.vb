@@ -2,7 +2,6 @@ Option Strict On
 Option Explicit On 
 
 Imports System.Xml
-Imports ZALLETIA.GazOps.Core.SharedXML
 
 ''' <summary>
 ''' Edits the GAZETTEER_LIST of the document held in GazXML in place; the caller reads the

@@ -88,6 +88,20 @@ Partial Friend Class frmProcessing
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Starts the work once, on a thread that Cancel can abort; the result comes back through
+    ''' OperationFinished.
+    ''' </summary>
+    Private Sub frmProcessing_Activated(ByVal sender As Object, ByVal e As System.EventArgs)
+        If mbDoWork = True Then Exit Sub
+        mbDoWork = True
+        sStartTime = Now
+        AddHandler mTheWork.OperationFinished, AddressOf OperationFinished
+        oThread = New Thread(AddressOf mTheWork.PerformOperation)
+        oThread.IsBackground = True
+        oThread.Start()
+    End Sub
+
     Private Sub btCancel_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btCancel.Click
         Try
             ' Set before the abort so a late OperationFinished call is ignored.

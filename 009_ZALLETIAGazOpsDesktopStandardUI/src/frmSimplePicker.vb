@@ -160,9 +160,9 @@ Partial Friend Class frmSimplePicker
 
         ' Place mode fetches with eSuggestPlace. Every other mode fetches a street.
         If mMode = GazopsFormFindStreetMode.FindPlaceName Then
-            oQuery.meFetchType = ZALLETIA.GazOps.Framework.GazopsCore.eGazopsOperationTypes.eSuggestPlace
+            oQuery.meFetchType = ZALLETIA.GazOps.Framework.GazopsCore.eGazopsOperationTypes.eGazopsPlaceName
         Else
-            oQuery.meFetchType = ZALLETIA.GazOps.Framework.GazopsCore.eGazopsOperationTypes.eFetchStreet
+            oQuery.meFetchType = ZALLETIA.GazOps.Framework.GazopsCore.eGazopsOperationTypes.eGazopsStreet
         End If
 
         'start up the thread
