@@ -41,6 +41,10 @@ namespace ZALLETIA.LocatorHub.Client
         CustomMessage = 3,
         SingleMatch = 4,
         /// <summary>
+        /// Not a hub answer: what a caller holds before any match has failed.
+        /// </summary>
+        NoFailure = 5,
+        /// <summary>
         /// Declaration order does not matter here; each code keeps its explicit value, the same as
         /// the same-named codes in the other result enums.
         /// </summary>
@@ -58,6 +62,7 @@ namespace ZALLETIA.LocatorHub.Client
     [XmlType(Namespace = "http://www.zalletia.com/locatorhub")]
     public enum FetchRecordResultCodes
     {
+        GeneralErrorResult = 1,
         NoMatchNoResult = 2,
         SingleRecord = 100,
         ManyRecords = 101,
@@ -95,6 +100,7 @@ namespace ZALLETIA.LocatorHub.Client
         LocatorDoesNotExist = 203,
         OperationCancelled = 204,
         MethodNotSupported = 210,
+        GeneralErrorResult = 1,
         InputPointCoordinateConversionFailed = 220,
         Successful = 300
     }
@@ -113,7 +119,11 @@ namespace ZALLETIA.LocatorHub.Client
         /// <summary>
         /// Takes the value 4, following NoProjectionEngineSupport.
         /// </summary>
-        Transformed
+        Transformed,
+        /// <summary>
+        /// The status of a result whose coordinate system is not known (-1).
+        /// </summary>
+        Unknown
     }
 
     [Serializable]
@@ -179,6 +189,10 @@ namespace ZALLETIA.LocatorHub.Client
         Point,
         Envelope,
         Boolean,
+        /// <summary>
+        /// Text kept apart from String by the kernel's compressed fields.
+        /// </summary>
+        Text,
         Unknown
     }
     #endregion
@@ -217,6 +231,6 @@ namespace ZALLETIA.LocatorHub.Client
         Meters,
         Kilometers,
         DecimalDegrees,
-        Decimeters
+        Decimeters, ASCII_Inch, ASCII_mm, ASCII_userunits
     }
 }
