@@ -151,7 +151,7 @@ namespace GazOpsStubs
                     return "<GAZETTEER_LIST>" + Gazetteer(AddressGazetteer, "ZX Addresses", "Addresses, streets, places and postcodes of Ormbury and Kelsford")
                         + Gazetteer(StreetGazetteer, "ZX Streets", "Streets, places and postcodes of Ormbury and Kelsford") + "</GAZETTEER_LIST>";
                 case "LoginServiceURL": return OpenAccess ? "" : LoginUrl;
-                case "SubscriptionInformationURL": return "http://127.0.0.1:" + Port + "/gazops/Subscriptions";
+                case "SubscriptionInformationURL": return "";   // no shop: only a test's SetSubscription pays
                 case "DriverCapabilities": return Checked(a, null, () => Capabilities(Arg(a, "gazID")));
                 case "GetServiceRestriction": return Checked(a, null, () => Restriction(Arg(a, "gazID")));
                 case "PostcodeMatch": return Checked(a, "postcode", () => mEngine.PostcodeMatchAsXML(Arg(a, "sPostcode"), Envelope(a)));
