@@ -77,7 +77,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             {
                 current = ((GazOpsConfiguration)value).ConfigurationString;
             }
-            StandardDialogs dialogs = new StandardDialogs("LocatorHub", "LocatorHub", new ShowHelp(), new ExternalErrorConnect());
+            StandardDialogs dialogs = new StandardDialogs("LocatorHub", "LocatorHub", null, null);
             XmlDocument configured = dialogs.ShowGazetteerConfigureDialog("GazOps Configuration", current, null);
             if (configured == null)
             {

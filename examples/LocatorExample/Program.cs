@@ -1,6 +1,11 @@
 using System;
+using System.Configuration;
+using System.IO;
+using System.Reflection;
+using System.Windows.Forms;
 using System.Xml.Serialization;
 using ZALLETIA.LocatorHub.Client;
+using ZALLETIA.LocatorHub.Client.Configuration;
 
 namespace ZALLETIA.LocatorHub.Examples
 {
@@ -14,7 +19,8 @@ namespace ZALLETIA.LocatorHub.Examples
         const string Usage = "LocatorExample <locator id> [trace] <operation> <arguments>\n" +
             "  capabilities\n  match <target> <query> [picked item] [cache id]\n  geocode <target> <query>\n  rectify <target> <query>\n" +
             "  fetchrecord <target> <record id> [LocatorId|LocatorFamilyId|DatasetId|DatasetFamilyId|Custom]\n" +
-            "  reversegeocode <target> <x> <y> <radius in metres> [count]";
+            "  reversegeocode <target> <x> <y> <radius in metres> [count]\n" +
+            "  properties   (the plug-in properties in a PropertyGrid, printed when its window closes)";
 
         public static int Main(string[] args)
         {
@@ -51,6 +57,8 @@ namespace ZALLETIA.LocatorHub.Examples
         {
             if (operation == "capabilities")
                 return locator.Capabilities();
+            if (operation == "properties")
+                return ShowProperties(args[0]);
             if (args.Length <= a)
                 return null;
             switch (operation)
@@ -69,6 +77,25 @@ namespace ZALLETIA.LocatorHub.Examples
                     return locator.ReverseGeocode(args[a], new Point(double.Parse(args[a + 1]), double.Parse(args[a + 2])), -1, double.Parse(args[a + 3]), DistanceUnits.Meters, int.Parse(Arg(args, a + 4, "10")), -1);
             }
             return null;
+        }
+
+        /// <summary>
+        /// Reads the locator's plug-in properties from app.config into the class its LocatorPlugIn
+        /// attribute names and shows them in a PropertyGrid; returns them as edited.
+        /// </summary>
+        static PlugInProperties ShowProperties(string id)
+        {
+            LocatorConfig config = ((LocatorListConfigurationSection)ConfigurationManager.GetSection("LocatorList")).Locators[id];
+            Type plugIn = Assembly.LoadFrom(Path.Combine(config.AssemblyFolder, config.AssemblyName)).GetType(config.TypeName, true);
+            LocatorPlugInAttribute about = (LocatorPlugInAttribute)Attribute.GetCustomAttribute(plugIn, typeof(LocatorPlugInAttribute));
+            PlugInProperties properties = (PlugInProperties)Activator.CreateInstance(about.PlugInPropertyInstanceType, config.PlugInSpecificProperties);
+            using (Form form = new Form())
+            {
+                form.Text = config.Name;
+                form.Controls.Add(new PropertyGrid { Dock = DockStyle.Fill, SelectedObject = properties });
+                Application.Run(form);
+            }
+            return properties;
         }
 
         static string Arg(string[] args, int i, string otherwise)
