@@ -9,7 +9,9 @@ bash scripts/setup.sh || exit 1
 dotnet build ZALLETIA.slnx -c Debug -nologo -v q -clp:ErrorsOnly || exit 1
 source scripts/display.sh
 gazops=""
-# GAZOPS STAND-IN (issue 6, branch i6) -- the lead completes this line: start it in the
-# background and keep its process id, as in: mono <its exe> & gazops=$!
+# The GazOps stand-ins: the local driver where 008 looks for it, the gazetteer web service and
+# login service on loopback (port GAZOPS_PORT, 8790 unless set).
+mono stubs/GazOpsService/bin/Debug/GazOpsService.exe deploy >/dev/null
+mono stubs/GazOpsService/bin/Debug/GazOpsService.exe "${GAZOPS_PORT:-8790}" & gazops=$!
 trap '[ -n "$gazops" ] && kill "$gazops"' EXIT
 mono stubs/ArcMapHost/bin/Debug/ArcMapHost.exe "$@" 010_UniformGazetteerAddin/src/Config.esriaddinx 010_UniformGazetteerAddin/src/bin/Debug
