@@ -95,3 +95,39 @@ namespace ZALLETIA.Tests.Text
         }
     }
 }
+
+namespace ZALLETIA.Tests.Text
+{
+    public class DataEnrichmentsTests
+    {
+        const string Enrichments = "<ENRICHMENTS><PREFIX VALUE=\"THE\"/><SUFFIX VALUE=\"LTD\"/>" +
+            "<SUBSTITUTE VALUE=\"SAINT\" REPLACE=\"ST\" FIELD=\"NAME\"/></ENRICHMENTS>";
+
+        [Fact]
+        public void PrefixesSuffixesAndFieldSubstitutionsFromAnEnrichmentsFile()
+        {
+            string path = Path.GetTempFileName();
+            File.WriteAllText(path, Enrichments);
+            var enrichments = new DataEnrichments(path);
+
+            var values = enrichments.GenerateEnrichedValues(" THE SAINT MARY LTD ", "NAME");
+
+            Assert.Equal("THE SAINT MARY LTD", values[0]);
+            Assert.Contains("SAINT MARY LTD", values);
+            Assert.Contains("THE SAINT MARY", values);
+            Assert.Contains("SAINT MARY", values);
+            Assert.Contains("ST MARY", values);
+        }
+
+        [Fact]
+        public void SubstitutionsApplyOnlyToTheirFieldAndWholeWords()
+        {
+            var doc = new XmlDocument();
+            doc.LoadXml(Enrichments);
+            var enrichments = new DataEnrichments(doc.DocumentElement);
+
+            Assert.DoesNotContain("ST MARY", enrichments.GenerateEnrichedValues("SAINT MARY", "TOWN"));
+            Assert.Equal(new[] { "THEATRE ROYAL" }, enrichments.GenerateEnrichedValues("THEATRE ROYAL", "NAME").ToArray());
+        }
+    }
+}
