@@ -73,6 +73,7 @@ namespace Stubs
                 HttpListenerContext context;
                 try { context = _Listener.GetContext(); }
                 catch (Exception) { return; }
+                context.Response.KeepAlive = false;
                 try { Answer(context.Request, context.Response); }
                 catch (Exception e) { Console.Error.WriteLine(e); context.Response.StatusCode = 500; }
                 context.Response.Close();
