@@ -3,6 +3,7 @@ using System.Configuration;
 using System.IO;
 using System.Linq;
 using System.Reflection;
+using System.Threading;
 using Xunit;
 using ZALLETIA.LocatorHub.Client;
 using ZALLETIA.LocatorHub.Client.Configuration;
@@ -26,11 +27,25 @@ namespace ZALLETIA.Tests.Hub
         }
 
         public void Dispose() { Service.Dispose(); }
+
+        static HubStandIn()
+        {
+            // Under Mono the client's requests leave the timer scheduler a re-sort pending; an abort
+            // inside that sort, as xunit unloads the test AppDomain, deadlocks the runner. A timer
+            // due at once, when the domain starts to unload, has the scheduler sort before that.
+            AppDomain.CurrentDomain.DomainUnload += delegate
+            {
+                using (ManualResetEvent ran = new ManualResetEvent(false))
+                using (new Timer(_ => ran.Set(), null, 0, Timeout.Infinite))
+                    ran.WaitOne(5000);
+            };
+        }
     }
 
     /// <summary>
     /// 003's hub jobs as a user of the client runs them: locators hosted on a LocatorHub (the
-    /// stand-in, which hosts the example postcode-table locator as POSTCODES) listed, opened by
+    /// stand-in, which hosts the example postcode-table locator as POSTCODES and the GazOps locator
+    /// on the local driver stand-in as GAZOPS_LOCAL) listed, opened by
     /// remote id with and without a token, and opened by id from an app.config by the example program.
     /// </summary>
     public class HubLocatorTests : IClassFixture<HubStandIn>
@@ -44,10 +59,26 @@ namespace ZALLETIA.Tests.Hub
         [Fact]
         public void TheHubListsTheLocatorsItHosts()
         {
-            RemoteLocator listed = LocatorFactory.FindRemoteLocatorPlugIns(Url).Single();
-            Assert.Equal("POSTCODES", listed.LocatorId);
-            Assert.Equal("Postcodes", listed.LocatorName);
-            Assert.Equal("POSTCODES", new HubInformation(Url, AuthenticationMode.None, "", "").ListLocators().Single().LocatorId);
+            RemoteLocator[] listed = LocatorFactory.FindRemoteLocatorPlugIns(Url);
+            Assert.Equal(new[] { "POSTCODES", "GAZOPS_LOCAL" }, listed.Select(l => l.LocatorId));
+            Assert.Equal("Postcodes", listed[0].LocatorName);
+            Assert.Equal(2, new HubInformation(Url, AuthenticationMode.None, "", "").ListLocators().Length);
+        }
+
+        [Theory]
+        [InlineData(false)]
+        [InlineData(true)]
+        public void AHubLocatorsPickListIsKeptAndThePickedItemMatchedWithItsCacheId(bool compressed)
+        {
+            using (Locator locator = LocatorFactory.OpenLocator("GAZOPS_LOCAL", Url, compressed))
+            {
+                MatchResult list = locator.Match("STREET", "High Street", false, "", -1, "");
+                Assert.Equal(MatchResultCodes.PickList, list.TypeOfResult);
+                string picked = list.PickListItems.First(p => p.Description == "High Street, Ormbury").RecordId.ToString();
+                MatchResult street = locator.Match("STREET", "High Street", false, picked, -1, list.CacheIdentifier);
+                Assert.Equal(MatchResultCodes.SingleMatch, street.TypeOfResult);
+                Assert.Equal("S01", street.MatchedRecord.GetValue("LOCATOR_ID"));
+            }
         }
 
         [Theory]
@@ -79,7 +110,7 @@ namespace ZALLETIA.Tests.Hub
             {
                 using (Locator locator = LocatorFactory.OpenLocator("POSTCODES", Url, true, null, AuthenticationMode.Token, "hubuser", "hubpass"))
                     Assert.Equal(GeoCodeResultCodes.GeocodeSuccessful, locator.Geocode("POSTCODE", "ZZ1 1AB", false, 27700).TypeOfResult);
-                Assert.Single(new HubInformation(Url, AuthenticationMode.Token, "hubuser", "hubpass").ListLocators());
+                Assert.Equal(2, new HubInformation(Url, AuthenticationMode.Token, "hubuser", "hubpass").ListLocators().Length);
                 using (Locator locator = LocatorFactory.OpenLocator("POSTCODES", Url, false, null, AuthenticationMode.Token, "hubuser", "wrong"))
                     Assert.Equal("Unable to connect to Token Service", Assert.Throws<Exception>(() => locator.Match("POSTCODE", "ZZ1 1AB", false, "", 27700, "")).Message);
             }
