@@ -917,12 +917,12 @@ namespace UniformGazetteerAddin
                     // Display no match alert
                     switch (form.FailReason)
                     {
-                        case MatchResultCodes.TooManyMatches:
+                        case MatchResultCodes.NoMatchTooVague:
                             {
                                 MessageBox.Show("Query too vague. There were too many possible matches for the specified query.", "Query");
                                 break;
                             }
-                        case MatchResultCodes.NoMatches:
+                        case MatchResultCodes.NoMatchNoResult:
                             {
                                 MessageBox.Show("No Match. There were no matches for the specified query.", "Query");
                                 break;
