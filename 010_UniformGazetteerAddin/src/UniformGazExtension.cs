@@ -945,8 +945,8 @@ namespace UniformGazetteerAddin
             agreement.LocatorId = "{cf396eda-14fb-438f-bf86-896a980e1e36}";
             agreement.Name = "Gazops Locator";  
             agreement.Description = "";
-            TypeOfLocatorConnection type = TypeOfLocatorConnection.Online;
-            type = TypeOfLocatorConnection.Online;
+            TypeOfLocatorConnection type = TypeOfLocatorConnection.DirectConnect;
+            type = TypeOfLocatorConnection.DirectConnect;
 
             agreement.TypeOfConnection = type;
             agreement.PreferredLocatorTarget = "";
