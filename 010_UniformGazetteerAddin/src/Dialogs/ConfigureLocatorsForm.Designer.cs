@@ -246,20 +246,20 @@ namespace UniformGazetteerAddin.Dialogs
             this.btnCancel.TabIndex = 8;
             this.btnCancel.DialogResult = System.Windows.Forms.DialogResult.Cancel;
             this.btnCancel.Text = "Cancel";
-            this.this.grpLocator.Controls.Add(this.lblName);
-            this.this.grpLocator.Controls.Add(this.txtName);
-            this.this.grpLocator.Controls.Add(this.lblDescription);
-            this.this.grpLocator.Controls.Add(this.txtDescription);
-            this.this.grpLocator.Controls.Add(this.lblUrl);
-            this.this.grpLocator.Controls.Add(this.txtUrl);
-            this.this.grpLocator.Controls.Add(this.lblGazId);
-            this.this.grpLocator.Controls.Add(this.txtGazId);
-            this.this.grpLocator.Controls.Add(this.lblUsername);
-            this.this.grpLocator.Controls.Add(this.txtUsername);
-            this.this.grpLocator.Controls.Add(this.lblPassword);
-            this.this.grpLocator.Controls.Add(this.txtPassword);
-            this.this.grpLocator.Controls.Add(this.lblTargets);
-            this.this.grpLocator.Controls.Add(this.chkTargets);
+            this.grpLocator.Controls.Add(this.lblName);
+            this.grpLocator.Controls.Add(this.txtName);
+            this.grpLocator.Controls.Add(this.lblDescription);
+            this.grpLocator.Controls.Add(this.txtDescription);
+            this.grpLocator.Controls.Add(this.lblUrl);
+            this.grpLocator.Controls.Add(this.txtUrl);
+            this.grpLocator.Controls.Add(this.lblGazId);
+            this.grpLocator.Controls.Add(this.txtGazId);
+            this.grpLocator.Controls.Add(this.lblUsername);
+            this.grpLocator.Controls.Add(this.txtUsername);
+            this.grpLocator.Controls.Add(this.lblPassword);
+            this.grpLocator.Controls.Add(this.txtPassword);
+            this.grpLocator.Controls.Add(this.lblTargets);
+            this.grpLocator.Controls.Add(this.chkTargets);
             // 
             // ConfigureLocatorsForm
             // 
