@@ -20,6 +20,8 @@ namespace ZALLETIA.LocatorHub.Client
         NoMatchNoResult = 2,
         CustomMessage = 3,
         UnrecognisedTarget = 200,
+        Error = 201,
+        NotLicencedError = 202,
         LocatorDoesNotExist = 203,
         OperationCancelled = 204,
         GeocodeSuccessful = 300
@@ -44,6 +46,13 @@ namespace ZALLETIA.LocatorHub.Client
         /// Not a hub answer: what a caller holds before any match has failed.
         /// </summary>
         NoFailure = 5,
+        /// <summary>
+        /// A GazOps locator's codes with no hub name: too many items or records, an error, no licence.
+        /// </summary>
+        TooManyItemResults = 6,
+        TooManyRecordResults = 7,
+        Error = 201,
+        NotLicencedError = 202,
         /// <summary>
         /// Declaration order does not matter here; each code keeps its explicit value, the same as
         /// the same-named codes in the other result enums.
@@ -83,6 +92,8 @@ namespace ZALLETIA.LocatorHub.Client
         CustomMessage = 3,
         SingleMatch = 4,
         UnrecognisedTarget = 200,
+        Error = 201,
+        NotLicencedError = 202,
         LocatorDoesNotExist = 203,
         OperationCancelled = 204
     }
