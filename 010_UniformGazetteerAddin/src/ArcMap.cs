@@ -18,7 +18,7 @@ namespace UniformGazetteerAddin
             get
             {
                 if (s_app == null)
-                    s_app = Internal.AddInStartupObject.GetHook<IMxApplication>() as IApplication;
+                    s_app = Internal.AddInStartupObject.GetHook<IApplication>();
 
                 return s_app;
             }
