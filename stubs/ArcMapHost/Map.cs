@@ -197,7 +197,8 @@ namespace ArcMapHost
             PartialRefresh(esriViewDrawPhase.esriViewGraphics, null, null);
         }
 
-        public void AddElement(IElement Element, int zorder) { Elements.Add(Element); }
+        /// <summary>zorder is the place in the container: 0 is the front, drawn on top and first for Next.</summary>
+        public void AddElement(IElement Element, int zorder) { Elements.Insert(Math.Max(0, Math.Min(zorder, Elements.Count)), Element); }
 
         public void DeleteElement(IElement Element)
         {
@@ -332,7 +333,7 @@ namespace ArcMapHost
             Graphics g = e.Graphics;
             g.Clear(BackColor);
             g.SmoothingMode = SmoothingMode.AntiAlias;
-            foreach (IElement element in Map.Elements)
+            foreach (IElement element in Map.Elements.AsEnumerable().Reverse())
             {
                 var point = element.Geometry as IPoint;
                 if (point == null) continue;

@@ -162,7 +162,7 @@ namespace ZALLETIA.Tests.GazOps
 
         /// <summary>Brings a failure back across the AppDomain as text (xunit's exceptions do not cross).</summary>
         [Serializable]
-        class Failing
+        internal class Failing
         {
             public CrossAppDomainDelegate Test;
             public void Run()
