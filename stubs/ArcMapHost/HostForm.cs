@@ -76,10 +76,18 @@ namespace ArcMapHost
             Application.Idle += OnIdle;
         }
 
-        /// <summary>An add-in already in the process (a test's reference) is used as it is, so its statics are one.</summary>
+        /// <summary>
+        /// An add-in already in the process (a test's reference) is used as it is, so its statics are one.
+        /// The assemblies it names are found beside it, as ArcMap finds an add-in's.
+        /// </summary>
         private static Assembly Load(string path)
         {
             string name = Path.GetFileNameWithoutExtension(path);
+            AppDomain.CurrentDomain.AssemblyResolve += (s, e) =>
+            {
+                string file = Path.Combine(Path.GetDirectoryName(Path.GetFullPath(path)), new AssemblyName(e.Name).Name + ".dll");
+                return File.Exists(file) ? Assembly.LoadFrom(file) : null;
+            };
             return AppDomain.CurrentDomain.GetAssemblies().FirstOrDefault(a => a.GetName().Name == name) ?? Assembly.LoadFrom(path);
         }
 

@@ -68,14 +68,14 @@ namespace UniformGazetteerAddin.Dialogs
             // 
             this.btnAdd.Location = new System.Drawing.Point(12, 217);
             this.btnAdd.Name = "btnAdd";
-            this.btnAdd.Size = new System.Drawing.Size(60, 23);
+            this.btnAdd.Size = new System.Drawing.Size(56, 23);
             this.btnAdd.TabIndex = 1;
             this.btnAdd.Text = "Add";
             this.btnAdd.Click += new System.EventHandler(this.btnAdd_Click);
             // 
             // btnRemove
             // 
-            this.btnRemove.Location = new System.Drawing.Point(76, 217);
+            this.btnRemove.Location = new System.Drawing.Point(72, 217);
             this.btnRemove.Name = "btnRemove";
             this.btnRemove.Size = new System.Drawing.Size(60, 23);
             this.btnRemove.TabIndex = 2;
@@ -84,31 +84,34 @@ namespace UniformGazetteerAddin.Dialogs
             // 
             // btnUp
             // 
-            this.btnUp.Location = new System.Drawing.Point(142, 217);
+            this.btnUp.Location = new System.Drawing.Point(136, 217);
             this.btnUp.Name = "btnUp";
             this.btnUp.Size = new System.Drawing.Size(32, 23);
             this.btnUp.TabIndex = 3;
+            this.btnUp.Text = "Up";
             this.btnUp.Click += new System.EventHandler(this.btnUp_Click);
             // 
             // btnDown
             // 
-            this.btnDown.Location = new System.Drawing.Point(180, 217);
+            this.btnDown.Location = new System.Drawing.Point(172, 217);
             this.btnDown.Name = "btnDown";
-            this.btnDown.Size = new System.Drawing.Size(32, 23);
+            this.btnDown.Size = new System.Drawing.Size(40, 23);
             this.btnDown.TabIndex = 4;
+            this.btnDown.Text = "Down";
             this.btnDown.Click += new System.EventHandler(this.btnDown_Click);
             // 
             // grpLocator
             // 
             this.grpLocator.Location = new System.Drawing.Point(224, 12);
             this.grpLocator.Name = "grpLocator";
-            this.grpLocator.Size = new System.Drawing.Size(360, 232);
+            this.grpLocator.Size = new System.Drawing.Size(360, 250);
             this.grpLocator.TabIndex = 5;
             this.grpLocator.Text = "Locator";
             // 
             // lblName
             // 
             this.lblName.Location = new System.Drawing.Point(8, 23);
+            this.lblName.AutoSize = true;
             this.lblName.Name = "lblName";
             this.lblName.Size = new System.Drawing.Size(90, 13);
             this.lblName.Text = "Name";
@@ -124,6 +127,7 @@ namespace UniformGazetteerAddin.Dialogs
             // lblDescription
             // 
             this.lblDescription.Location = new System.Drawing.Point(8, 49);
+            this.lblDescription.AutoSize = true;
             this.lblDescription.Name = "lblDescription";
             this.lblDescription.Size = new System.Drawing.Size(90, 13);
             this.lblDescription.Text = "Description";
@@ -139,6 +143,7 @@ namespace UniformGazetteerAddin.Dialogs
             // lblUrl
             // 
             this.lblUrl.Location = new System.Drawing.Point(8, 75);
+            this.lblUrl.AutoSize = true;
             this.lblUrl.Name = "lblUrl";
             this.lblUrl.Size = new System.Drawing.Size(90, 13);
             this.lblUrl.Text = "URL";
@@ -154,6 +159,7 @@ namespace UniformGazetteerAddin.Dialogs
             // lblGazId
             // 
             this.lblGazId.Location = new System.Drawing.Point(8, 101);
+            this.lblGazId.AutoSize = true;
             this.lblGazId.Name = "lblGazId";
             this.lblGazId.Size = new System.Drawing.Size(90, 13);
             this.lblGazId.Text = "Gazetteer id";
@@ -169,6 +175,7 @@ namespace UniformGazetteerAddin.Dialogs
             // lblUsername
             // 
             this.lblUsername.Location = new System.Drawing.Point(8, 127);
+            this.lblUsername.AutoSize = true;
             this.lblUsername.Name = "lblUsername";
             this.lblUsername.Size = new System.Drawing.Size(90, 13);
             this.lblUsername.Text = "User name";
@@ -184,6 +191,7 @@ namespace UniformGazetteerAddin.Dialogs
             // lblPassword
             // 
             this.lblPassword.Location = new System.Drawing.Point(8, 153);
+            this.lblPassword.AutoSize = true;
             this.lblPassword.Name = "lblPassword";
             this.lblPassword.Size = new System.Drawing.Size(90, 13);
             this.lblPassword.Text = "Password";
@@ -200,6 +208,7 @@ namespace UniformGazetteerAddin.Dialogs
             // lblTargets
             // 
             this.lblTargets.Location = new System.Drawing.Point(8, 179);
+            this.lblTargets.AutoSize = true;
             this.lblTargets.Name = "lblTargets";
             this.lblTargets.Size = new System.Drawing.Size(90, 13);
             this.lblTargets.Text = "Targets";
@@ -208,21 +217,22 @@ namespace UniformGazetteerAddin.Dialogs
             // 
             this.chkTargets.Location = new System.Drawing.Point(104, 176);
             this.chkTargets.Name = "chkTargets";
-            this.chkTargets.Size = new System.Drawing.Size(246, 49);
+            this.chkTargets.Size = new System.Drawing.Size(246, 64);
             this.chkTargets.TabIndex = 6;
             this.chkTargets.CheckOnClick = true;
             this.chkTargets.ItemCheck += new System.Windows.Forms.ItemCheckEventHandler(this.chkTargets_ItemCheck);
             // 
             // lblZoomScale
             // 
-            this.lblZoomScale.Location = new System.Drawing.Point(12, 259);
+            this.lblZoomScale.Location = new System.Drawing.Point(12, 253);
+            this.lblZoomScale.AutoSize = true;
             this.lblZoomScale.Name = "lblZoomScale";
             this.lblZoomScale.Size = new System.Drawing.Size(90, 13);
             this.lblZoomScale.Text = "Zoom scale 1:";
             // 
             // numZoomScale
             // 
-            this.numZoomScale.Location = new System.Drawing.Point(104, 256);
+            this.numZoomScale.Location = new System.Drawing.Point(104, 250);
             this.numZoomScale.Name = "numZoomScale";
             this.numZoomScale.Size = new System.Drawing.Size(120, 20);
             this.numZoomScale.TabIndex = 6;
