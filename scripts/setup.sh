@@ -5,6 +5,7 @@ need=""
 command -v mono >/dev/null 2>&1 || need="$need mono-complete"
 command -v Xvfb >/dev/null 2>&1 || need="$need xvfb"
 command -v openbox >/dev/null 2>&1 || need="$need openbox"
+command -v pgrep >/dev/null 2>&1 || need="$need procps"
 command -v xdotool >/dev/null 2>&1 || need="$need xdotool"
 if [ -n "$need" ]; then
   apt-get update -qq
