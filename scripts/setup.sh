@@ -6,7 +6,6 @@ command -v mono >/dev/null 2>&1 || need="$need mono-complete"
 command -v Xvfb >/dev/null 2>&1 || need="$need xvfb"
 command -v openbox >/dev/null 2>&1 || need="$need openbox"
 command -v pgrep >/dev/null 2>&1 || need="$need procps"
-command -v xdotool >/dev/null 2>&1 || need="$need xdotool"
 if [ -n "$need" ]; then
   apt-get update -qq
   DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $need >/dev/null
