@@ -917,12 +917,12 @@ namespace UniformGazetteerAddin
                     // Display no match alert
                     switch (form.FailReason)
                     {
-                        case MatchResultCodes.TooManyMatches:
+                        case MatchResultCodes.NoMatchTooVague:
                             {
                                 MessageBox.Show("Query too vague. There were too many possible matches for the specified query.", "Query");
                                 break;
                             }
-                        case MatchResultCodes.NoMatches:
+                        case MatchResultCodes.NoMatchNoResult:
                             {
                                 MessageBox.Show("No Match. There were no matches for the specified query.", "Query");
                                 break;
@@ -945,8 +945,8 @@ namespace UniformGazetteerAddin
             agreement.LocatorId = "{cf396eda-14fb-438f-bf86-896a980e1e36}";
             agreement.Name = "Gazops Locator";  
             agreement.Description = "";
-            TypeOfLocatorConnection type = TypeOfLocatorConnection.Online;
-            type = TypeOfLocatorConnection.Online;
+            TypeOfLocatorConnection type = TypeOfLocatorConnection.DirectConnect;
+            type = TypeOfLocatorConnection.DirectConnect;
 
             agreement.TypeOfConnection = type;
             agreement.PreferredLocatorTarget = "";
