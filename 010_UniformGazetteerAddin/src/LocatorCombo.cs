@@ -136,6 +136,8 @@ namespace UniformGazetteerAddin
         {
             // TargetSelect is refreshed so its targets match the newly chosen locator.
             base.OnSelChange(cookie);
+            UniformGazConfiguration.Current.LastLocatorId = _Ids[Value];
+            UniformGazConfiguration.Current.Save();
             TargetSelect.Current.Populate(SelectedIndex);
         }
     }

@@ -179,22 +179,31 @@ namespace ArcMapHost
             MapScale = scale;
         }
 
-        /// <summary>Repaints the view for one drawing phase (which wipes flashed shapes) and raises AfterDraw.</summary>
+        /// <summary>
+        /// Invalidates the view for one drawing phase (which wipes flashed shapes), as ArcMap does:
+        /// the view draws it, and raises AfterDraw for it, when it next paints.
+        /// </summary>
         public void PartialRefresh(esriViewDrawPhase phase, object data, IEnvelope envelope)
         {
             Display.Shown.Clear();
-            if (View != null) View.Refresh();
-            if (AfterDraw != null) AfterDraw(Display, phase);
+            Invalid.Add(phase);
+            if (View != null) View.Invalidate();
         }
 
-        /// <summary>
-        /// Redraws phase by phase as ArcMap does: AfterDraw follows the geography (the layers, which
-        /// draw nothing here), then the graphics are repainted and AfterDraw follows again.
-        /// </summary>
+        /// <summary>Invalidates the geography (the layers, which draw nothing here) and the graphics.</summary>
         public void Refresh()
         {
-            if (AfterDraw != null) AfterDraw(Display, esriViewDrawPhase.esriViewGeography);
+            Invalid.Add(esriViewDrawPhase.esriViewGeography);
             PartialRefresh(esriViewDrawPhase.esriViewGraphics, null, null);
+        }
+
+        /// <summary>The phases invalidated since the view last painted.</summary>
+        public readonly HashSet<esriViewDrawPhase> Invalid = new HashSet<esriViewDrawPhase>();
+
+        /// <summary>Raises AfterDraw for a phase the view has drawn, if it was invalidated.</summary>
+        internal void Drawn(esriViewDrawPhase phase)
+        {
+            if (Invalid.Remove(phase) && AfterDraw != null) AfterDraw(Display, phase);
         }
 
         /// <summary>zorder is the place in the container: 0 is the front, drawn on top and first for Next.</summary>
@@ -328,8 +337,10 @@ namespace ArcMapHost
             g.DrawString(text.Text ?? "", Font, Brushes.Black, box.Left + 4, box.Top + 4);
         }
 
+        /// <summary>Phase by phase as ArcMap draws: AfterDraw follows the geography, then the graphics.</summary>
         protected override void OnPaint(PaintEventArgs e)
         {
+            Map.Drawn(esriViewDrawPhase.esriViewGeography);
             Graphics g = e.Graphics;
             g.Clear(BackColor);
             g.SmoothingMode = SmoothingMode.AntiAlias;
@@ -354,6 +365,7 @@ namespace ArcMapHost
                     }
                 }
             }
+            foreach (esriViewDrawPhase phase in Map.Invalid.ToArray()) Map.Drawn(phase);
         }
     }
 }

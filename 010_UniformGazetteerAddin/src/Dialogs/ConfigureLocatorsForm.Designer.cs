@@ -247,6 +247,7 @@ namespace UniformGazetteerAddin.Dialogs
             this.btnOK.TabIndex = 7;
             this.btnOK.DialogResult = System.Windows.Forms.DialogResult.OK;
             this.btnOK.Text = "OK";
+            this.btnOK.Click += new System.EventHandler(this.btnOK_Click);
             // 
             // btnCancel
             // 

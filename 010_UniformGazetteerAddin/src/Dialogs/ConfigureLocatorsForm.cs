@@ -114,6 +114,22 @@ namespace UniformGazetteerAddin.Dialogs
             }
         }
 
+        /// <summary>
+        /// Refuses a name already used by another locator, since the locator combo keys them by name.
+        /// </summary>
+        private void btnOK_Click(object sender, EventArgs e)
+        {
+            for (int i = 0; i < _Locators.Count; i++)
+            {
+                if (_Locators.FindIndex(l => l.Name == _Locators[i].Name) != i)
+                {
+                    MessageBox.Show(this, "Cannot have duplicate locator names", "Configure Locators", MessageBoxButtons.OK, MessageBoxIcon.Warning);
+                    DialogResult = DialogResult.None;
+                    return;
+                }
+            }
+        }
+
         private void btnAdd_Click(object sender, EventArgs e)
         {
             _Locators.Add(new OnlineLocator { Name = "Locator " + (_Locators.Count + 1), Description = "", GazId = "", Url = "", Username = "", Password = "" });

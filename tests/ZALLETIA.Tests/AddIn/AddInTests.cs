@@ -92,12 +92,15 @@ namespace ZALLETIA.Tests.AddIn
         /// <summary>
         /// Clicks a toolbar button while the dialogs it opens are answered in turn (a dialog left
         /// with no answer is closed; all are closed after 30 s). Returns what each dialog said: a
-        /// message box's message, the error form's message, or a form's title.
+        /// message box's message, the error form's message, or a form's title. An answer runs after
+        /// the timer's tick, since Mono's timer does not tick while its handler runs, so the dialogs
+        /// an answer opens are answered too.
         /// </summary>
         static List<string> Click(string button, params Action<Form>[] answers)
         {
             var said = new List<string>();
             var seen = new HashSet<Form>();
+            var busy = new HashSet<Form>();
             int next = 0;
             DateTime started = DateTime.Now;
             using (var timer = new Timer { Interval = 100 })
@@ -111,9 +114,15 @@ namespace ZALLETIA.Tests.AddIn
                         Control[] message = form.Controls.Find("lblMessage", true);
                         said.Add(text != null ? (string)text.GetValue(form) : message.Length > 0 ? message[0].Text : form.Text);
                     }
-                    if (open.Length == 0) return;
-                    if (next < answers.Length && DateTime.Now - started < TimeSpan.FromSeconds(30)) answers[next++](open.Last());
-                    else open.Last().Close();
+                    if (open.Length == 0 || busy.Contains(open.Last())) return;
+                    Form top = open.Last();
+                    if (next < answers.Length && DateTime.Now - started < TimeSpan.FromSeconds(30))
+                    {
+                        Action<Form> answer = answers[next++];
+                        busy.Add(top);
+                        top.BeginInvoke(new Action(() => { try { answer(top); } finally { busy.Remove(top); } }));
+                    }
+                    else top.Close();
                 };
                 timer.Start();
                 Button(button).PerformClick();
@@ -168,16 +177,18 @@ namespace ZALLETIA.Tests.AddIn
                 Settings();
                 Start();
                 Assert.Empty(Texts("LocatorCombo"));
-                Click("ConfigureLocatorsButton", form =>
+                var said = Click("ConfigureLocatorsButton", form =>
                 {
                     Fill(form, "Streets", GazopsServiceStub.StreetGazetteer, "street", "placename");
                     Fill(form, "Addresses", GazopsServiceStub.AddressGazetteer, "address", "postcode");
                     Find<System.Windows.Forms.Button>(form, "btnUp").PerformClick();
-                    Fill(form, "Spare", "");
+                    Fill(form, "Streets", "");
+                    Find<System.Windows.Forms.Button>(form, "btnOK").PerformClick();
                     Find<System.Windows.Forms.Button>(form, "btnRemove").PerformClick();
                     Find<NumericUpDown>(form, "numZoomScale").Value = 5000;
                     Find<System.Windows.Forms.Button>(form, "btnOK").PerformClick();
                 });
+                Assert.Equal("Cannot have duplicate locator names", said.Last());
                 Assert.Equal(new[] { "Addresses", "Streets" }, Texts("LocatorCombo"));
                 Assert.Equal(new[] { "Address", "Postcode" }, Texts("TargetSelect"));
 
@@ -187,6 +198,9 @@ namespace ZALLETIA.Tests.AddIn
                 Assert.Equal(new[] { "Placename", "Street" }, Texts("TargetSelect"));
                 Assert.Empty(Search("Street", "Mill Road"));
                 Assert.Equal(451780, Marker.X);
+
+                Start();
+                Assert.Equal("Streets", Combo("LocatorCombo").SelectedItem);
                 Combo("LocatorCombo").SelectedItem = "Addresses";
                 Search("Address", "Wrenham Post Office");
                 Assert.Equal(5000, Host.Map.MapScale, 3);
@@ -283,6 +297,7 @@ namespace ZALLETIA.Tests.AddIn
                 Assert.Equal(456250 - Host.Map.Extent.Width / 30, ((IElement)callout).Geometry.Envelope.XMin, 6);
                 Host.Map.MapScale *= 2;
                 Host.Map.Refresh();
+                Application.DoEvents();
                 Assert.Equal(456250 - Host.Map.Extent.Width / 30, ((IElement)callout).Geometry.Envelope.XMin, 6);
                 Assert.Equal(316150 + Host.Map.Extent.Width / 30, ((IElement)callout).Geometry.Envelope.YMin, 6);
             });
@@ -340,8 +355,11 @@ namespace ZALLETIA.Tests.AddIn
                 Host.Map.AddElement(own, 0);
                 Search("Address", "Wrenham Post Office");
                 Assert.Equal(2, Located.Length);
+                var painted = new List<int>();
+                Host.Map.AfterDraw += (display, phase) => { if (phase == esriViewDrawPhase.esriViewGraphics) painted.Add(Located.Length); };
                 Click("ClearGraphicsButton");
-                Assert.Empty(Located);
+                Application.DoEvents();
+                Assert.Equal(new[] { 0 }, painted);
                 Assert.Equal(new IElement[] { own }, Host.Map.Elements);
             });
         }
