@@ -71,13 +71,13 @@ Partial Friend Class frmProcessing
     ''' </summary>
     Private Sub OperationFinished(ByVal result As GazDialogResult)
         Try
+            If mbCancelling = True Then Exit Sub
             If Me.InvokeRequired = True Then
                 Dim args(0) As Object
                 args(0) = result
                 Me.Invoke(New OperationFinishedDelegate(AddressOf OperationFinished), args)
                 Exit Sub
             End If
-            If mbCancelling = True Then Exit Sub
             mResult = result
             bCanClose = True
             ' Tries to close now; if less than a second has passed, a later timer tick closes the

@@ -287,7 +287,7 @@ Friend Class frmSimpleAddress
                         butOK.Enabled = False
                         ' Select is enabled only when the list has at least one entry, since the
                         ' first entry is preselected.
-                        btSelect.Enabled = lstPickList.SelectedItems.Count > 0
+                        btSelect.Enabled = lstPickList.Items.Count > 0
                         ' In the list view a single select is never active, so only pick criteria
                         ' allow stepping back.
                         If mSelectCriteria <> "" Then

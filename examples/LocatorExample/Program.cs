@@ -92,6 +92,7 @@ namespace ZALLETIA.LocatorHub.Examples
             using (Form form = new Form())
             {
                 form.Text = config.Name;
+                form.StartPosition = FormStartPosition.CenterScreen;
                 form.Controls.Add(new PropertyGrid { Dock = DockStyle.Fill, SelectedObject = properties });
                 Application.Run(form);
             }

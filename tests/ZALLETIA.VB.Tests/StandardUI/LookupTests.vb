@@ -1,3 +1,4 @@
+Imports System.Windows.Forms
 Imports System.Net
 Imports System.Net.Sockets
 Imports ZALLETIA.GazOps.Desktop.StandardUI
@@ -40,17 +41,18 @@ Public Class LookupTests
     End Sub
 
     <Fact>
-    Public Sub LookupAddressOpensTheAddressPickerOnTheFirstAnswer()
+    Public Sub LookupAddressOpensTheAddressPickerOnTheFirstAnswerAndSelectDrillsIntoThePreselectedEntry()
+        Dim first As String = ""
         Dim steps As New UserSteps()
         steps.Await("frmSimpleAddress", Sub(f)
-                                            UserSteps.Pick(f, "lstPickList", "16 Mill Road, Ormbury, ZX1 1DA")
-                                            UserSteps.Activate(f, "lstPickList")
+                                            first = UserSteps.Rows(f, "lstPickList")(0)
+                                            UserSteps.Click(f, "btSelect")
                                         End Sub)
-        steps.Await("frmSimpleAddress", Sub(f) UserSteps.Click(f, "butOK"))
+        steps.Await("frmSimpleAddress", Sub(f) UserSteps.Click(f, "butOK"), Function(f) UserSteps.Ctl(Of Button)(f, "butOK").Enabled)
         Dim res As GazDialogResult = Show(steps, LocalConfig(), "LookupAddress", "Mill Road Ormbury")
         Assert.Equal(GazDialogResult.OpResult.eSuccess, res.ResultCode)
-        Assert.Equal("100011", res.UniqueID)
-        Assert.Equal("16", res.Fields.Item("BUILDING_NUMBER").FieldValue)
+        Assert.Equal("14 Mill Road, Ormbury, ZX1 1DA", first)
+        Assert.Equal(first, Replace(res.FormattedAddress, vbNewLine, ", "))
     End Sub
 
 
@@ -61,10 +63,16 @@ Public Class LookupTests
         Try
             Dim url As String = "http://127.0.0.1:" & CType(silent.LocalEndpoint, IPEndPoint).Port & "/gazops.asmx"
             Dim started As DateTime = Now
-            Dim res As GazDialogResult = New UserSteps().Await("frmProcessing", Sub(f) UserSteps.Click(f, "btCancel")).
+            Dim worker As Threading.Thread = Nothing
+            Dim working As Func(Of Form, Boolean) = Function(f)
+                                                        worker = CType(f.GetType().GetField("oThread", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f), Threading.Thread)
+                                                        Return worker IsNot Nothing
+                                                    End Function
+            Dim res As GazDialogResult = New UserSteps().Await("frmProcessing", Sub(f) UserSteps.Click(f, "btCancel"), working).
                 Run(Function() GazDialogs.GazDialogs.Run(ServiceConfig(url, "G1"), "LookupStreet", "High Street"))
             Assert.Equal(GazDialogResult.OpResult.eCancelled, res.ResultCode)
             Assert.True(Now.Subtract(started).TotalSeconds < 20)
+            Assert.True(worker.Join(5000), "the cancelled worker thread still runs")
         Finally
             silent.Stop()
         End Try

@@ -93,11 +93,6 @@ Friend Class UserSteps
         f.Controls.OfType(Of Button)().First(Function(b) b.Text = "OK").PerformClick()
     End Sub
 
-    ''' <summary>Double-clicks the selected row (Mono leaves Select off for a list filled before the form showed).</summary>
-    Friend Shared Sub Activate(ByVal f As Form, ByVal list As String)
-        GetType(ListView).GetMethod("OnItemActivate", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Ctl(Of ListView)(f, list), {EventArgs.Empty})
-    End Sub
-
     ''' <summary>The second column of every row.</summary>
     Friend Shared Function Rows(ByVal f As Form, ByVal list As String) As String()
         Return Ctl(Of ListView)(f, list).Items.Cast(Of ListViewItem)().Select(Function(i) i.SubItems(1).Text).ToArray()
