@@ -104,6 +104,7 @@ namespace ArcMapHost
 
         public readonly List<IElement> Elements = new List<IElement>();
         public readonly List<ILayer> Layers = new List<ILayer>();
+        public readonly HashSet<esriViewDrawPhase> Invalid = new HashSet<esriViewDrawPhase>();
         public readonly ScreenDisplay Display;
         public Size PixelSize = new Size(800, 600);
         public Control View;
@@ -196,9 +197,6 @@ namespace ArcMapHost
             Invalid.Add(esriViewDrawPhase.esriViewGeography);
             PartialRefresh(esriViewDrawPhase.esriViewGraphics, null, null);
         }
-
-        /// <summary>The phases invalidated since the view last painted.</summary>
-        public readonly HashSet<esriViewDrawPhase> Invalid = new HashSet<esriViewDrawPhase>();
 
         /// <summary>Raises AfterDraw for a phase the view has drawn, if it was invalidated.</summary>
         internal void Drawn(esriViewDrawPhase phase)
