@@ -124,10 +124,10 @@ namespace UniformGazetteerAddin.Dialogs
                 if (_Locators.FindIndex(l => l.Name == _Locators[i].Name) != i)
                 {
                     MessageBox.Show(this, "Cannot have duplicate locator names", "Configure Locators", MessageBoxButtons.OK, MessageBoxIcon.Warning);
-                    DialogResult = DialogResult.None;
                     return;
                 }
             }
+            DialogResult = DialogResult.OK;
         }
 
         private void btnAdd_Click(object sender, EventArgs e)

@@ -177,23 +177,28 @@ namespace ZALLETIA.Tests.AddIn
                 Settings();
                 Start();
                 Assert.Empty(Texts("LocatorCombo"));
+                Form stillOpen = null;
                 var said = Click("ConfigureLocatorsButton", form =>
                 {
                     Fill(form, "Streets", GazopsServiceStub.StreetGazetteer, "street", "placename");
                     Fill(form, "Addresses", GazopsServiceStub.AddressGazetteer, "address", "postcode");
                     Find<System.Windows.Forms.Button>(form, "btnUp").PerformClick();
-                    Fill(form, "Streets", "");
+                    Fill(form, "Streets", "ZX-OTHER");
                     Find<System.Windows.Forms.Button>(form, "btnOK").PerformClick();
-                    Find<System.Windows.Forms.Button>(form, "btnRemove").PerformClick();
+                }, warning => warning.Close(), form =>
+                {
+                    stillOpen = form;
+                    Find<TextBox>(form, "txtName").Text = "Mine";
                     Find<NumericUpDown>(form, "numZoomScale").Value = 5000;
                     Find<System.Windows.Forms.Button>(form, "btnOK").PerformClick();
                 });
                 Assert.Equal("Cannot have duplicate locator names", said.Last());
-                Assert.Equal(new[] { "Addresses", "Streets" }, Texts("LocatorCombo"));
+                Assert.Equal("ConfigureLocatorsForm", stillOpen?.Name);
+                Assert.Equal(new[] { "Addresses", "Streets", "Mine" }, Texts("LocatorCombo"));
                 Assert.Equal(new[] { "Address", "Postcode" }, Texts("TargetSelect"));
 
                 Start();
-                Assert.Equal(new[] { "Addresses", "Streets" }, Texts("LocatorCombo"));
+                Assert.Equal(new[] { "Addresses", "Streets", "Mine" }, Texts("LocatorCombo"));
                 Combo("LocatorCombo").SelectedItem = "Streets";
                 Assert.Equal(new[] { "Placename", "Street" }, Texts("TargetSelect"));
                 Assert.Empty(Search("Street", "Mill Road"));
