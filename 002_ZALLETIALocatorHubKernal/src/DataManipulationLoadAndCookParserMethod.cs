@@ -202,6 +202,7 @@ namespace ZALLETIA.LocatorHub.Kernal
 				}
 			}
             // pivot in the special columns to be removed after insert
+            _GenericNumberSpecialColumnsToRemove = -1;
             if (inExtraComputeFields != null)
             {
 				// These trailing columns are selected but have no target name. In GENERIC_PIVOT
