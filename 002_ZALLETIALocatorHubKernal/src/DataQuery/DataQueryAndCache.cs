@@ -68,8 +68,12 @@ namespace ZALLETIA.LocatorHub.Kernal.DataQuery
                         _LastTrace.ExecutedDatabaseQuery(sSQL, DateTime.Now.Subtract(dt1).TotalSeconds, ldt.Rows.Count);
                     }
                     // The result is only cached after a successful execution. A failed query
-                    // throws before this point and is retried next time.
-                    AddQueryResultsToQueryCache(sSQL, ldt);
+                    // throws before this point and is retried next time. Statements that return
+                    // no columns (update, create etc.) are not cached so they run on every call.
+                    if (ldt.Columns.Count > 0)
+                    {
+                        AddQueryResultsToQueryCache(sSQL, ldt);
+                    }
                 }
                 else
                 {
