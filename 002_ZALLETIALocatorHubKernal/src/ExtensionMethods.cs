@@ -60,6 +60,16 @@ namespace ZALLETIA.LocatorHub.Kernal
             {
                 return System.DBNull.Value;
             }
+
+            if (obj.ToString() == string.Empty)
+            {
+                return System.DBNull.Value;
+            }
+
+            if (obj is string && !obj.IsNumeric())
+            {
+                return System.DBNull.Value;
+            }
             return System.Convert.ToDouble(obj);
         }
 
