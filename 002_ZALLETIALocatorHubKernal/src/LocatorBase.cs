@@ -512,8 +512,9 @@ namespace ZALLETIA.LocatorHub.Kernal
             TargetLogic target = null;
             try
             {
-                // Unlike most operations, the cancel context is not reset here, so a cancel left
-                // over from an earlier operation can still be set when this one checks it.
+                // As in the other operations, the cancel context is reset here, so a cancel left
+                // over from an earlier operation does not affect this one.
+                _Context.Reset();
                 if (DiagnosticEnvironment.CaptureDiagnosticData)
                 {
                     _LastTrace = CreateNewDiagnosticTrace();
@@ -990,8 +991,9 @@ namespace ZALLETIA.LocatorHub.Kernal
             TargetLogic target = null;
             try
             {
-                // The cancel context is not reset before this operation, so an earlier cancel
-                // stays in effect.
+                // The cancel context is reset before this operation, so an earlier cancel
+                // does not stay in effect.
+                _Context.Reset();
                 if (DiagnosticEnvironment.CaptureDiagnosticData)
                 {
                     _LastTrace = CreateNewDiagnosticTrace();
@@ -1080,8 +1082,9 @@ namespace ZALLETIA.LocatorHub.Kernal
             TargetLogic target = null;
             try
             {
-                // The cancel context is not reset before this operation, so an earlier cancel
-                // stays in effect.
+                // The cancel context is reset before this operation, so an earlier cancel
+                // does not stay in effect.
+                _Context.Reset();
                 if (DiagnosticEnvironment.CaptureDiagnosticData)
                 {
                     _LastTrace = CreateNewDiagnosticTrace();
