@@ -355,9 +355,21 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
             }
             else if (_Pairs.ContainsKey(inColumnName))
             {
-                // With no compressed field definition every mapped name is read directly from the
-                // row, including "@@" mappings, which are not special here.
-                return inRow[_Pairs[inColumnName]];
+                // With no compressed field definition mapped names are read directly from the
+                // row, except "@@" mappings, which refer to parser matches as above.
+                mappedcolumn = _Pairs[inColumnName];
+                if (mappedcolumn.StartsWith("@@"))
+                {
+                    if (inParserMatches.ContainsKey(mappedcolumn))
+                    {
+                        return inParserMatches[mappedcolumn];
+                    }
+                    else
+                    {
+                        return DBNull.Value;
+                    }
+                }
+                return inRow[mappedcolumn];
             }
             else
             {
