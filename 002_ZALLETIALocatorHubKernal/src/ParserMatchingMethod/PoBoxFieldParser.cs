@@ -661,7 +661,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
                                     otherclaus = ParentActionXPointer.OwnerParser.BuildReselectClause(inItem, ParentActionXPointer, TypeOfReselectClause.ClauseUsedWhilstExpandingPickedItem);
 
 
-                                    if (!string.IsNullOrEmpty(sExtraSelectReselect))
+                                    if (!string.IsNullOrEmpty(sExtraSelectReselect) && !string.IsNullOrEmpty(otherclaus))
                                     {
                                         sExtraSelectReselect += " AND ";
                                     }
