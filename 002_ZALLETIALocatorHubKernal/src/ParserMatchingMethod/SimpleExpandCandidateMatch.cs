@@ -183,10 +183,9 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
         }
 
         /// <summary>
-        /// This is declared virtual, not override, so it hides the base method. The base ExpandItem
-        /// still calls SimpleExpandCandidateMatch.IsValid.
+        /// This overrides the base method, so the base ExpandItem calls it for each found record.
         /// </summary>
-        protected virtual bool IsValid(Dictionary<string, object> inCandidate, DataRow inRow)
+        protected override bool IsValid(Dictionary<string, object> inCandidate, DataRow inRow)
         {
             // Requires the candidate record to hold a column named like the outcode field, or the
             // lookup throws.
