@@ -427,8 +427,8 @@ namespace ZALLETIA.LocatorHub.Kernal.SpatialTheme
             {
                 return ConvertIntoString((PublishSettings)value);
             }
-            // The culture and value are not passed on to the base conversion.
-            return base.ConvertTo(context, destinationType);
+            // The culture and value are passed on to the base conversion.
+            return base.ConvertTo(context, culture, value, destinationType);
         }
         private string ConvertIntoString(PublishSettings inDefinition)
         {
