@@ -1030,7 +1030,7 @@ namespace ZALLETIA.LocatorHub.Kernal
                     // When we exceed maximumCount, we check for duplicates against previous point 
                     // if there is a further point(s) (we exceeded 'maximumCount') and on beyond row count (exceeded maximumCount) &&
                     // it has different coordinates from the previously seen point
-                    if (!foundDuplicateWithinTolerance && Math.Abs(point.X - previousPoint.X) > DuplicateTolerance && Math.Abs(point.Y - previousPoint.Y) > DuplicateTolerance)
+                    if (!foundDuplicateWithinTolerance && (Math.Abs(point.X - previousPoint.X) > DuplicateTolerance || Math.Abs(point.Y - previousPoint.Y) > DuplicateTolerance))
                     {
                         // Set only when at least one duplicate row came between maximumCount and
                         // this distinct row. With maximumCount 5 and a distinct row at row 8, the
