@@ -241,9 +241,17 @@ namespace ZALLETIA.LocatorHub.Client.Configuration
 
             string propName, propValue;
             System.Reflection.PropertyInfo propInfo;
-            // ReadToFollowing finds the first element; ReadToNextSibling then walks only siblings
-            // at the same depth, so nested Property elements are not read.
-            if (reader.ReadToFollowing("Property"))
+            // The wrapper element is consumed; ReadToNextSibling then walks only siblings at the
+            // same depth, so nested Property elements are not read.
+            reader.MoveToContent();
+            bool isEmptyWrapper = reader.IsEmptyElement;
+            reader.ReadStartElement();
+            if (isEmptyWrapper)
+            {
+                return;
+            }
+            reader.MoveToContent();
+            if (reader.NodeType == XmlNodeType.Element && (reader.Name == "Property" || reader.ReadToNextSibling("Property")))
             {
                 do
                 {
@@ -254,6 +262,7 @@ namespace ZALLETIA.LocatorHub.Client.Configuration
                     SetPropertyValue(propInfo, propValue, dictMyPropAttr[propName].SerializationTypeConverter);
                 } while (reader.ReadToNextSibling("Property"));
             }
+            reader.ReadEndElement();
         }
 
 
