@@ -16,6 +16,7 @@ namespace ZALLETIA.LocatorHub.Client {
         private string _TokenUrl = string.Empty;
         static TraceSource Log = new TraceSource("ZALLETIA.Locator.Trace");
         private static Dictionary<string, TokenCache> _CachedTokens;
+        private static readonly object _CacheLock = new object();
         public HubInformation(string inUrl) {
             this._Hub = new Hub.LocatorHub();
             this._Hub.Url = inUrl;
@@ -105,12 +106,14 @@ namespace ZALLETIA.LocatorHub.Client {
             string returnValue = string.Empty;
             try {
                 string finalUrl = string.Format("{0}?Username={1}&Password={2}&format=pox", url, username.ToUpper().Trim(), password);
-                if (CachedTokens != null && CachedTokens.ContainsKey(finalUrl)) {
-                    if (CachedTokens[finalUrl].IsValid()) {
-                        returnValue = CachedTokens[finalUrl].Token;
-                    }
-                    else {
-                        CachedTokens.Remove(finalUrl);
+                lock (_CacheLock) {
+                    if (CachedTokens != null && CachedTokens.ContainsKey(finalUrl)) {
+                        if (CachedTokens[finalUrl].IsValid()) {
+                            returnValue = CachedTokens[finalUrl].Token;
+                        }
+                        else {
+                            CachedTokens.Remove(finalUrl);
+                        }
                     }
                 }
                 if (string.IsNullOrEmpty(returnValue)) {
@@ -127,7 +130,9 @@ namespace ZALLETIA.LocatorHub.Client {
                                 int.TryParse(returnValue.Substring(0, 3), out timeout);
 
                                 TokenCache tokenCache = new TokenCache(returnValue, DateTime.Now.AddMinutes(timeout - 1).ToUniversalTime());
-                                CachedTokens.Add(finalUrl, tokenCache);
+                                lock (_CacheLock) {
+                                    CachedTokens[finalUrl] = tokenCache;
+                                }
                             }
                         }
                     }
