@@ -136,8 +136,8 @@ namespace ZALLETIA.LocatorHub.Client
                     _Values[i] = value.ToString();
                     break;
                 case LocatorColumnType.Point:
-                    // Boolean has no matching case in DecodeColumnType, so a Boolean column gets
-                    // no data type in a DataTable.
+                    // Boolean has a matching case in DecodeColumnType, so a Boolean column gets
+                    // the Boolean data type in a DataTable.
                     _Values[i] = (Point)value;
                     break;
                 case LocatorColumnType.Envelope:
@@ -348,7 +348,7 @@ namespace ZALLETIA.LocatorHub.Client
                         writer.WriteStartElement("V", strNS);
                         // Null and DBNull are written as an empty V marked nil, which ReadXml
                         // detects by its attribute.
-                        writer.WriteAttributeString("xsi:nil", "true");
+                        writer.WriteAttributeString("xsi", "nil", XmlSchema.InstanceNamespace, "true");
                         writer.WriteEndElement();
                         continue;
                     }
@@ -376,7 +376,7 @@ namespace ZALLETIA.LocatorHub.Client
                             writer.WriteElementString("V", strNS, XmlConvert.ToString((Decimal)value));
                             break;
                         case LocatorColumnType.Double:
-                            writer.WriteElementString("V", strNS, value.ToString());
+                            writer.WriteElementString("V", strNS, XmlConvert.ToString((Double)value));
                             break;
                         case LocatorColumnType.Envelope:
                             writer.WriteElementString("V", strNS, value.ToString());
@@ -614,7 +614,7 @@ namespace ZALLETIA.LocatorHub.Client
                         if (value == null || value == (object)DBNull.Value)
                         {
                             writer.WriteStartElement("V", strNS);
-                            writer.WriteAttributeString("xsi:nil", "true");
+                            writer.WriteAttributeString("xsi", "nil", XmlSchema.InstanceNamespace, "true");
                             writer.WriteEndElement();
                             continue; 
                         }
@@ -639,7 +639,7 @@ namespace ZALLETIA.LocatorHub.Client
                                 writer.WriteElementString("V", strNS, XmlConvert.ToString((Decimal)value));
                                 break;
                             case LocatorColumnType.Double:
-                                writer.WriteElementString("V", strNS, value.ToString());
+                                writer.WriteElementString("V", strNS, XmlConvert.ToString((Double)value));
                                 break;
                             case LocatorColumnType.Envelope:
                                 writer.WriteElementString("V", strNS, value.ToString());
