@@ -126,11 +126,11 @@ namespace ZALLETIA.LocatorHub.Framework.Connectivity
 					break;
 				case DataType.sqlFloat:
 					if (_Precision == -1) {
-						retVal += "NUMBER(38)";
+						retVal += "NUMBER";
 					} else if (_Scale > 0) {
 						retVal += "NUMBER(" + _Precision.ToString() + "," + _Scale.ToString() + ")";
 					} else {
-						retVal = retVal + "NUMBER(" + _Precision.ToString() + ")";
+						retVal = retVal + "NUMBER";
 					}
 					break;
 				case DataType.sqlIdentity:
