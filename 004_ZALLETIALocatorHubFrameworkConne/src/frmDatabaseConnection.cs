@@ -624,7 +624,8 @@ namespace ZALLETIA.LocatorHub.Framework.Connectivity
 			DataTable dataTable = enumerator.GetDataSources();
 			foreach (DataRow row in dataTable.Rows)
 			{
-				dataList.Add(row["ServerName"].ToString());
+				string instanceName = row["InstanceName"].ToString();
+				dataList.Add(String.IsNullOrEmpty(instanceName) ? row["ServerName"].ToString() : row["ServerName"].ToString() + "\\" + instanceName);
 				dataList.Sort();
 			}
 			return dataList;
