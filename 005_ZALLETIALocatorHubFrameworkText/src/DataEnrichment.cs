@@ -14,6 +14,7 @@ namespace ZALLETIA.LocatorHub.Framework.Text
     {
         bool _Prepared;
         List<DataEnrichment> _Enrichments = new List<DataEnrichment>();
+        Dictionary<DataEnrichment, string> _OriginalSearchTexts = new Dictionary<DataEnrichment, string>();
 
         /// <summary>
         /// Loads rules grouped by type: all SUFFIX elements, then SUBSTITUTE, then PREFIX. Element
@@ -177,11 +178,10 @@ namespace ZALLETIA.LocatorHub.Framework.Text
                 textWriter.WriteStartElement(nodeName);
 
                 // Empty attributes are omitted, and both loaders read a missing attribute back as
-                // "". Save writes SearchText as it currently stands, which is the regex pattern
-                // once the rules have been prepared.
-                if (this._Enrichments[pair.Value].SearchText != "")
+                // "". Save writes the search text as it was before the rules were prepared.
+                if (SavedSearchText(this._Enrichments[pair.Value]) != "")
                 {
-                    textWriter.WriteAttributeString("value", this._Enrichments[pair.Value].SearchText);
+                    textWriter.WriteAttributeString("value", SavedSearchText(this._Enrichments[pair.Value]));
                 }
                 if (this._Enrichments[pair.Value].ReplaceText != "")
                 {
@@ -200,6 +200,16 @@ namespace ZALLETIA.LocatorHub.Framework.Text
             textWriter.Flush();
 
             textWriter.Close();
+        }
+
+        private string SavedSearchText(DataEnrichment enrichment)
+        {
+            string original;
+            if (_OriginalSearchTexts.TryGetValue(enrichment, out original))
+            {
+                return original;
+            }
+            return enrichment.SearchText;
         }
 
         public void Add(DataEnrichment inEnrichment)
@@ -410,6 +420,7 @@ namespace ZALLETIA.LocatorHub.Framework.Text
 
                 }
 
+                _OriginalSearchTexts[_Enrichments[i]] = _Enrichments[i].SearchText;
                 _Enrichments[i].SearchText = tempString;
                 // For prefix and suffix rules, ReplaceText ends up as "", since those rules only
                 // remove text.
