@@ -587,6 +587,12 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             foreach (XmlNode element in _Result.SelectNodes(pathSecondPart))
             {
                 DataRow row = tempResult.NewRow();
+                MinX = -1;
+                MinY = -1;
+                MaxX = -1;
+                MaxY = -1;
+                Eastings = -1;
+                Northings = -1;
                 foreach (XmlNode node in element.SelectNodes("F"))
                 {
                     switch (node.SelectSingleNode("N").InnerText)
