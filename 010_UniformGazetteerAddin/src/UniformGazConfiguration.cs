@@ -94,9 +94,9 @@ namespace UniformGazetteerAddin
                         writer.WriteAttributeString("usefuzzy", UseFuzzy.ToString());
                         writer.WriteAttributeString("usepan", UsePan.ToString());
                         writer.WriteAttributeString("useflash", UseFlash.ToString());
-                        // Throws if LastLocatorId is null, which happens when an existing file
-                        // lacked the Uniform element; the whole save is then reported and skipped.
-                        writer.WriteAttributeString("lastlocatorid", LastLocatorId.ToString());
+                        // LastLocatorId is null when an existing file lacked the Uniform element;
+                        // it is then written as an empty value.
+                        writer.WriteAttributeString("lastlocatorid", LastLocatorId ?? string.Empty);
                         writer.WriteAttributeString("zoomscale",ZoomScale.ToString());
                         writer.WriteEndElement();
 
