@@ -989,7 +989,7 @@ namespace UniformGazetteerAddin
                 // The basic graphics layer is made active so the container searched is the one
                 // AddCallout and PointAndCallout add to.
                 doc.FocusMap.ActiveGraphicsLayer = doc.FocusMap.BasicGraphicsLayer as ILayer;
-                IGraphicsContainer deleteContainer = activeView.GraphicsContainer;
+                IGraphicsContainer deleteContainer = doc.FocusMap as IGraphicsContainer;
                 activeView.PartialRefresh(esriViewDrawPhase.esriViewGraphics, null, null);
                 deleteContainer.Reset();
 
@@ -1181,9 +1181,9 @@ namespace UniformGazetteerAddin
                     {
                         IElementProperties properties = element as IElementProperties;
                         // The marker shares the same element name, but it is no text element. The
-                        // first named element found is taken as the callout, and the loop stops
+                        // first named text element found is taken as the callout, and the loop stops
                         // after moving it.
-                        if (properties != null && properties.Name == LOCATOR_ELEMENT_NAME)
+                        if (properties != null && properties.Name == LOCATOR_ELEMENT_NAME && element is ITextElement)
                         {
                             // Need to adjust the element to point to the correct position
                             ITextElement textElement = element as ITextElement;
