@@ -409,7 +409,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
                         if (_CheckTerminationConditions!=null)
                         {
                             TemporaryClauseBuilder = WhereStackTracker.OwnerParser.BuildReselectClause(inItem, WhereStackTracker, TypeOfReselectClause.ClauseUsedWhilstExpandingPickedItem);
-                            if (!string.IsNullOrEmpty(AdditionalWhereSubClause))
+                            if (!string.IsNullOrEmpty(AdditionalWhereSubClause) && !string.IsNullOrEmpty(TemporaryClauseBuilder))
                             {
                                 AdditionalWhereSubClause += " AND ";
                             }

@@ -862,7 +862,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
 							if (_CheckTerminationConditions != null)
 							{
 								DifferentiatorCell = ste.OwnerParser.BuildReselectClause(inItem, ste, TypeOfReselectClause.ClauseUsedWhilstExpandingPickedItem);
-								if (string.IsNullOrEmpty(SQLDifferentiatorSelectLogic) == false)
+								if (string.IsNullOrEmpty(SQLDifferentiatorSelectLogic) == false && string.IsNullOrEmpty(DifferentiatorCell) == false)
 								{ SQLDifferentiatorSelectLogic += " AND "; }
 								SQLDifferentiatorSelectLogic += DifferentiatorCell;
 							}
