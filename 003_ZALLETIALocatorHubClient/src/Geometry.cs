@@ -1,4 +1,5 @@
 using System;
+using System.Globalization;
 using System.Xml.Serialization;
 
 namespace ZALLETIA.LocatorHub.Client {
@@ -48,11 +49,11 @@ namespace ZALLETIA.LocatorHub.Client {
             double y;
             double z;
             if (components.Length == 3) {
-                if (double.TryParse(components[0], out x) && double.TryParse(components[1], out y) && double.TryParse(components[2], out z)) {
+                if (double.TryParse(components[0], NumberStyles.Float, CultureInfo.InvariantCulture, out x) && double.TryParse(components[1], NumberStyles.Float, CultureInfo.InvariantCulture, out y) && double.TryParse(components[2], NumberStyles.Float, CultureInfo.InvariantCulture, out z)) {
                     returnValue = new Point(x, y, z);
                 }
             } else {
-                if (double.TryParse(components[0], out x) && double.TryParse(components[1], out y)) {
+                if (double.TryParse(components[0], NumberStyles.Float, CultureInfo.InvariantCulture, out x) && double.TryParse(components[1], NumberStyles.Float, CultureInfo.InvariantCulture, out y)) {
                     returnValue = new Point(x, y);
                 }
             }
@@ -60,8 +61,8 @@ namespace ZALLETIA.LocatorHub.Client {
         }
 
         public override string ToString() {
-            return _X.ToString() + "," + _Y.ToString() +
-                (_Z.HasValue ? "," + _Z.ToString() : "");
+            return _X.ToString(CultureInfo.InvariantCulture) + "," + _Y.ToString(CultureInfo.InvariantCulture) +
+                (_Z.HasValue ? "," + _Z.Value.ToString(CultureInfo.InvariantCulture) : "");
         }
     }
     #endregion
@@ -101,7 +102,7 @@ namespace ZALLETIA.LocatorHub.Client {
         }
 
         public override string ToString() {
-            return _XMin.ToString() + "," + _YMin.ToString() + "," + _XMax.ToString() + "," + _YMax.ToString();
+            return _XMin.ToString(CultureInfo.InvariantCulture) + "," + _YMin.ToString(CultureInfo.InvariantCulture) + "," + _XMax.ToString(CultureInfo.InvariantCulture) + "," + _YMax.ToString(CultureInfo.InvariantCulture);
         }
         public static Envelope Parse(string inputText) {
             Envelope returnValue = null;
@@ -113,7 +114,7 @@ namespace ZALLETIA.LocatorHub.Client {
             double ymin;
             double xmax;
             double ymax;
-            if (double.TryParse(components[0], out xmin) && double.TryParse(components[1], out ymin) && double.TryParse(components[2], out xmax) && double.TryParse(components[3], out ymax)) {
+            if (double.TryParse(components[0], NumberStyles.Float, CultureInfo.InvariantCulture, out xmin) && double.TryParse(components[1], NumberStyles.Float, CultureInfo.InvariantCulture, out ymin) && double.TryParse(components[2], NumberStyles.Float, CultureInfo.InvariantCulture, out xmax) && double.TryParse(components[3], NumberStyles.Float, CultureInfo.InvariantCulture, out ymax)) {
                 returnValue = new Envelope(xmin, ymin, xmax, ymax);
             }
             return returnValue;
