@@ -187,6 +187,19 @@ namespace ZALLETIA.Tests.Client
             Assert.Equal("1,2", m.MatchedRecord["LOC"].ToString());
             Assert.Equal("HIGH ST", m.PickListItems.Single().Description);
 
+            // Where the culture writes a decimal comma
+            var scored = new LocatorMatchedRecord(new[] { new LocatorColumn("SCORE", LocatorColumnType.Double), new LocatorColumn("AT", LocatorColumnType.Point) });
+            scored["SCORE"] = 97.5; scored["AT"] = new Point(-1.25, 52.5);
+            var culture = System.Threading.Thread.CurrentThread.CurrentCulture;
+            System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+            try
+            {
+                var read = RoundTrip(new MatchResult { TypeOfResult = MatchResultCodes.SingleMatch, MatchedRecord = scored }).MatchedRecord;
+                Assert.Equal(97.5, read["SCORE"]);
+                Assert.Equal(-1.25, ((Point)read["AT"]).X);
+            }
+            finally { System.Threading.Thread.CurrentThread.CurrentCulture = culture; }
+
             var rectify = RoundTrip(new RectifyResult { TypeOfResult = RectifyResultCodes.SingleMatch, MatchedRecord = record });
             Assert.Equal("1 HIGH ST", rectify.MatchedRecord["NAME"]);
 
