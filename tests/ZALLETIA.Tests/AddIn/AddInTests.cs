@@ -346,6 +346,14 @@ namespace ZALLETIA.Tests.AddIn
                 Click("Callout");
                 Start();
                 Assert.Equal("UseStandardButton,UseZoomButton,Callout", state());
+
+                Settings();
+                Directory.CreateDirectory(Path.GetDirectoryName(SettingsFile));
+                File.WriteAllText(SettingsFile, "<UniformGazConfiguration><Locators /></UniformGazConfiguration>");
+                Start();
+                Assert.Empty(Click("UseFuzzyButton"));
+                Start();
+                Assert.Equal("UseFuzzyButton,UseZoomButton,Callout", state());
             });
         }
 
