@@ -155,6 +155,11 @@ namespace ZALLETIA.Tests.Kernal
                     ReverseGeocodeResult r = target.PerformReverseGeocode(new Point(0, 0), 10, DistanceUnits.Meters, 1);
                     Assert.Equal(1, r.TableData.Rows.Count);
                     Assert.Equal(3, r.DuplicateLocationsMaximumEnclosingCount);
+
+                    // the next record shares only the last one's Y
+                    conn.ExecuteNonQuery("DELETE FROM PTS WHERE X = 0 AND FAMILY_ID <> 'A'", null);
+                    conn.ExecuteNonQuery("UPDATE PTS SET Y = 0 WHERE FAMILY_ID = 'D'", null);
+                    Assert.False(target.PerformReverseGeocode(new Point(0, 0), 10, DistanceUnits.Meters, 1).DuplicateLocationsTruncated);
                 }
             });
         }
