@@ -591,21 +591,21 @@ namespace ZALLETIA.LocatorHub.Framework.Text
             // The first entry is always added, even when it is empty. A null first entry throws.
             newString = stringArray[0].Trim();
 
-            for (int identifier = 1; identifier < maxlen; identifier++)
+            for (int index = 1; index < maxlen; index++)
             {
-                if (stringArray[identifier] == null)
+                if (stringArray[index] == null)
                     break;
                 // This condition is always true, because the loop starts at 1.
-                if (identifier > 0)
+                if (index > 0)
                 {
                     // Duplicates are compared before trimming and are case-sensitive. "A" and "A "
                     // are therefore not counted as successive duplicates.
-                    if (stringArray[identifier] != stringArray[identifier - 1])
+                    if (stringArray[index] != stringArray[index - 1])
                     {
-                        if (!string.IsNullOrEmpty(stringArray[identifier].Trim()))
+                        if (!string.IsNullOrEmpty(stringArray[index].Trim()))
                         {
                             if (!string.IsNullOrEmpty(newString)) newString += separator;
-                            newString += stringArray[identifier].Trim();
+                            newString += stringArray[index].Trim();
                         }
                     }
                 }

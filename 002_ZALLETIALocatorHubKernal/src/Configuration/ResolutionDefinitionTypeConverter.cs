@@ -68,12 +68,12 @@ namespace ZALLETIA.LocatorHub.Kernal.Configuration
                 using (XmlTextWriter writer = new XmlTextWriter(xmlMemoryStream, System.Text.Encoding.UTF8))
                 {
                     writer.WriteStartElement("ResolutionDefinitions");
-                    foreach (ResolutionDefinition list in inDefinition)
+                    foreach (ResolutionDefinition definition in inDefinition)
                     {
                         writer.WriteStartElement("ResolutionDefinition");
-                        writer.WriteAttributeString("TargetName", list.TargetName);
-                        writer.WriteAttributeString("Condition", list.Condition);
-                        writer.WriteAttributeString("Rank", list.Rank.ToString());
+                        writer.WriteAttributeString("TargetName", definition.TargetName);
+                        writer.WriteAttributeString("Condition", definition.Condition);
+                        writer.WriteAttributeString("Rank", definition.Rank.ToString());
                         writer.WriteEndElement();
                     }
                     writer.WriteEndElement();
@@ -100,17 +100,17 @@ namespace ZALLETIA.LocatorHub.Kernal.Configuration
             XmlDocument xmlDocument = new XmlDocument();
             // With no resolver, external resources referenced by the text are not fetched.
             xmlDocument.XmlResolver = null;
-            List<ResolutionDefinition> listTables = new List<ResolutionDefinition>();
+            List<ResolutionDefinition> definitions = new List<ResolutionDefinition>();
             xmlDocument.LoadXml(inString);
             // The root element must be ResolutionDefinitions; any other root yields an empty list.
             foreach (XmlNode node in xmlDocument.SelectNodes("./ResolutionDefinitions/ResolutionDefinition"))
             {
                 // A missing attribute reads as "", so a missing Condition becomes "" rather than
                 // "N/A", and a missing or non-numeric Rank throws FormatException.
-                ResolutionDefinition table = new ResolutionDefinition(FetchAttributeValue(node, "TargetName"), FetchAttributeValue(node, "Condition"), int.Parse(FetchAttributeValue(node, "Rank")));
-                listTables.Add(table);
+                ResolutionDefinition definition = new ResolutionDefinition(FetchAttributeValue(node, "TargetName"), FetchAttributeValue(node, "Condition"), int.Parse(FetchAttributeValue(node, "Rank")));
+                definitions.Add(definition);
             }
-            return listTables;
+            return definitions;
         }
         private string FetchAttributeValue(XmlNode inNode, string inAttributeName)
         {

@@ -118,8 +118,8 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
         public override void ExpandItem(StackElement inItem, OperationContext inContext, System.Collections.Generic.Stack<ParserMatchingMethod.StackElement> inCurrentParserStack)
         {
 
-#region ExtremelyUglyStateCodes
-            string[] inopword1 = new string[] { "BEDFORDSHIRE", //UK_COUNTIES DBF
+#region UK counties
+            string[] countyNames = new string[] { "BEDFORDSHIRE", //UK_COUNTIES DBF
 	"BERKSHIRE",
 	"BLAENAU GWENT",
 	"BORDERS",
@@ -199,18 +199,18 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
 	"WEST YORKSHIRE",
 	"WILTSHIRE",
 	"WORCESTERSHIRE"};
-            List<string> bob1 = new List<string>(inopword1);
+            List<string> counties = new List<string>(countyNames);
 #endregion
             // The list is rebuilt on each call. An element whose match is exactly a listed county
             // name, case-sensitive, is pushed back unfiltered (1=1) as not fully matched. Others
             // are dropped.
-            if (bob1.Contains(inItem.CurrentMatchString))
+            if (counties.Contains(inItem.CurrentMatchString))
             {
-                StackElement taemele = inItem.Clone();
-                taemele.IsFullyMatched = false;
-                taemele.SelectCondition = "1=1";
-                taemele.HasBeenExpanded = true;
-                inCurrentParserStack.Push(taemele); // put this back for later
+                StackElement putBack = inItem.Clone();
+                putBack.IsFullyMatched = false;
+                putBack.SelectCondition = "1=1";
+                putBack.HasBeenExpanded = true;
+                inCurrentParserStack.Push(putBack); // put this back for later
             }
         }
 
