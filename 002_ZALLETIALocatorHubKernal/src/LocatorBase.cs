@@ -1362,7 +1362,7 @@ namespace ZALLETIA.LocatorHub.Kernal
 
         #endregion Coordinate System Casting Methods
 
-        #region Methods from IDispoble - Dispose()
+        #region Methods from IDisposable - Dispose()
 
         public void Dispose()
         {
@@ -1400,7 +1400,7 @@ namespace ZALLETIA.LocatorHub.Kernal
 
         private bool disposed = false;
 
-        #endregion Methods from IDispoble - Dispose()
+        #endregion Methods from IDisposable - Dispose()
 
         #region Diagnostic Logging
 

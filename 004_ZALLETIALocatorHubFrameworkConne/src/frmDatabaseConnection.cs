@@ -810,7 +810,7 @@ namespace ZALLETIA.LocatorHub.Framework.Connectivity
         }
         #endregion
 
-        #region Ceorod
+        #region Cerod
 
         private void butSqlLiteSource_Click(object sender, EventArgs e)
         {
