@@ -53,7 +53,7 @@ namespace ZALLETIA.LocatorHub.Kernal
                 {
                     types.Add(DataType.sqlUnicodeVarchar);
                 }
-                // Types must line up with chosencols: one VarCharN per strip column, then the
+                // Types must line up with chosencols: one sqlUnicodeVarchar per strip column, then the
                 // given ID column types in the same order.
                 types.AddRange(inNumberStripIDColumnTypes);
                 List<string> chosencols = new List<string>();

@@ -147,7 +147,7 @@ namespace ZALLETIA.LocatorHub.Kernal
             if (inputUnits != outputUnits && inputUnits != DistanceUnits.Unknown && outputUnits != DistanceUnits.Unknown)
             {
                 // Converts through a shared base unit: multiply by the input factor, then divide
-                // by the output factor. 1 StatuteMiles to Feet is 1609.344 / 0.3048 = 5280.
+                // by the output factor. 1 mile to Feet is 1609.344 / 0.3048 = 5280.
                 double inputmetres = distanceToConvert * (ConversionFactors[inputUnits]);
                 returnvalue = inputmetres / (ConversionFactors[outputUnits]);
             }
@@ -177,7 +177,7 @@ namespace ZALLETIA.LocatorHub.Kernal
                     factors.Add(DistanceUnits.Inches, 0.0254); //Convert Inches To Metres
                     factors.Add(DistanceUnits.Feet, 0.3048); //Convert Feet To Metres
                     factors.Add(DistanceUnits.Yards, 0.9144); //Convert Yards To Metres
-                    factors.Add(DistanceUnits.Miles, 1609.344); //Convert StatuteMiles To Metres
+                    factors.Add(DistanceUnits.Miles, 1609.344); //Convert Miles To Metres
                     factors.Add(DistanceUnits.NauticalMiles, 1852.0); //Convert NauticalMiles To Metres
                     factors.Add(DistanceUnits.Points, 0.0003528);
                     factors.Add(DistanceUnits.Unknown, 1.0);

@@ -638,7 +638,7 @@ namespace ZALLETIA.LocatorHub.Kernal
                 Type propertiesType = CurrentConfiguration.GetType();
                 foreach (PropertyInfo inf in propertiesType.GetProperties())
                 {
-                    // Get any custom attributes of type AbeviationsFilePathAttribute off of the property
+                    // Get any custom attributes of type AbbeviationsFilePathAttribute off of the property
                     Object[] pathAttributeObjectArray = inf.GetCustomAttributes(typeof(AbbeviationsFilePathAttribute), true);
 
                     // If we have any then this is the one we want to use.

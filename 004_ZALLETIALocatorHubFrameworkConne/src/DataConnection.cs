@@ -2644,7 +2644,7 @@ namespace ZALLETIA.LocatorHub.Framework.Connectivity
         
         /// <summary>
         /// Returns the row-limit fragment only when the requested position is where the dialect
-        /// expects it. Oracle and SQLite need WhereClause, and SQL Server needs AfterSelect. Any
+        /// expects it. Oracle and SQLite need WhereClause, and SQL Server needs FollowingSelectStatement. Any
         /// other combination returns an empty string, so callers usually ask for both positions and
         /// place each result.
         /// </summary>

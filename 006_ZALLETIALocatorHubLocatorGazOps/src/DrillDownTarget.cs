@@ -98,7 +98,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
         /// <summary>
         /// Continues a drill-down from a cached pick list. inPickedItem must parse to a zero-based
         /// row index into the cached RESULTS table; a missing cache entry gives
-        /// LocatorCacheTimedOut, and a non-number or out-of-range index gives NoResults. inQuery
+        /// CachedQueryResultsTimedOut, and a non-number or out-of-range index gives NoMatchNoResult. inQuery
         /// and inUseFuzzySearch are ignored here in favour of the values saved in META.
         /// </summary>
         public override MatchResult MatchNext(string inQuery, bool inUseFuzzySearch, string inPickedItem, string inCacheID)
@@ -172,7 +172,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
 
         /// <summary>
         /// Runs the same drill-down as Match and maps its outcome onto rectify codes.
-        /// PickOutOfRange is reported as a pick list, and a cache timeout becomes a custom message.
+        /// A pick list is reported as NoMatchTooVague, and a cache timeout becomes a custom message.
         /// </summary>
         public override RectifyResult Rectify(string inQuery, bool inUseFuzzySearch)
         {
@@ -292,8 +292,9 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
         }
 
         /// <summary>
-        /// Only LocatorID and LocatorFamilyId identifiers are looked up; any other type ends in
-        /// Error. One row is returned as a single record, several as a table, and none as Error.
+        /// Only LocatorId and LocatorFamilyId identifiers are looked up; any other type ends in
+        /// GeneralErrorResult. One row is returned as a single record, several as a table, and none
+        /// as GeneralErrorResult.
         /// </summary>
         public override FetchRecordResult FetchRecord(string inRecordId, RecordIdentifierType inRecordIdType)
         {

@@ -193,8 +193,8 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             DataTable lookup = LookupTag(inQuery);
 
             RectifyResult res;
-            // A null table gives MultipleMatchesFound here, while an empty table gives
-            // NoMatchesFound. Service errors end in the empty-table branch because Rectify ignores
+            // A null table gives NoMatchTooVague here, while an empty table gives
+            // NoMatchNoResult. Service errors end in the empty-table branch because Rectify ignores
             // _CustomMessage.
             if (lookup == null)
             {
@@ -268,7 +268,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
 
         /// <summary>
         /// Both identifier types go through the same lookup. Any other type leaves lookup null and
-        /// gives RecordNotFound.
+        /// gives NoMatchNoResult.
         /// </summary>
         public override FetchRecordResult FetchRecord(string inRecordId, RecordIdentifierType inRecordIdType)
         {
@@ -294,7 +294,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             {
                 res = new FetchRecordResult();
                 // Exactly one row counts as found. An empty table, which covers service errors and
-                // no match, gives RecordNotFound.
+                // no match, gives NoMatchNoResult.
                 res.TableData = base.ConvertDataTableToResultTable(lookup);           
                 res.TypeOfResult = FetchRecordResultCodes.SingleRecord;
                 return res;

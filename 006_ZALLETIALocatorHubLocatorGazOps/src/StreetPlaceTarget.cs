@@ -245,7 +245,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             {
                 rtn.TypeOfResult = GeoCodeResultCodes.GeocodeSuccessful;
                 rtn.GeocodedRecordScore = Convert.ToDouble(tmp.Rows[0]["GAZOPS_SCORE"]);
-                // Assumes the fetch returned a row; a fetch that ends in RecordNotFound leaves
+                // Assumes the fetch returned a row; a fetch that ends in NoMatchNoResult leaves
                 // TableData unset.
                 rtn.GeocodedLocation = (Point)FetchRecord(tmp.Rows[0]["LOCATOR_ID"].ToString(), RecordIdentifierType.LocatorId).TableData.Rows[0]["LOCATOR_POINT"];
             }

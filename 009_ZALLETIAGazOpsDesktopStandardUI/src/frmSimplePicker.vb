@@ -158,7 +158,7 @@ Partial Friend Class frmSimplePicker
         oQuery.msFetchID = recordID
         oQuery.OpWork = GazWorker.optypes.eFetch
 
-        ' Place mode fetches with eSuggestPlace. Every other mode fetches a street.
+        ' Place mode fetches with eGazopsPlaceName. Every other mode fetches a street.
         If mMode = GazopsFormFindStreetMode.FindPlaceName Then
             oQuery.meFetchType = ZALLETIA.GazOps.Framework.GazopsCore.eGazopsOperationTypes.eGazopsPlaceName
         Else

@@ -214,7 +214,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
             {
                 // The indicator becomes a delimiter, adding one empty trailing column, which is
                 // ignored because only _ColumnNames.Length columns are read. Example with
-                // TextInMemory fields: "12 HIGH \x0002\0LEEDS\x0001" becomes "12 HIGH
+                // String fields: "12 HIGH \x0002\0LEEDS\x0001" becomes "12 HIGH
                 // ROAD\0LEEDS\0" and splits to "12 HIGH ROAD", "LEEDS", "".
                 _compressedString[iCompressedStringLength - 1] = _Delimiter;
                 
@@ -316,7 +316,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
 
         /// <summary>
         /// Values are matched to _Types by position, so there must be no more values than types.
-        /// DBNull, an unlisted type or an empty TextInMemory value leaves an empty slot between
+        /// DBNull, an unlisted type or an empty String value leaves an empty slot between
         /// delimiters.
         /// </summary>
         public String CompressFieldvalues(Object[] fieldValues)

@@ -190,7 +190,7 @@ namespace ZALLETIA.LocatorHub.Kernal.PostcodeMatchingMethod
             }
 
             // Only exactly one row counts as a match. In averaged mode there is one row per
-            // distinct postcode, so a query that yields two valid postcodes returns NoMatch here.
+            // distinct postcode, so a query that yields two valid postcodes returns NoMatchNoResult here.
             DataTable ltable = this.LookupPostcode(Query);
             if (ltable.Rows.Count == 1)
             {
@@ -419,7 +419,7 @@ namespace ZALLETIA.LocatorHub.Kernal.PostcodeMatchingMethod
             bool lbHullFundmentalSearch = false;
             if (recordIdType == RecordIdentifierType.LocatorId)
             {
-                // Reserved record ids are only recognised when the id type is RecordId. The same
+                // Reserved record ids are only recognised when the id type is LocatorId. The same
                 // text under another id type is looked up as a postcode.
                 if (recordId == "$$_LOCATORHUB_REGISTRATION")
                 {
@@ -443,7 +443,7 @@ namespace ZALLETIA.LocatorHub.Kernal.PostcodeMatchingMethod
                     lbHullFundmentalSearch = true;
                     // The expected form is "prefix:::postcode". Any other number of parts gives an
                     // empty id, and the lookup then finds no valid postcode, so the result is
-                    // NoObject.
+                    // NoMatchNoResult.
                     lParts = recordId.Split(new string[] { ":::" }, StringSplitOptions.RemoveEmptyEntries);
                     if (lParts.Length == 2)
                     {
