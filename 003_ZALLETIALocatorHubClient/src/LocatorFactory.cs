@@ -646,7 +646,7 @@ namespace ZALLETIA.LocatorHub.Client
             // properties type.
             foreach (Attribute a in t.GetCustomAttributes(typeof(CacheEnginePlugInAttribute), true))
             {
-                return ((CacheEnginePlugInAttribute)(object)a).PlugInPropertyInstanceType;
+                return ((CacheEnginePlugInAttribute)a).PlugInPropertyInstanceType;
             }
 
             return null;
@@ -658,7 +658,7 @@ namespace ZALLETIA.LocatorHub.Client
 
             foreach (Attribute a in t.GetCustomAttributes(typeof(CoordinateConversionPlugInAttribute), true))
             {
-                return ((CoordinateConversionPlugInAttribute)(object)a).PlugInPropertyInstanceType;
+                return ((CoordinateConversionPlugInAttribute)a).PlugInPropertyInstanceType;
             }
 
             return null;
@@ -669,7 +669,7 @@ namespace ZALLETIA.LocatorHub.Client
             // Looks at the locator type itself, since no loader is involved.
             foreach (Attribute a in t.GetCustomAttributes(typeof(LocatorPlugInAttribute), true))
             {
-                return ((LocatorPlugInAttribute)(object)a).PlugInPropertyInstanceType;
+                return ((LocatorPlugInAttribute)a).PlugInPropertyInstanceType;
             }
 
             return null;

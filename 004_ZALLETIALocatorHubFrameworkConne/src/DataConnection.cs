@@ -2027,7 +2027,7 @@ namespace ZALLETIA.LocatorHub.Framework.Connectivity
         /// </summary>
         private DataType TranslateSqlServerDataType (string inSqlServerType, int inPrecision, int inScale)
         {
-            switch (inSqlServerType.ToString().ToUpper())
+            switch (inSqlServerType.ToUpper())
             {
                         case "VARCHAR":
                             return DataType.sqlVarchar;

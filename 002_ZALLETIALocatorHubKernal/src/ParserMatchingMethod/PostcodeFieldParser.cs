@@ -353,7 +353,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
                 }
             }
 
-            string               SelectQuery        = "SELECT "+Connection.MaxRecordClause((long)_MaxAllowedResultSelect,MaxRecordClausePosition.FollowingSelectStatement,false) +" " + _BindColumnMappings.FieldSelectionList("{P}") + "  FROM " + Connection.TableShortCut(_PivotTable, "{P}") + " " + _BindColumnMappings.ConstructInnerJoins("{P}", Connection) + " ";
+            string               SelectQuery        = "SELECT "+Connection.MaxRecordClause(_MaxAllowedResultSelect,MaxRecordClausePosition.FollowingSelectStatement,false) +" " + _BindColumnMappings.FieldSelectionList("{P}") + "  FROM " + Connection.TableShortCut(_PivotTable, "{P}") + " " + _BindColumnMappings.ConstructInnerJoins("{P}", Connection) + " ";
             string CountQuery = "SELECT COUNT(1) FROM " + Connection.TableShortCut(_PivotTable, "{P}") + " ";
             if (Connection.TypeOfConnection == ConnectionType.ESRIAccessGeoDatabase)
             {
@@ -428,7 +428,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
             // clauses are wrapped in parentheses, so an OR inside them cannot escape the AND.
             WhereClause = "WHERE (" + WhereClause + ") "
                         + (string.IsNullOrEmpty(_ExtraSelectResultItemClause) ? "" : " AND " + _ExtraSelectResultItemClause + " ")
-                        + Connection.MaxRecordClause((long)_MaxAllowedResultSelect, MaxRecordClausePosition.WhereClause, true);
+                        + Connection.MaxRecordClause(_MaxAllowedResultSelect, MaxRecordClausePosition.WhereClause, true);
 
             SelectQuery +=  WhereClause;
             SelectQuery = SelectQuery.Replace("{P}", "P").Replace("{L}", "L").Replace("{NEWPIVOT}", "P");

@@ -155,7 +155,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
 		public const int RecommendedMinSimilarityThreshold = 74;
 		public const int RecommendedMaxAllowedResultSelect = 2500;
 
-		private int _MaxAllowedResultSelect = 2500;
+		private int _MaxAllowedResultSelect = RecommendedMaxAllowedResultSelect;
 
 		public int MaxResultSelection
 		{
@@ -425,7 +425,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
 			bool wildcarded = (inItem.CurrentMatchString.IndexOfAny(StandardFieldParser.WildcardCharacters) >= 0);
             string q = string.Concat(
                 "SELECT DISTINCT ",
-                Connection.MaxRecordClause((long)this._MaxAllowedRecords, MaxRecordClausePosition.FollowingSelectStatement, false), 
+                Connection.MaxRecordClause(this._MaxAllowedRecords, MaxRecordClausePosition.FollowingSelectStatement, false), 
                 " {L}.CLEAN_TEXT, {L}.ID, {L}.BINTYPE FROM ", 
                 Connection.TableShortCut(this._LookupTable, "{L}"), 
                 " ");

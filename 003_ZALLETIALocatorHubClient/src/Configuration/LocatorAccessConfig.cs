@@ -25,7 +25,7 @@ namespace ZALLETIA.LocatorHub.Client.Configuration
 		public TypeOfLocatorAccess TypeOfAccess
 		{
 			get { return (TypeOfLocatorAccess)this["TypeOfAccess"]; }
-			set { this["TypeOfAccess"] = (TypeOfLocatorAccess)value; }
+			set { this["TypeOfAccess"] = value; }
 		}        
 		#endregion
 	}

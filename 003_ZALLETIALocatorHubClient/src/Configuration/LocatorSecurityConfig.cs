@@ -22,7 +22,7 @@ namespace ZALLETIA.LocatorHub.Client.Configuration
         public TypeOfLocatorAuthentication TypeOfAuthentication
         {
             get { return (TypeOfLocatorAuthentication)this["TypeOfAuthentication"]; }
-            set { this["TypeOfAuthentication"] = (TypeOfLocatorAuthentication)value; }
+            set { this["TypeOfAuthentication"] = value; }
         }
 
         /// <summary>
