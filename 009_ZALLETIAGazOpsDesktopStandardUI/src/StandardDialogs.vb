@@ -168,9 +168,9 @@ Public Class StandardDialogs
                 ' The reply must contain an OPERATION_RESULT node, or InnerText throws
                 ' NullReferenceException. A postcode lookup is complete when it reads "success".
                 If .SelectSingleNode("//OPERATION_RESULT").InnerText = "success" Then
-                    OpRes = New GazDialogResult(CType(OpRes.ResultXML.DocumentElement, XmlNode), GazWorker.optypes.ePostcode)
+                    OpRes = New GazDialogResult(OpRes.ResultXML.DocumentElement, GazWorker.optypes.ePostcode)
                 Else
-                    Select Case CType(.SelectSingleNode("//OPERATION_RESULT").InnerText, String)
+                    Select Case .SelectSingleNode("//OPERATION_RESULT").InnerText
                         Case "Invalid Security Token"
                             OpRes = New GazDialogResult(GazDialogResult.OpResult.eInvalidSecurityToken)
                         Case "Custom Message"
@@ -253,7 +253,7 @@ endHere:
                     End If
                     frm = Nothing
                 Else
-                    Select Case CType(.SelectSingleNode("//OPERATION_RESULT").InnerText, String)
+                    Select Case .SelectSingleNode("//OPERATION_RESULT").InnerText
                         Case "Invalid Security Token"
                             OpRes = New GazDialogResult(GazDialogResult.OpResult.eInvalidSecurityToken)
                         Case "Not Subscribed"
@@ -329,7 +329,7 @@ endHere:
                     End If
                     frm = Nothing
                 Else
-                    Select Case CType(.SelectSingleNode("//OPERATION_RESULT").InnerText, String)
+                    Select Case .SelectSingleNode("//OPERATION_RESULT").InnerText
                         Case "Invalid Security Token"
                             OpRes = New GazDialogResult(GazDialogResult.OpResult.eInvalidSecurityToken)
                         Case "Not Subscribed"
@@ -400,7 +400,7 @@ endHere:
                     End If
                     frm = Nothing
                 Else
-                    Select Case CType(.SelectSingleNode("//OPERATION_RESULT").InnerText, String)
+                    Select Case .SelectSingleNode("//OPERATION_RESULT").InnerText
                         Case "Invalid Security Token"
                             OpRes = New GazDialogResult(GazDialogResult.OpResult.eInvalidSecurityToken)
                         Case "Not Subscribed"
@@ -513,12 +513,12 @@ endHere:
                 ' ASSEMBLY_FOLDER is optional. A missing node or blank text selects the overload
                 ' without a folder.
                 If oNode.SelectSingleNode("ASSEMBLY_FOLDER") Is Nothing = False Then
-                    soConfigAsmFolder = Trim(CType(oNode.SelectSingleNode("ASSEMBLY_FOLDER").InnerText, String))
+                    soConfigAsmFolder = Trim(oNode.SelectSingleNode("ASSEMBLY_FOLDER").InnerText)
                 End If
                 If soConfigAsmFolder = "" Then
-                    DesktopGazetteerFromConfigXML = New GazopsClient(CType(oNode.SelectSingleNode("ASSEMBLY_NAME").InnerText, String), CType(oNode.SelectSingleNode("TYPE_NAME").InnerText, String), xdConfig, CType(oCacheengine, CacheEngine))
+                    DesktopGazetteerFromConfigXML = New GazopsClient(oNode.SelectSingleNode("ASSEMBLY_NAME").InnerText, oNode.SelectSingleNode("TYPE_NAME").InnerText, xdConfig, oCacheengine)
                 Else
-                    DesktopGazetteerFromConfigXML = New GazopsClient(CType(oNode.SelectSingleNode("ASSEMBLY_NAME").InnerText, String), soConfigAsmFolder, CType(oNode.SelectSingleNode("TYPE_NAME").InnerText, String), xdConfig, CType(oCacheengine, CacheEngine))
+                    DesktopGazetteerFromConfigXML = New GazopsClient(oNode.SelectSingleNode("ASSEMBLY_NAME").InnerText, soConfigAsmFolder, oNode.SelectSingleNode("TYPE_NAME").InnerText, xdConfig, oCacheengine)
                 End If
             End If
         Catch ex As Exception

@@ -387,12 +387,12 @@ Partial Friend Class frmAddress
                         ' marks one that drills down further.
                         olv = New System.Windows.Forms.ListViewItem(FormatScore(oitem.SelectSingleNode("SCORE").InnerText), 1)
                         olv.SubItems.Add(oitem.SelectSingleNode("DESCRIPTION").InnerText)
-                        olv.Tag = CStr(oitem.Attributes.GetNamedItem("id").InnerText) & "DD"
+                        olv.Tag = oitem.Attributes.GetNamedItem("id").InnerText & "DD"
                         lstPickList.Items.Add(olv)
                     Else
                         olv = New System.Windows.Forms.ListViewItem(FormatScore(oitem.SelectSingleNode("SCORE").InnerText), 0)
                         olv.SubItems.Add(oitem.SelectSingleNode("DESCRIPTION").InnerText)
-                        olv.Tag = CStr(oitem.Attributes.GetNamedItem("id").InnerText) & "DD"
+                        olv.Tag = oitem.Attributes.GetNamedItem("id").InnerText & "DD"
                         lstPickList.Items.Add(olv)
                     End If
                     lRoad = lRoad + 1

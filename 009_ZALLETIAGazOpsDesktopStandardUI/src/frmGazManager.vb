@@ -414,7 +414,7 @@ End Property
    Private Sub HandleUIError(ByVal ex As Exception)
        Try
            If Me.mError Is Nothing Then
-               Call System.Windows.Forms.MessageBox.Show(CType(Me, System.Windows.Forms.IWin32Window), _
+               Call System.Windows.Forms.MessageBox.Show(Me, _
                   "Unnexpected Error: " & ex.StackTrace, _
                  "Address Pick List Dialog", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Warning)
            Else
@@ -429,7 +429,7 @@ End Property
    Private Sub HandleUIError(ByVal errNessage As String, ByVal ErrStack As String)
        Try
            If Me.mError Is Nothing Then
-               Call System.Windows.Forms.MessageBox.Show(CType(Me, System.Windows.Forms.IWin32Window), _
+               Call System.Windows.Forms.MessageBox.Show(Me, _
                   "Unnexpected Error: " & ErrStack, _
                  "Address Pick List Dialog", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Warning)
            Else

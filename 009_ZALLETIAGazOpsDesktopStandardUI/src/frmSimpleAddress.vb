@@ -393,7 +393,7 @@ Friend Class frmSimpleAddress
             myId = myId.Substring(0, Len(CType(lstPickList.SelectedItems.Item(0).Tag, String)) - 2)
             ' Ids are looked up in the current mDom, so the list must always be rebuilt from that
             ' same document.
-            xPick = CType(mDom.SelectSingleNode("//PICK_LIST_ENTRY[@id='" & myId & "']"), XmlNode)
+            xPick = mDom.SelectSingleNode("//PICK_LIST_ENTRY[@id='" & myId & "']")
 
             If CType(xPick.SelectSingleNode("FINAL").InnerText, Boolean) Then
                 mSingleSelect = xPick.SelectSingleNode("IDENTITY").InnerText
