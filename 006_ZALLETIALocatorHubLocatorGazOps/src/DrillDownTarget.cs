@@ -264,7 +264,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                     // A matched record is expected to carry its point under LOCATOR_POINT;
                     // FetchRecordLookupTag stores DBNull there when the easting or northing is
                     // missing.
-                    result.GeocodedLocation = (Point)((LocatorResultRow)match.MatchedRecord)["LOCATOR_POINT"];
+                    result.GeocodedLocation = (Point)match.MatchedRecord["LOCATOR_POINT"];
                     result.GeocodedRecordScore = match.MatchedRecordScore;
                     break;
                 case MatchResultCodes.Error:

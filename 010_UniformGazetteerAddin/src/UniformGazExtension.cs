@@ -210,7 +210,7 @@ namespace UniformGazetteerAddin
 
                 // The locator's point is in matchResult.ReturnedCoordinateSystem, and it is
                 // converted into the focus map's spatial reference before any display work.
-                Point point = ConvertLocatorToPoint((ZALLETIA.LocatorHub.Client.Point)((LocatorResultRow)matchResult.MatchedRecord).GetValue("LOCATOR_POINT"), matchResult.ReturnedCoordinateSystem, map.SpatialReference);
+                Point point = ConvertLocatorToPoint((ZALLETIA.LocatorHub.Client.Point)matchResult.MatchedRecord.GetValue("LOCATOR_POINT"), matchResult.ReturnedCoordinateSystem, map.SpatialReference);
 
                 // The map moves first so that the flash or marker drawn next appears in the new
                 // extent.
@@ -288,7 +288,7 @@ namespace UniformGazetteerAddin
                 activeView.PartialRefresh(esriViewDrawPhase.esriViewGraphics, null, null);
                 // The callout is added after the marker and anchored at the same point. Both carry
                 // LOCATOR_ELEMENT_NAME, so one ClearGraphics call removes both.
-                AddCallout(point, ((LocatorResultRow)matchResult.MatchedRecord).GetValue("LOCATOR_DESCRIPTION").ToString());
+                AddCallout(point, matchResult.MatchedRecord.GetValue("LOCATOR_DESCRIPTION").ToString());
             }
             catch (Exception exc)
             {
@@ -469,7 +469,7 @@ namespace UniformGazetteerAddin
                 }
                 else
                 {
-                    ZALLETIA.LocatorHub.Client.Envelope envelope = ((Envelope)((LocatorResultRow)matchResult.MatchedRecord).GetValue("LOCATOR_ENVELOPE"));
+                    ZALLETIA.LocatorHub.Client.Envelope envelope = ((Envelope)matchResult.MatchedRecord.GetValue("LOCATOR_ENVELOPE"));
 
                     // The same zero-width or zero-height test as in AddPoint. A degenerate
                     // envelope zooms to the point at the configured scale instead.
