@@ -56,11 +56,11 @@ namespace UniformGazetteerAddin
 
                 // Target strings are matched exactly and in lower case; unknown values are
                 // ignored, and items are added in a fixed order regardless of stored order.
-                foreach (string significance in (thisLocator.Targets)) {
-                    if (significance == "address") hadAdd = true;
-                    else if (significance == "placename") hadPlace = true;
-                    else if (significance == "postcode") hadPost = true;
-                    else if (significance == "street") hadStreet = true;
+                foreach (string target in (thisLocator.Targets)) {
+                    if (target == "address") hadAdd = true;
+                    else if (target == "placename") hadPlace = true;
+                    else if (target == "postcode") hadPost = true;
+                    else if (target == "street") hadStreet = true;
                 }
 
 

@@ -99,9 +99,9 @@ namespace UniformGazetteerAddin
             Point convertedPoint = null;
             try
             {
-                ZALLETIA.LocatorHub.Client.Point locatorPointNZGD = ConvertToCoordinateSystem(point, spatialReference, mapSpatialReference);
+                ZALLETIA.LocatorHub.Client.Point mapPoint = ConvertToCoordinateSystem(point, spatialReference, mapSpatialReference);
                 convertedPoint = new Point();
-                convertedPoint.PutCoords(locatorPointNZGD.X, locatorPointNZGD.Y);
+                convertedPoint.PutCoords(mapPoint.X, mapPoint.Y);
             }
             catch (Exception exc)
             {
@@ -319,8 +319,7 @@ namespace UniformGazetteerAddin
                 markerSym.ROP2 = esriRasterOpCode.esriROPNotXOrPen;
 
                 // Create a screen display and get the IDisplay interface
-                IScreenDisplay screenDisplay = activeView.ScreenDisplay;
-                IDisplay display = screenDisplay;
+                IDisplay display = activeView.ScreenDisplay;
 
                 // Start drawing, without a screen cache
                 display.StartDrawing(display.hDC, ((short)(esriScreenCache.esriNoScreenCache)));
@@ -375,14 +374,13 @@ namespace UniformGazetteerAddin
                 lineSymbol.Style = esriSimpleLineStyle.esriSLSDash;
                 lineSymbol.Width = 2;
 
-                ISymbol markerSym = lineSymbol as ISymbol;
+                ISymbol lineSym = lineSymbol as ISymbol;
 
                 // create the rop code required to be passed to the display
-                markerSym.ROP2 = esriRasterOpCode.esriROPNotXOrPen;
+                lineSym.ROP2 = esriRasterOpCode.esriROPNotXOrPen;
 
                 // Create a screen display and get the IDisplay interface
-                IScreenDisplay screenDisplay = activeView.ScreenDisplay;
-                IDisplay display = screenDisplay;
+                IDisplay display = activeView.ScreenDisplay;
 
                 // Start drawing, without a screen cache
                 display.StartDrawing(display.hDC, ((short)(esriScreenCache.esriNoScreenCache)));
@@ -421,7 +419,7 @@ namespace UniformGazetteerAddin
                 IGeometry geometry = pGeometry as IGeometry;
 
                 // Set the symbol and call DrawPolyline().
-                display.SetSymbol(markerSym);
+                display.SetSymbol(lineSym);
 
                 // flash 4 times
                 for (int count = 0; count < 4; count++)
@@ -939,26 +937,22 @@ namespace UniformGazetteerAddin
 
         private ZALLETIA.LocatorHub.Client.Locator CreateLocator(OnlineLocator onlineLocator)
         {
-            // construct a agreement
-            LocatorConfig agreement = new LocatorConfig();
+            // construct a locator configuration
+            LocatorConfig locatorConfig = new LocatorConfig();
 
-            agreement.LocatorId = "{cf396eda-14fb-438f-bf86-896a980e1e36}";
-            agreement.Name = "Gazops Locator";  
-            agreement.Description = "";
-            TypeOfLocatorConnection type = TypeOfLocatorConnection.DirectConnect;
-            type = TypeOfLocatorConnection.DirectConnect;
+            locatorConfig.LocatorId = "{cf396eda-14fb-438f-bf86-896a980e1e36}";
+            locatorConfig.Name = "Gazops Locator";  
+            locatorConfig.Description = "";
+            locatorConfig.TypeOfConnection = TypeOfLocatorConnection.DirectConnect;
+            locatorConfig.PreferredLocatorTarget = "";
+            locatorConfig.AssemblyName = "ZALLETIA.LocatorHub.Locator.GazOps.dll";
 
-            agreement.TypeOfConnection = type;
-            agreement.PreferredLocatorTarget = "";
-            agreement.AssemblyName = "ZALLETIA.LocatorHub.Locator.GazOps.dll";
-
-            string assemblyFile = Assembly.GetExecutingAssembly().Location;
-            string AssemblyFolder = Path.GetDirectoryName(assemblyFile); ;
+            string AssemblyFolder = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location);
 
             // The locator plug-in is loaded from a Dependencies folder beside this add-in's
             // assembly.
-            agreement.AssemblyFolder = AssemblyFolder + "\\Dependencies";
-            agreement.TypeName = "ZALLETIA.LocatorHub.Locator.GazOps.GazOpsLocator";
+            locatorConfig.AssemblyFolder = AssemblyFolder + "\\Dependencies";
+            locatorConfig.TypeName = "ZALLETIA.LocatorHub.Locator.GazOps.GazOpsLocator";
 
             PlugInPropertyConfig config = new PlugInPropertyConfig();
             config.Name = "GazOpsDriver";
@@ -970,11 +964,10 @@ namespace UniformGazetteerAddin
             string xmlproperties = string.Format(xmlpropertystring, onlineLocator.Url, onlineLocator.GazId, onlineLocator.Username, onlineLocator.Password);
 
             config.Value = xmlproperties;
-            agreement.PlugInSpecificProperties.LocatorProperties.Add(config);
+            locatorConfig.PlugInSpecificProperties.LocatorProperties.Add(config);
 
             // The desktop cache is passed to the locator, and null means no conversion.
-            Locator locat = LocatorFactory.OpenLocator(agreement, new DefaultDesktopCache(), null); // no conversion
-            return locat;
+            return LocatorFactory.OpenLocator(locatorConfig, new DefaultDesktopCache(), null); // no conversion
         }
 
         /// <summary>
