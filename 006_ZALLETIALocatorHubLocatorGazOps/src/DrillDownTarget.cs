@@ -335,11 +335,11 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
         }
 
         #region privates
-        private MatchResult DoDrillDownQuery(string inPostcode, bool inIsFuzzy)
+        private MatchResult DoDrillDownQuery(string inQuery, bool inIsFuzzy)
         {
             XmlDocument _Result = null;
-            _Result = _Gaz.DrillDownAddressQuery(inPostcode, "", "", "", inIsFuzzy,null);
-            return HandleDrillDownResult(inPostcode, inIsFuzzy, _Result,"");
+            _Result = _Gaz.DrillDownAddressQuery(inQuery, "", "", "", inIsFuzzy,null);
+            return HandleDrillDownResult(inQuery, inIsFuzzy, _Result,"");
 
         }
 
@@ -349,7 +349,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
         /// unsupported or custom-message outcome; callers must check _CustomMessage or the null
         /// themselves. picksofar carries the criteria XML chosen so far, "" on the first step.
         /// </summary>
-        private MatchResult HandleDrillDownResult(string inPostcode, bool inIsFuzzy, XmlDocument dom,string picksofar)
+        private MatchResult HandleDrillDownResult(string inQuery, bool inIsFuzzy, XmlDocument dom,string picksofar)
         {
             MatchResult result = new MatchResult();
             switch (dom.SelectSingleNode("//OPERATION_RESULT").InnerText)
@@ -403,7 +403,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                         if (Convert.ToBoolean(dom.SelectSingleNode("//PICK_LIST_ENTRY/FINAL").InnerText))
                         {
                             // yes we do so cache with 1 option
-                            return HandleDrillDownResult(inPostcode, inIsFuzzy, _Gaz.DrillDownAddressQuery(inPostcode, "", dom.SelectSingleNode("//PICK_LIST_ENTRY/IDENTITY").InnerText, dom.SelectSingleNode("//CACHE_ID").InnerText, inIsFuzzy, null),"");
+                            return HandleDrillDownResult(inQuery, inIsFuzzy, _Gaz.DrillDownAddressQuery(inQuery, "", dom.SelectSingleNode("//PICK_LIST_ENTRY/IDENTITY").InnerText, dom.SelectSingleNode("//CACHE_ID").InnerText, inIsFuzzy, null),"");
                         }
                         else
                         {
@@ -430,7 +430,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                             crit.SelectSingleNode("FIELD").InnerText = dom.SelectSingleNode("//PICK_LIST_ENTRY/CRITERIA_FIELD").InnerText;
                             crit.SelectSingleNode("VALUE").InnerText = dom.SelectSingleNode("//PICK_LIST_ENTRY/IDENTITY").InnerText;
                             criteria.DocumentElement.AppendChild(crit);
-                            return HandleDrillDownResult(inPostcode, inIsFuzzy, _Gaz.DrillDownAddressQuery(inPostcode, criteria.OuterXml, "", dom.SelectSingleNode("//CACHE_ID").InnerText, inIsFuzzy, null),criteria.OuterXml);
+                            return HandleDrillDownResult(inQuery, inIsFuzzy, _Gaz.DrillDownAddressQuery(inQuery, criteria.OuterXml, "", dom.SelectSingleNode("//CACHE_ID").InnerText, inIsFuzzy, null),criteria.OuterXml);
                         }
                     }
                     else
@@ -452,7 +452,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                         DataRow metaloaded = meta.NewRow();
                         metaloaded["GAZOPS_CACHE_ID"] = dom.SelectSingleNode("//CACHE_ID").InnerText;
                         metaloaded["PICK_CRITERIA"] = picksofar;
-                        metaloaded["QUERY"] = inPostcode;
+                        metaloaded["QUERY"] = inQuery;
                         metaloaded["USE_FUZZY"] = inIsFuzzy;
                         meta.Rows.Add(metaloaded);
                         DataTable fetchedrecords = new DataTable();

@@ -302,19 +302,19 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
 
 
         // Searches street or place names through the Gazops client.
-        private DataTable LookupTag(string inPostcode, bool inIsFuzzy)
+        private DataTable LookupTag(string inQuery, bool inIsFuzzy)
         {
             XmlDocument tmp = null;
             // User Config to determine search type (StreetName or Place)
             if (_IsPlace)
             {
                 // Place Name search. This calls the Gazops framework PlaceName method.
-                tmp = _Gaz.PlaceNameMatch(inPostcode, inIsFuzzy, -1, -1, null, 3000);
+                tmp = _Gaz.PlaceNameMatch(inQuery, inIsFuzzy, -1, -1, null, 3000);
             }
             else
             {
                 // Street search. This calls the Gazops framework Street method.
-                tmp = _Gaz.StreetMatch(inPostcode, inIsFuzzy, null, 3000);
+                tmp = _Gaz.StreetMatch(inQuery, inIsFuzzy, null, 3000);
             }
 
 
