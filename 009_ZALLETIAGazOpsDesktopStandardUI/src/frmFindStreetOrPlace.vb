@@ -236,7 +236,7 @@ Class frmFindStreetOrPlace
     Private Sub butFind_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butFind.Click
         Try
             If Trim(txtSearchString.Text) <> "" Then
-                Me.DoFindAddress(txtSearchString.Text, chkFuzzy.Checked)
+                Me.DoFindStreetOrPlace(txtSearchString.Text, chkFuzzy.Checked)
             Else
                 MessageBox.Show(Me, "Please type in a query address", "Find Address", MessageBoxButtons.OK, MessageBoxIcon.Information)
             End If
@@ -280,7 +280,7 @@ Class frmFindStreetOrPlace
 
     End Sub
 
-    Private Sub DoFindAddress(ByVal sMatchString As String, ByVal bFuzzy As Boolean)
+    Private Sub DoFindStreetOrPlace(ByVal sMatchString As String, ByVal bFuzzy As Boolean)
 
         If Not oThread Is Nothing Then
             'already doing something

@@ -57,7 +57,7 @@ Partial Friend Class frmSimplePicker
 
     ' Closing event procedure
     ' Purpose----------- tidy up state information
-    Private Sub frmFindStreetOrPlace_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
+    Private Sub frmSimplePicker_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
         ' Releases the client and worker references when the form closes.
         Try
 
