@@ -82,11 +82,11 @@ namespace ArcMapHost
             // All toolbars share the host's one tool strip; each after the first starts with a separator.
             foreach (XElement toolbar in Children(arcMap, "Toolbars").SelectMany(t => Children(t, "Toolbar")))
             {
-                bool first = config.ToolbarItems.Count > 0;
+                bool separator = config.ToolbarItems.Count > 0;
                 foreach (XElement item in Children(toolbar, "Items").SelectMany(i => i.Elements()))
                 {
-                    config.ToolbarItems.Add(new ToolbarItem { RefId = Attr(item, "refID"), Separator = first || Attr(item, "separator") == "true" });
-                    first = false;
+                    config.ToolbarItems.Add(new ToolbarItem { RefId = Attr(item, "refID"), Separator = separator || Attr(item, "separator") == "true" });
+                    separator = false;
                 }
             }
             return config;

@@ -98,7 +98,7 @@ namespace ArcMapHost
     /// </summary>
     public class Map : IMap, IActiveView, IGraphicsContainer, IActiveViewEvents_Event
     {
-        private const double Dpi = 96;
+        internal const double Dpi = 96;
         private IEnvelope _extent = new EnvelopeClass();
         private int _next;
 
@@ -301,7 +301,7 @@ namespace ArcMapHost
         private void DrawMarker(Graphics g, IPoint point, ISimpleMarkerSymbol symbol)
         {
             PointF p = ToScreen(point);
-            float r = (float)(symbol == null ? 5 : symbol.Size * 96 / 72 / 2);
+            float r = (float)(symbol == null ? 5 : symbol.Size * Map.Dpi / 72 / 2);
             using (var brush = new SolidBrush(ToColor(symbol == null ? null : symbol.Color)))
             {
                 if (symbol != null && symbol.Style == esriSimpleMarkerStyle.esriSMSDiamond)
