@@ -906,8 +906,7 @@ namespace ZALLETIA.LocatorHub.Kernal
             string query = CreateReverseGeocodeQuery(queryCount);
             // The bounding box lets the query use an index. The squared radius is passed so the
             // query can compare squared distances without a square root.
-            DataTable queryResultRows = conn.ExecuteDataTable(query, point.X, point.Y, minx, miny, maxx, maxy, maximumSearchRadius * maximumSearchRadius);
-            return queryResultRows;
+            return conn.ExecuteDataTable(query, point.X, point.Y, minx, miny, maxx, maxy, maximumSearchRadius * maximumSearchRadius);
         }
 
         private MergeParameters _MergeParameters;

@@ -122,8 +122,7 @@ namespace ZALLETIA.LocatorHub.Client {
         public Point CentrePoint() {
             double x = _XMin + ((_XMax - _XMin) / 2);
             double y = _YMin + ((_YMax - _YMin) / 2);
-            Point returnValue = new Point(x, y);
-            return returnValue;
+            return new Point(x, y);
         }
     }
     #endregion

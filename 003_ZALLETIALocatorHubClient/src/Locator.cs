@@ -674,9 +674,7 @@ namespace ZALLETIA.LocatorHub.Client
 
                 // No reprojection. CoordinateSystem reports the locator's own system whatever the
                 // caller uses.
-                LocatorCapabilities c = _WebLocator.Capabilities(_LocatorID);
-
-                return c;
+                return _WebLocator.Capabilities(_LocatorID);
             }
         }
 

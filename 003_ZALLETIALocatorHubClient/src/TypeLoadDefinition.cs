@@ -76,8 +76,7 @@ namespace ZALLETIA.LocatorHub.Client
             get
             {
                 Assembly asm = Assembly.LoadFrom(Path.Combine(_AssemblyFolder, _AssemblyName));
-                Type t = asm.GetType(_TypeName, true, true);
-                return t;
+                return asm.GetType(_TypeName, true, true);
             }
         }
 

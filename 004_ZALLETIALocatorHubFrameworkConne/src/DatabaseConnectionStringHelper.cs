@@ -155,8 +155,7 @@ namespace ZALLETIA.LocatorHub.Framework.Connectivity
                 {
                     if ((UCase(Trim(split)).StartsWith("DATA SOURCE")))
                     {
-                        string retVal = split;
-                        this.SetAdditionalParameter("DataSource", ExtractSetting(retVal, "DATA SOURCE"));
+                        this.SetAdditionalParameter("DataSource", ExtractSetting(split, "DATA SOURCE"));
                     }
                 }
             }

@@ -137,8 +137,7 @@ namespace ZALLETIA.LocatorHub.Framework.Text
         /// <returns>The words without trailing Es</returns>
         private static string StripTrailingEs(string thewords)
         {
-            string aWorkingCopy = thewords;
-            string[] aParts = aWorkingCopy.Split(' ');
+            string[] aParts = thewords.Split(' ');
             string tmpString = "";
             foreach (string aWord in aParts)
             {

@@ -97,8 +97,7 @@ Public Class DriverDiscovery
         ' here we load the .dll and instantiate the publisher from its type name.
 
         Dim oAssembly As Assembly = System.Reflection.Assembly.LoadFrom(assemblyfilepath)
-        Dim oDrivPub As DriverPublisher = CType(oAssembly.CreateInstance(typename), DriverPublisher)
-        Return oDrivPub
+        Return CType(oAssembly.CreateInstance(typename), DriverPublisher)
     End Function
 
 
