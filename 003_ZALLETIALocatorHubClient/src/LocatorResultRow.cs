@@ -136,8 +136,6 @@ namespace ZALLETIA.LocatorHub.Client
                     _Values[i] = value.ToString();
                     break;
                 case LocatorColumnType.Point:
-                    // Boolean has a matching case in DecodeColumnType, so a Boolean column gets
-                    // the Boolean data type in a DataTable.
                     _Values[i] = (Point)value;
                     break;
                 case LocatorColumnType.Envelope:
