@@ -14,4 +14,4 @@ gazops=""
 mono stubs/GazOpsService/bin/Debug/GazOpsService.exe deploy >/dev/null
 mono stubs/GazOpsService/bin/Debug/GazOpsService.exe "${GAZOPS_PORT:-8790}" & gazops=$!
 trap '[ -n "$gazops" ] && kill "$gazops"' EXIT
-mono stubs/ArcMapHost/bin/Debug/ArcMapHost.exe "$@" 010_UniformGazetteerAddin/src/Config.esriaddinx 010_UniformGazetteerAddin/src/bin/Debug
+mono stubs/ArcMapHost/bin/Debug/ArcMapHost.exe "$@" UniformGazetteerAddin/src/Config.esriaddinx UniformGazetteerAddin/src/bin/Debug
