@@ -61,11 +61,7 @@ namespace ZALLETIA.LocatorHub.Kernal
                 return System.DBNull.Value;
             }
 
-            if (obj.ToString() == string.Empty)
-            {
-                return System.DBNull.Value;
-            }
-
+            // Empty or non-numeric text, such as a blank text field, is a database null too.
             if (obj is string && !obj.IsNumeric())
             {
                 return System.DBNull.Value;

@@ -305,59 +305,31 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
                         return inRow[_FamilyIdField].ToString();
                     }
             }
-            if (inField != null)
+            if (inField != null && inField.IsCompressedField(inColumnName))
             {
-                if (inField.IsCompressedField(inColumnName))
+                // When the row had no compressed column, a compressed column is read straight
+                // from the row only if its mapped field was actually selected.
+                if (compressedvalues == null)
                 {
-                    // When the row had no compressed column, a compressed column is read straight
-                    // from the row only if its mapped field was actually selected.
-                    if (compressedvalues == null)
+                    if (_Pairs.ContainsKey(inColumnName) && _FieldSelects.Contains(_Pairs[inColumnName]))
                     {
-                        if (_Pairs.ContainsKey(inColumnName) && _FieldSelects.Contains(_Pairs[inColumnName]))
-                        {
-                            return inRow[_Pairs[inColumnName]];
-                        }
-                        else
-                        {
-                            return DBNull.Value;
-                        }
-                    }
-                    else
-                    {
-                        return compressedvalues[inColumnName];
-                    }
-                }
-                else
-                {
-                    if (_Pairs.ContainsKey(inColumnName))
-                    {
-                        mappedcolumn = _Pairs[inColumnName];
-                        // Mappings starting with "@@" refer to parser matches, not database
-                        // columns, and yield DBNull when the parser recorded no match.
-                        if (mappedcolumn.StartsWith("@@"))
-                        {
-                            if (inParserMatches.ContainsKey(mappedcolumn))
-                            {
-                                return inParserMatches[mappedcolumn];
-                            }
-                            else
-                            {
-                                return DBNull.Value;
-                            }
-                        }
-                        return inRow[mappedcolumn];
+                        return inRow[_Pairs[inColumnName]];
                     }
                     else
                     {
                         return DBNull.Value;
                     }
                 }
+                else
+                {
+                    return compressedvalues[inColumnName];
+                }
             }
             else if (_Pairs.ContainsKey(inColumnName))
             {
-                // With no compressed field definition mapped names are read directly from the
-                // row, except "@@" mappings, which refer to parser matches as above.
                 mappedcolumn = _Pairs[inColumnName];
+                // Mappings starting with "@@" refer to parser matches, not database
+                // columns, and yield DBNull when the parser recorded no match.
                 if (mappedcolumn.StartsWith("@@"))
                 {
                     if (inParserMatches.ContainsKey(mappedcolumn))
