@@ -13,10 +13,10 @@ Public Class UserSafe
          End If
 
 
-         Dim s As System.IO.StreamReader = File.OpenText(System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "GazOps\" & applicationName & "\" & token))
-         Dim strdata As String = s.ReadToEnd
-         s.Close()
-         s = Nothing
+         Dim strdata As String
+         Using s As System.IO.StreamReader = File.OpenText(System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "GazOps\" & applicationName & "\" & token))
+            strdata = s.ReadToEnd
+         End Using
 
          Return strdata
       Catch ex As Exception
@@ -45,11 +45,10 @@ Public Class UserSafe
          'check the directory exists
          CreateApplicationDataFolderIfNotThere(applicationname)
 
-            Dim s As System.IO.StreamWriter = System.IO.File.CreateText( _
+            Using s As System.IO.StreamWriter = System.IO.File.CreateText( _
          System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "GazOps\" & applicationname & "\" & token))
         s.Write(thedata)
-        s.Close()
-        s = Nothing
+        End Using
     Catch ex As Exception
         'eat it
     End Try
