@@ -138,7 +138,7 @@ Public Class DriverDiscovery
         ' not caught here. They end the whole scan in ListInstalledGazopsDrivers.
         For Each oType In oAssembly.GetTypes
             If oType.FullName <> GetType(DriverPublisher).FullName Then
-                If oType.IsSubclassOf(GetType(DriverPublisher)) Then
+                If oType.IsSubclassOf(GetType(DriverPublisher)) AndAlso Not oType.IsAbstract Then
                     oDrivPub = CType(oAssembly.CreateInstance(oType.FullName), DriverPublisher)
                     ' Each publisher type gets its own item, so one DLL can add several. The
                     ' stored file path is what GetDriverPublisher later loads.
