@@ -53,6 +53,7 @@ Public Class StandardDialogs
         Else
             ShowPostcodeDialog = New GazDialogResult(GazDialogResult.OpResult.eCancelled)
         End If
+        frmPC.Dispose()
         frmPC = Nothing
         ' Processes window messages queued while the dialog closed before control returns to the
         ' caller.
@@ -83,6 +84,7 @@ Public Class StandardDialogs
         Else
             ShowPlaceDialog = New GazDialogResult(GazDialogResult.OpResult.eCancelled)
         End If
+        frmFind.Dispose()
         frmFind = Nothing
         Windows.Forms.Application.DoEvents()
     End Function
@@ -108,6 +110,7 @@ Public Class StandardDialogs
         Else
             ShowStreetDialog = New GazDialogResult(GazDialogResult.OpResult.eCancelled)
         End If
+        frmStreet.Dispose()
         frmStreet = Nothing
         Windows.Forms.Application.DoEvents()
     End Function
@@ -132,6 +135,7 @@ Public Class StandardDialogs
         Else
             ShowAddressDialog = New GazDialogResult(GazDialogResult.OpResult.eCancelled)
         End If
+        frmFind.Dispose()
         frmFind = Nothing
         Windows.Forms.Application.DoEvents()
     End Function
@@ -192,6 +196,7 @@ Public Class StandardDialogs
             End With
         End If
 endHere:
+        frmProc.Dispose()
         frmProc = Nothing
         LookupPostcode = OpRes
     End Function
@@ -219,6 +224,7 @@ endHere:
         OpRes = frmProc.OperationResult
         ' Only OperationResult is needed after the processing dialog closes, so the form is
         ' released here.
+        frmProc.Dispose()
         frmProc = Nothing
         If OpRes.ResultCode = GazDialogResult.OpResult.eCancelled Then
             GoTo endHere
@@ -251,6 +257,7 @@ endHere:
                     Else
                         OpRes = frm.MatchResult
                     End If
+                    frm.Dispose()
                     frm = Nothing
                 Else
                     Select Case .SelectSingleNode("//OPERATION_RESULT").InnerText
@@ -299,6 +306,7 @@ endHere:
         End If
         Dim OpRes As GazDialogResult
         OpRes = frmProc.OperationResult
+        frmProc.Dispose()
         frmProc = Nothing
         If OpRes.ResultCode = GazDialogResult.OpResult.eCancelled Then
             GoTo endHere
@@ -327,6 +335,7 @@ endHere:
                     Else
                         OpRes = frm.MatchResult
                     End If
+                    frm.Dispose()
                     frm = Nothing
                 Else
                     Select Case .SelectSingleNode("//OPERATION_RESULT").InnerText
@@ -398,6 +407,7 @@ endHere:
                     Else
                         OpRes = frm.MatchResult
                     End If
+                    frm.Dispose()
                     frm = Nothing
                 Else
                     Select Case .SelectSingleNode("//OPERATION_RESULT").InnerText
@@ -418,6 +428,7 @@ endHere:
             End With
         End If
 endHere:
+        frmProc.Dispose()
         frmProc = Nothing
         LookupAddress = OpRes
     End Function
@@ -438,6 +449,7 @@ endHere:
             xmlOut.LoadXml(GazListConfigXML.OuterXml)
         End If
         frmGazManage = New frmGazManager
+        frmGazManage.Text = sDialogCaption
         frmGazManage.HelpConnector = mHelp
         frmGazManage.ErrorConnector = mErrSink
         frmGazManage.UsingApplicationStorageFolder = msUsingAppFolderStorageName
@@ -449,6 +461,7 @@ endHere:
             frmRes = frmGazManage.ShowDialog()
         End If
         ShowGazetteerManagerDialog = frmGazManage.GazXML
+        frmGazManage.Dispose()
     End Function
     ''' <summary>
     ''' Returns the configured gazetteer XML on OK, or Nothing on any other close.
@@ -485,6 +498,7 @@ endHere:
         Else
             ShowGazetteerConfigureDialog = Nothing
         End If
+        frmConfGaz.Dispose()
     End Function
     ''' <summary>
     ''' Builds a web-service client when LINKED_SERVICE is true. Otherwise it loads a local driver
