@@ -199,6 +199,7 @@ Partial Friend Class frmAddress
         Call fprocessing.ShowDialog(Me)
         matchress = fprocessing.OperationResult
 
+        fprocessing.Dispose()
         fprocessing = Nothing
 
         ' This clears mDom before checking the outcome, so a cancelled or failed search ends in
@@ -493,11 +494,13 @@ Partial Friend Class frmAddress
             Call fproc.ShowDialog(Me)
             matchresult = fproc.OperationResult
 
+            fproc.Dispose()
             fproc = Nothing
 
-            ' On cancel mDom still holds the last result, so the view is redrawn from it. The
-            ' criteria fields already hold the new values.
+            ' On cancel mDom is cleared, so the view ends empty. The criteria fields already hold
+            ' the new values, which the last result does not match.
             If matchresult.ResultCode = GazDialogResult.OpResult.eCancelled Then
+                mDom = Nothing
                 ConfigureViewBasedOnResult()
             ElseIf matchresult.ResultCode = GazDialogResult.OpResult.eRawXML Then
                 mDom = matchresult.ResultXML
