@@ -85,6 +85,7 @@ Partial Friend Class frmConfigureGaz
 
         'This call is required by the Windows Form Designer.
         InitializeComponent()
+        Me.msUsingAppStorageFolder = sUsingAppStorageFolder
         moURLs = URLHistory.LoadURLHistory("urllist.dat", sUsingAppStorageFolder)
         If moURLs Is Nothing Then
             moURLs = New URLHistory()
@@ -274,7 +275,7 @@ Partial Friend Class frmConfigureGaz
                         mDVC = ZALLETIA.GazOps.Framework.Discovery.DriverDiscovery.GetDriverPublisher( _
                             moDriverListItem.TypeName, _
                             moDriverListItem.AssemblyPath)
-                        mDCHash.Add(Me.mDVC, moDriverListItem.Name)
+                        mDCHash.Add(moDriverListItem.Name, Me.mDVC)
                     End If
                 Else
                     mDVC = ZALLETIA.GazOps.Framework.Discovery.DriverDiscovery.GetDriverPublisher( _
@@ -335,7 +336,7 @@ Partial Friend Class frmConfigureGaz
                 DoLabelUI()
                 Exit Sub
             End If
-            If Me.cboGaz.SelectedText = Me.kNofFound Then
+            If Me.cboGaz.Text = Me.kNofFound Then
                 Me.btOK.Enabled = False
                 Me.lblDescription.Text = ""
                 Me.lblRestriction.Text = ""
@@ -401,6 +402,7 @@ Partial Friend Class frmConfigureGaz
         frmProcess.WorkToDo = instruct
         frmProcess.ShowDialog(Me)
         DoThreadedWork = frmProcess.OperationResult
+        frmProcess.Dispose()
 
     End Function
     Private Sub cboGaz_SelectedValueChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles cboGaz.SelectedValueChanged
@@ -596,6 +598,8 @@ Partial Friend Class frmConfigureGaz
             End If
         Catch ex As Exception
 
+        Finally
+            If Not r1 Is Nothing Then r1.Close()
         End Try
     End Sub
     Private Sub RebindURLlist()
