@@ -319,6 +319,7 @@ Class frmFindStreetOrPlace
         oProcessing.ShowDialog(Me)
         Dim orr As GazDialogResult
         orr = oProcessing.OperationResult
+        oProcessing.Dispose()
         oProcessing = Nothing
         ' Each handled outcome re-enables the controls that SetUIState(True) disabled above.
         If orr.ResultCode = GazDialogResult.OpResult.eCancelled Then
@@ -327,7 +328,13 @@ Class frmFindStreetOrPlace
 
         ElseIf orr.ResultCode = GazDialogResult.OpResult.eRawXML Then
 
-            Me.DoNextGazStep(orr.ResultXML)
+            Try
+                Me.DoNextGazStep(orr.ResultXML)
+            Catch
+                Me.ClearResult()
+                Me.SetUIState(False)
+                Throw
+            End Try
 
         ElseIf orr.ResultCode = GazDialogResult.OpResult.eErrorOccured Then
             Me.HandleUIError(orr.ErrorMessage, orr.ErrorStack)
@@ -372,6 +379,7 @@ Class frmFindStreetOrPlace
         oProcessing.ShowDialog(Me)
         Dim orr As GazDialogResult
         orr = oProcessing.OperationResult
+        oProcessing.Dispose()
         oProcessing = Nothing
         If orr.ResultCode = GazDialogResult.OpResult.eCancelled Then
             SetUIState(False)
@@ -558,10 +566,10 @@ Class frmFindStreetOrPlace
         ' The XPath starts with "//", so it searches the whole response rather than the last
         ' entry, and one flag covers every entry in the list. If there is no COORDINATES element,
         ' the flag keeps its value from the previous search.
-        If oNode.SelectSingleNode("//COORDINATES") Is Nothing = False Then
+        If oXML.DocumentElement.SelectSingleNode("//COORDINATES") Is Nothing = False Then
             ' "fetch" means the pick list carries no coordinates, so activating an entry must run
             ' a second fetch call before a result can be returned.
-            If oNode.SelectSingleNode("//COORDINATES").InnerText = "fetch" Then
+            If oXML.DocumentElement.SelectSingleNode("//COORDINATES").InnerText = "fetch" Then
                 mbRequiresFetch = True
             Else
                 mbRequiresFetch = False
@@ -583,7 +591,7 @@ Class frmFindStreetOrPlace
     Private Function FormatScore(ByVal thescore As String) As String
         ' The score is parsed as a Double and rounded to a whole number, e.g. "87.6" becomes "88".
         ' Text that does not parse throws.
-        Return Format(CDbl(thescore), "0")
+        Return Format(Double.Parse(thescore, System.Globalization.CultureInfo.InvariantCulture), "0")
     End Function
 
     Private Sub butOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butOK.Click
@@ -641,7 +649,7 @@ Class frmFindStreetOrPlace
                 dtest = oNode.SelectSingleNode("SCORE").InnerText
 
 
-                mdTempScore = CDbl(dtest)
+                mdTempScore = Double.Parse(dtest, System.Globalization.CultureInfo.InvariantCulture)
                 ' The fetch is keyed by the entry's IDENTITY child, not by the id attribute that
                 ' was used to find the node.
                 Me.DoFetchRecord(oNode.SelectSingleNode("IDENTITY").InnerText, mdTempScore)
