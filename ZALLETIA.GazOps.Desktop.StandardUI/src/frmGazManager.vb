@@ -261,6 +261,7 @@ Friend Class frmGazManager
            ' GAZ_LOCALNAME.
            Me.BindExistingData(thizNode.SelectSingleNode("GAZ_LOCALNAME").InnerText)
        End If
+       frmGazService.Dispose()
    End Sub
 #End Region
 
@@ -291,6 +292,7 @@ Friend Class frmGazManager
            root.InnerXml = root.InnerXml & bootGazXML.DocumentElement.OuterXml
            Me.BindExistingData(localNameNode.InnerText)
        End If
+       frmGazService.Dispose()
    End Sub
 
    ''' <summary>
