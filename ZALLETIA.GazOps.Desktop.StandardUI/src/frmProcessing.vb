@@ -114,6 +114,7 @@ Partial Friend Class frmProcessing
             ' throws.
             mResult = New GazDialogResult(GazDialogResult.OpResult.eCancelled)
 
+            tmrFinished.Stop()
             Me.Close()
         End Try
     End Sub
@@ -127,6 +128,7 @@ Partial Friend Class frmProcessing
             If bCanClose = True Then
                 Dim oTimeSpan As TimeSpan = Now.Subtract(sStartTime)
                 If oTimeSpan.TotalMilliseconds > 1000 Then
+                    tmrFinished.Stop()
                     Me.DialogResult = Windows.Forms.DialogResult.OK
                     Me.Close()
                 End If
