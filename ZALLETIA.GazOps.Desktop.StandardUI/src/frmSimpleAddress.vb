@@ -26,6 +26,8 @@ Friend Class frmSimpleAddress
     ''' </summary>
     Dim mSingleSelect As String
     Dim mQueryReference As String
+    Dim mPrevSelectCriteria As String
+    Dim mPrevSingleSelect As String
     ''' <summary>
     ''' Cached result documents keyed by GetHashKey. Nothing in the class ever removes them.
     ''' </summary>
@@ -311,6 +313,8 @@ Friend Class frmSimpleAddress
 
     Private Sub btPrevious_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btPrevious.Click
         Try
+            mPrevSelectCriteria = mSelectCriteria
+            mPrevSingleSelect = mSingleSelect
             ' A single select is only ever set from a FINAL entry, the deepest level, so it is
             ' stepped back before any pick criteria.
             If mSingleSelect <> "" Then
@@ -356,9 +360,12 @@ Friend Class frmSimpleAddress
             Dim resX As GazDialogResult
             oFrmProcess.ShowDialog(Me)
             resX = oFrmProcess.OperationResult
+            oFrmProcess.Dispose()
             oFrmProcess = Nothing
-            ' On cancel the previous mDom is redrawn as it was.
+            ' On cancel the previous drill state is restored and the previous mDom is redrawn as it was.
             If resX.ResultCode = GazDialogResult.OpResult.eCancelled Then
+                mSelectCriteria = mPrevSelectCriteria
+                mSingleSelect = mPrevSingleSelect
                 ConfigureViewBasedOnResult()
             ElseIf resX.ResultCode = GazDialogResult.OpResult.eRawXML Then
                 mDom = resX.ResultXML
@@ -387,6 +394,8 @@ Friend Class frmSimpleAddress
             If lstPickList.SelectedItems.Count = 0 Then
                 Exit Sub
             End If
+            mPrevSelectCriteria = mSelectCriteria
+            mPrevSingleSelect = mSingleSelect
             myId = CType(lstPickList.SelectedItems.Item(0).Tag, String)
             ' This undoes the two-character suffix added when the list was filled, leaving the
             ' PICK_LIST_ENTRY id.
