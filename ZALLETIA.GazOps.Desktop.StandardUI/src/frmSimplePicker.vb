@@ -173,6 +173,7 @@ Partial Friend Class frmSimplePicker
         formHost.ShowDialog(Me)
 
         Dim res As GazDialogResult = formHost.OperationResult
+        formHost.Dispose()
         formHost = Nothing
 
         ' Each outcome except a raw XML reply re-enables OK here. A raw reply leaves that to
@@ -385,7 +386,7 @@ Partial Friend Class frmSimplePicker
 
         For Each oEntry In oXML.DocumentElement.SelectNodes("//PICK_LIST_ENTRY")
             ' The score is rounded to a whole number for display, e.g. "87.6" shows as "  88".
-            ' CDbl parses with the current culture's number format.
+            ' The score is parsed with the invariant culture's number format.
             oItem = New ListViewItem("  " + Me.FormatScore(oEntry.SelectSingleNode("SCORE").InnerText), 0)
 
             oItem.SubItems.Add(oEntry.SelectSingleNode("DESCRIPTION").InnerText)
@@ -400,8 +401,8 @@ Partial Friend Class frmSimplePicker
         ' The //COORDINATES path searches from the document root, so the first COORDINATES node in
         ' the whole reply sets fetch mode for every entry. If there is none, mbRequiresFetch keeps
         ' its previous value.
-        If oEntry.SelectSingleNode("//COORDINATES") Is Nothing = False Then
-            If oEntry.SelectSingleNode("//COORDINATES").InnerText = "fetch" Then
+        If oXML.SelectSingleNode("//COORDINATES") Is Nothing = False Then
+            If oXML.SelectSingleNode("//COORDINATES").InnerText = "fetch" Then
                 mbRequiresFetch = True
             Else
                 mbRequiresFetch = False
@@ -420,7 +421,7 @@ Partial Friend Class frmSimplePicker
     End Sub
 
     Private Function FormatScore(ByVal thescore As String) As String
-        Return Format(CDbl(thescore), "0")
+        Return Format(Double.Parse(thescore, System.Globalization.CultureInfo.InvariantCulture), "0")
     End Function
 
     Private Sub butOK_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles butOK.Click
@@ -470,7 +471,7 @@ Partial Friend Class frmSimplePicker
                 Me.Close()
                 Exit Sub
             Else
-                mdTempScore = CDbl(oEntry.SelectSingleNode("SCORE").InnerText)
+                mdTempScore = Double.Parse(oEntry.SelectSingleNode("SCORE").InnerText, System.Globalization.CultureInfo.InvariantCulture)
                 ' The fetch is keyed on the entry's IDENTITY element, not on the id attribute used
                 ' to find the entry.
                 DoFetchRecord(oEntry.SelectSingleNode("IDENTITY").InnerText, mdTempScore)
