@@ -146,6 +146,7 @@ Partial Friend Class frmPostcode
         oFrmWait.ShowDialog(Me)
 
         Dim result As GazDialogResult = oFrmWait.OperationResult
+        oFrmWait.Dispose()
         oFrmWait = Nothing
 
         ' Cancel leaves this dialog open with no message. Result codes not listed here are also
