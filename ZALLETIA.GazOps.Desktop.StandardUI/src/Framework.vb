@@ -320,9 +320,9 @@ Public Class GazDialogResult
                 ' plain-text address.
                 mFields.Remove("GAZOPS_FORMATTED_ADDRESS")
                 mFields.Add("GAZOPS_FORMATTED_ADDRESS", msFormattedAddress)
-                ' CDbl converts using the current culture. It throws on an empty or non-numeric
-                ' score, and that error propagates out of the constructor.
-                mdMatchScore = CDbl(mFields.Item("GAZOPS_SCORE").FieldValue)
+                ' The score is read with the invariant culture, as the service writes it. It throws
+                ' on an empty or non-numeric score, and that error propagates out of the constructor.
+                mdMatchScore = Double.Parse(mFields.Item("GAZOPS_SCORE").FieldValue, System.Globalization.CultureInfo.InvariantCulture)
                 msUniqueID = mFields.Item("GAZOPS_UNIQUE_ID").FieldValue
                 MakePoint(mFields.Item("GAZOPS_EASTING").FieldValue, mFields.Item("GAZOPS_NORTHING").FieldValue)
                 MakeEnvelopeIfExists()
@@ -362,7 +362,7 @@ Public Class GazDialogResult
                 ' The service marks line breaks with "!![LF]!!". For example, "High
                 ' St!![LF]!!Town" becomes two lines.
                 msFormattedAddress = Replace(mFields.Item("DESCRIPTION").FieldValue, "!![LF]!!", ControlChars.NewLine)
-                mdMatchScore = CDbl(mFields.Item("SCORE").FieldValue)
+                mdMatchScore = Double.Parse(mFields.Item("SCORE").FieldValue, System.Globalization.CultureInfo.InvariantCulture)
                 msUniqueID = mFields.Item("IDENTITY").FieldValue
                 MakeEnvelopeIfExists()
                 MakePoint(mFields.Item("GAZOPS_EASTING").FieldValue, mFields.Item("GAZOPS_NORTHING").FieldValue)
@@ -374,7 +374,7 @@ Public Class GazDialogResult
                     mFields.Add(fieldNode.Name, fieldNode.InnerText)
                 Next
                 msFormattedAddress = Replace(mFields.Item("DESCRIPTION").FieldValue, "!![LF]!!", ControlChars.NewLine)
-                mdMatchScore = CDbl(mFields.Item("SCORE").FieldValue)
+                mdMatchScore = Double.Parse(mFields.Item("SCORE").FieldValue, System.Globalization.CultureInfo.InvariantCulture)
                 msUniqueID = mFields.Item("IDENTITY").FieldValue
                 MakeEnvelopeIfExists()
                 MakePoint(mFields.Item("GAZOPS_EASTING").FieldValue, mFields.Item("GAZOPS_NORTHING").FieldValue)
@@ -511,10 +511,10 @@ Public Class GazDialogResult
         Try
             Dim er As New ZALLETIA.GazOps.Framework.GazopsCore.GazopsEnvelope
             er = New ZALLETIA.GazOps.Framework.GazopsCore.GazopsEnvelope()
-            er.MinX = CDbl(Fields.Item("GAZOPS_MINX").FieldValue)
-            er.MaxX = CDbl(Fields.Item("GAZOPS_MAXX").FieldValue)
-            er.MinY = CDbl(Fields.Item("GAZOPS_MINY").FieldValue)
-            er.MaxY = CDbl(Fields.Item("GAZOPS_MAXY").FieldValue)
+            er.MinX = Double.Parse(Fields.Item("GAZOPS_MINX").FieldValue, System.Globalization.CultureInfo.InvariantCulture)
+            er.MaxX = Double.Parse(Fields.Item("GAZOPS_MAXX").FieldValue, System.Globalization.CultureInfo.InvariantCulture)
+            er.MinY = Double.Parse(Fields.Item("GAZOPS_MINY").FieldValue, System.Globalization.CultureInfo.InvariantCulture)
+            er.MaxY = Double.Parse(Fields.Item("GAZOPS_MAXY").FieldValue, System.Globalization.CultureInfo.InvariantCulture)
             mLocEnv = er
         Catch ex As Exception
             mLocEnv = Nothing
@@ -522,12 +522,12 @@ Public Class GazDialogResult
     End Sub
     ''' <summary>
     ''' If either coordinate is empty, Location stays Nothing. A non-empty, non-numeric value still
-    ''' throws from CDbl.
+    ''' throws from Double.Parse.
     ''' </summary>
     Private Sub MakePoint(ByVal easting As String, ByVal northing As String)
         If easting = "" Or northing = "" Then
         Else
-            mLocation = New ZALLETIA.GazOps.Framework.GazopsCore.GazopsPoint(CDbl(easting), CDbl(northing))
+            mLocation = New ZALLETIA.GazOps.Framework.GazopsCore.GazopsPoint(Double.Parse(easting, System.Globalization.CultureInfo.InvariantCulture), Double.Parse(northing, System.Globalization.CultureInfo.InvariantCulture))
         End If
     End Sub
 End Class

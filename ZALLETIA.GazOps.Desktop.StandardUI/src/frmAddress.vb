@@ -250,8 +250,8 @@ Partial Friend Class frmAddress
     Private Function FormatScore(ByVal thescore As String) As String
 
         ' This rounds the score to a whole percent, so "87.6" shows as "88". Text that is not
-        ' numeric makes CDbl throw.
-        Return Format(CDbl(thescore), "0")
+        ' numeric makes the parse throw.
+        Return Format(Double.Parse(thescore, System.Globalization.CultureInfo.InvariantCulture), "0")
 
     End Function
 

@@ -143,7 +143,7 @@ Friend Class frmSimpleAddress
     Private Function FormatScore(ByVal thescore As String) As String
         ' The score is rounded to a whole percentage, for example "87.6" becomes "88". Text that
         ' is not numeric throws.
-        Return Format(CDbl(thescore), "0")
+        Return Format(Double.Parse(thescore, System.Globalization.CultureInfo.InvariantCulture), "0")
     End Function
 
 
