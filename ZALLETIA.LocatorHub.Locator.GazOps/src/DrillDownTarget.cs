@@ -1,5 +1,6 @@
 #pragma warning disable 1591
 using System;
+using System.Globalization;
 using System.Data;
 using System.Xml;
 using ZALLETIA.GazOps.Framework.GazopsCore;
@@ -392,7 +393,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                             return result;
                         }
                         result.TypeOfResult = MatchResultCodes.SingleMatch;
-                        result.MatchedRecordScore = Convert.ToDouble(dom.SelectSingleNode("//ADDRESS_MATCH/F[N='GAZOPS_SCORE']/V").InnerText);
+                        result.MatchedRecordScore = Convert.ToDouble(dom.SelectSingleNode("//ADDRESS_MATCH/F[N='GAZOPS_SCORE']/V").InnerText, CultureInfo.InvariantCulture);
                         result.MatchedRecord = ConvertDataRowToMatchedRecord(fetched.Rows[0]);
                         return result;
 
@@ -467,7 +468,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                         foreach (XmlNode candidate in dom.SelectNodes("//PICK_LIST_ENTRY"))
                         {
 
-                            PickItem item = new PickItem(Convert.ToDouble(candidate.SelectSingleNode("SCORE").InnerText),
+                            PickItem item = new PickItem(Convert.ToDouble(candidate.SelectSingleNode("SCORE").InnerText, CultureInfo.InvariantCulture),
                                                          candidate.SelectSingleNode("DESCRIPTION").InnerText,
                                                          counter,
                                                          (!Convert.ToBoolean(candidate.SelectSingleNode("FINAL").InnerText)));
@@ -624,27 +625,27 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                             row["LOCATOR_DESCRIPTION"] = tempInsert;
                             break;
                         case "GAZOPS_MINX":
-                            try { MinX = Convert.ToDouble(node.SelectSingleNode("V").InnerText); }
+                            try { MinX = Convert.ToDouble(node.SelectSingleNode("V").InnerText, CultureInfo.InvariantCulture); }
                             catch (Exception) { }
                             break;
                         case "GAZOPS_MAXX":
-                            try { MaxX = Convert.ToDouble(node.SelectSingleNode("V").InnerText); }
+                            try { MaxX = Convert.ToDouble(node.SelectSingleNode("V").InnerText, CultureInfo.InvariantCulture); }
                             catch (Exception) { }
                             break;
                         case "GAZOPS_MINY":
-                            try { MinY = Convert.ToDouble(node.SelectSingleNode("V").InnerText); }
+                            try { MinY = Convert.ToDouble(node.SelectSingleNode("V").InnerText, CultureInfo.InvariantCulture); }
                             catch (Exception) { }
                             break;
                         case "GAZOPS_MAXY":
-                            try { MaxY = Convert.ToDouble(node.SelectSingleNode("V").InnerText); }
+                            try { MaxY = Convert.ToDouble(node.SelectSingleNode("V").InnerText, CultureInfo.InvariantCulture); }
                             catch (Exception) { }
                             break;
                         case "GAZOPS_EASTING":
-                            try { Eastings = Convert.ToDouble(node.SelectSingleNode("V").InnerText); }
+                            try { Eastings = Convert.ToDouble(node.SelectSingleNode("V").InnerText, CultureInfo.InvariantCulture); }
                             catch (Exception) { }
                             break;
                         case "GAZOPS_NORTHING":
-                            try { Northings = Convert.ToDouble(node.SelectSingleNode("V").InnerText); }
+                            try { Northings = Convert.ToDouble(node.SelectSingleNode("V").InnerText, CultureInfo.InvariantCulture); }
                             catch (Exception) { }
                             break;
                         default:
@@ -751,7 +752,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                             result = new GeocodeResult();
                             result.GeocodedRecordScore = 100;
                             result.TypeOfResult = GeoCodeResultCodes.GeocodeSuccessful;
-                            result.GeocodedLocation = (Point)MakePoint(Convert.ToDouble(document.SelectSingleNode("//GAZOPS_EASTING").InnerText), Convert.ToDouble(document.SelectSingleNode("//GAZOPS_NORTHING").InnerText));
+                            result.GeocodedLocation = (Point)MakePoint(Convert.ToDouble(document.SelectSingleNode("//GAZOPS_EASTING").InnerText, CultureInfo.InvariantCulture), Convert.ToDouble(document.SelectSingleNode("//GAZOPS_NORTHING").InnerText, CultureInfo.InvariantCulture));
                             return result;
                         case "Invalid Security Token":
                             result = new GeocodeResult();

@@ -1,4 +1,5 @@
 using System;
+using System.Globalization;
 using System.Data;
 using System.Xml;
 using ZALLETIA.LocatorHub.Kernal;
@@ -400,8 +401,8 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             //Add the point geometry
             if (!String.IsNullOrEmpty(xmlResult.SelectSingleNode("//GAZOPS_EASTING").InnerText) && !String.IsNullOrEmpty(xmlResult.SelectSingleNode("//GAZOPS_NORTHING").InnerText))
             {
-                lastRow["LOCATOR_POINT"] = base.MakePoint(Convert.ToDouble(xmlResult.SelectSingleNode("//GAZOPS_EASTING").InnerText), Convert.ToDouble(xmlResult.SelectSingleNode("//GAZOPS_NORTHING").InnerText));
-                lastRow["LOCATOR_ENVELOPE"] = base.MakeEnvelope(Convert.ToDouble(xmlResult.SelectSingleNode("//GAZOPS_EASTING").InnerText), Convert.ToDouble(xmlResult.SelectSingleNode("//GAZOPS_NORTHING").InnerText), Convert.ToDouble(xmlResult.SelectSingleNode("//GAZOPS_EASTING").InnerText), Convert.ToDouble(xmlResult.SelectSingleNode("//GAZOPS_NORTHING").InnerText));
+                lastRow["LOCATOR_POINT"] = base.MakePoint(Convert.ToDouble(xmlResult.SelectSingleNode("//GAZOPS_EASTING").InnerText, CultureInfo.InvariantCulture), Convert.ToDouble(xmlResult.SelectSingleNode("//GAZOPS_NORTHING").InnerText, CultureInfo.InvariantCulture));
+                lastRow["LOCATOR_ENVELOPE"] = base.MakeEnvelope(Convert.ToDouble(xmlResult.SelectSingleNode("//GAZOPS_EASTING").InnerText, CultureInfo.InvariantCulture), Convert.ToDouble(xmlResult.SelectSingleNode("//GAZOPS_NORTHING").InnerText, CultureInfo.InvariantCulture), Convert.ToDouble(xmlResult.SelectSingleNode("//GAZOPS_EASTING").InnerText, CultureInfo.InvariantCulture), Convert.ToDouble(xmlResult.SelectSingleNode("//GAZOPS_NORTHING").InnerText, CultureInfo.InvariantCulture));
             }
             else
             {
@@ -426,7 +427,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                     case ("GAZOPS_MINX"):
                         try
                         {
-                            mnx = Convert.ToDouble(fieldNode.SelectSingleNode("V").InnerText);
+                            mnx = Convert.ToDouble(fieldNode.SelectSingleNode("V").InnerText, CultureInfo.InvariantCulture);
                         }
                         catch (Exception) { }
                         continue;
@@ -434,7 +435,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                     case ("GAZOPS_MAXX"):
                         try
                         {
-                            mxx = Convert.ToDouble(fieldNode.SelectSingleNode("V").InnerText);
+                            mxx = Convert.ToDouble(fieldNode.SelectSingleNode("V").InnerText, CultureInfo.InvariantCulture);
                         }
                         catch (Exception) { }
                         continue;
@@ -442,7 +443,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                     case ("GAZOPS_MINY"):
                         try
                         {
-                            mny = Convert.ToDouble(fieldNode.SelectSingleNode("V").InnerText);
+                            mny = Convert.ToDouble(fieldNode.SelectSingleNode("V").InnerText, CultureInfo.InvariantCulture);
                         }
                         catch (Exception) { }
                         continue;
@@ -450,7 +451,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                     case ("GAZOPS_MAXY"):
                         try
                         {
-                            mxy = Convert.ToDouble(fieldNode.SelectSingleNode("V").InnerText);
+                            mxy = Convert.ToDouble(fieldNode.SelectSingleNode("V").InnerText, CultureInfo.InvariantCulture);
                         }
                         catch (Exception) { }
                         continue;
@@ -588,7 +589,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                      case ("GAZOPS_MINX"):
                          try
                          {
-                             mnx = Convert.ToDouble(fieldNode.SelectSingleNode("V").InnerText);
+                             mnx = Convert.ToDouble(fieldNode.SelectSingleNode("V").InnerText, CultureInfo.InvariantCulture);
                          }
                          catch (Exception) { }
                          continue;
@@ -596,7 +597,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                      case ("GAZOPS_MAXX"):
                          try
                          {
-                             mxx = Convert.ToDouble(fieldNode.SelectSingleNode("V").InnerText);
+                             mxx = Convert.ToDouble(fieldNode.SelectSingleNode("V").InnerText, CultureInfo.InvariantCulture);
                          }
                          catch (Exception) { }
                          continue;
@@ -604,7 +605,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                      case ("GAZOPS_MINY"):
                          try
                          {
-                             mny = Convert.ToDouble(fieldNode.SelectSingleNode("V").InnerText);
+                             mny = Convert.ToDouble(fieldNode.SelectSingleNode("V").InnerText, CultureInfo.InvariantCulture);
                          }
                          catch (Exception) { }
                          continue;
@@ -612,7 +613,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                      case ("GAZOPS_MAXY"):
                          try
                          {
-                             mxy = Convert.ToDouble(fieldNode.SelectSingleNode("V").InnerText);
+                             mxy = Convert.ToDouble(fieldNode.SelectSingleNode("V").InnerText, CultureInfo.InvariantCulture);
                          }
                          catch (Exception) { }
                          continue;
@@ -627,7 +628,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                      case ("GAZOPS_EASTING"):
                          try
                          {
-                             hx = Convert.ToDouble(fieldNode.SelectSingleNode("V").InnerText);
+                             hx = Convert.ToDouble(fieldNode.SelectSingleNode("V").InnerText, CultureInfo.InvariantCulture);
                          }
                          catch (Exception) { }
                          continue;
@@ -635,7 +636,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                      case ("GAZOPS_NORTHING"):
                          try
                          {
-                             hy = Convert.ToDouble(fieldNode.SelectSingleNode("V").InnerText);
+                             hy = Convert.ToDouble(fieldNode.SelectSingleNode("V").InnerText, CultureInfo.InvariantCulture);
                          }
                          catch (Exception) { }
                          continue;

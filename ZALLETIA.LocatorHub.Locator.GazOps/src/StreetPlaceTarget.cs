@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using ZALLETIA.LocatorHub.Kernal;
 using ZALLETIA.LocatorHub.Client;
+using System.Globalization;
 using System.Data;
 using System.Xml;
 using ZALLETIA.LocatorHub.Kernal.Diagnostics;
@@ -350,7 +351,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                         row["LOCATOR_ENVELOPE"] = DBNull.Value;
                         
                         // Unique GazOps Properties. E.g. Score
-                        row["GAZOPS_SCORE"] = Convert.ToDouble(node.SelectSingleNode("SCORE").InnerText);
+                        row["GAZOPS_SCORE"] = Convert.ToDouble(node.SelectSingleNode("SCORE").InnerText, CultureInfo.InvariantCulture);
 
                         // Add row to datatable
                         rtn.Rows.Add(row);
@@ -512,37 +513,37 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                     case "GAZOPS_MINX":
                         // A value that will not parse leaves the coordinate at -1, so the point or
                         // envelope is just left out.
-                        try { MinX = Convert.ToDouble(node.SelectSingleNode("V").InnerText); }
+                        try { MinX = Convert.ToDouble(node.SelectSingleNode("V").InnerText, CultureInfo.InvariantCulture); }
                         catch (Exception) 
                         {
                         }
                         break;
                     case "GAZOPS_MAXX":
-                        try { MaxX = Convert.ToDouble(node.SelectSingleNode("V").InnerText); }
+                        try { MaxX = Convert.ToDouble(node.SelectSingleNode("V").InnerText, CultureInfo.InvariantCulture); }
                         catch (Exception)
                         {
                         }
                         break;
                     case "GAZOPS_MINY":
-                        try { MinY = Convert.ToDouble(node.SelectSingleNode("V").InnerText); }
+                        try { MinY = Convert.ToDouble(node.SelectSingleNode("V").InnerText, CultureInfo.InvariantCulture); }
                         catch (Exception)
                         {
                         }
                         break;
                     case "GAZOPS_MAXY":
-                        try { MaxY = Convert.ToDouble(node.SelectSingleNode("V").InnerText); }
+                        try { MaxY = Convert.ToDouble(node.SelectSingleNode("V").InnerText, CultureInfo.InvariantCulture); }
                         catch (Exception)
                         {
                         }
                         break;
                     case "GAZOPS_EASTING":
-                        try { Easting = Convert.ToDouble(node.SelectSingleNode("V").InnerText); }
+                        try { Easting = Convert.ToDouble(node.SelectSingleNode("V").InnerText, CultureInfo.InvariantCulture); }
                         catch (Exception)
                         {
                         }
                         break;
                     case "GAZOPS_NORTHING":
-                        try { Northing = Convert.ToDouble(node.SelectSingleNode("V").InnerText); }
+                        try { Northing = Convert.ToDouble(node.SelectSingleNode("V").InnerText, CultureInfo.InvariantCulture); }
                         catch (Exception)
                         {
                         }
