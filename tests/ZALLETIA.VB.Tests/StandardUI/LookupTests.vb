@@ -38,6 +38,21 @@ Public Class LookupTests
         Assert.Equal("P002", res.UniqueID)
         Assert.Equal("940", res.Fields.Item("POPULATION").FieldValue)
         Assert.Equal(454600.0, res.Location.Easting)
+
+        ' A data set with a decimal coordinate, read where the culture writes a decimal comma
+        Dim data As String = IO.Path.Combine(IO.Path.GetTempPath(), "decimal-gazetteer.xml")
+        IO.File.WriteAllText(data, "<GAZETTEER_DATA><PLACE id=""P1"" name=""Ormbury"" type=""Town"" population=""1"" e=""452300.5"" n=""318400.25"" minx=""452000.5"" miny=""318000"" maxx=""452600"" maxy=""318800""/></GAZETTEER_DATA>")
+        Dim config As Xml.XmlDocument = LocalConfig()
+        config.SelectSingleNode("//CONFIG").InnerXml = "<PROPERTY_GROUP name=""DATA""><PROPERTY name=""DATA_FILE"">" & data & "</PROPERTY></PROPERTY_GROUP>"
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            res = Show(New UserSteps().Await("frmSimplePicker", Sub(f) UserSteps.Click(f, "butOK")), config, "LookupPlace", "Ormbury")
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+        Assert.Equal(452300.5, res.Location.Easting)
+        Assert.Equal(452000.5, res.LocationEnvelope.MinX)
     End Sub
 
     <Fact>
