@@ -126,6 +126,25 @@ namespace ZALLETIA.Tests.GazOps
                 Assert.Equal(GeoCodeResultCodes.GeocodeSuccessful, g.TypeOfResult);
                 Assert.Equal("456200,316100", At(g.GeocodedLocation));
             }
+
+            // A data set with a decimal coordinate, read where the culture writes a decimal comma
+            string data = Path.Combine(Path.GetTempPath(), "decimal-gazetteer.xml");
+            File.WriteAllText(data, "<GAZETTEER_DATA><PLACE id=\"P1\" name=\"Wrenham\" type=\"Village\" population=\"1\" e=\"456200.5\" n=\"316100.25\" minx=\"456000\" miny=\"316000\" maxx=\"456400\" maxy=\"316200\"/></GAZETTEER_DATA>");
+            var culture = System.Threading.Thread.CurrentThread.CurrentCulture;
+            System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+            try
+            {
+                using (Locator locator = Open(Local.Replace("<CONFIG/>", "<CONFIG><PROPERTY_GROUP name=\"DATA\"><PROPERTY name=\"DATA_FILE\">" + data + "</PROPERTY></PROPERTY_GROUP></CONFIG>")))
+                {
+                    Point at = locator.Geocode("PLACENAME", "Wrenham", false, -1).GeocodedLocation;
+                    Assert.Equal(456200.5, at.X);
+                    Assert.Equal(316100.25, at.Y);
+                }
+            }
+            finally
+            {
+                System.Threading.Thread.CurrentThread.CurrentCulture = culture;
+            }
         }
 
         [Fact]
