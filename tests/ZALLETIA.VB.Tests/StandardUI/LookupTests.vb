@@ -63,6 +63,9 @@ Public Class LookupTests
                                             first = UserSteps.Rows(f, "lstPickList")(0)
                                             UserSteps.Click(f, "btSelect")
                                         End Sub)
+        ' A drill cancelled while its waiting window shows leaves the list as it was, and Select drills again
+        steps.Await("frmProcessing", Sub(f) UserSteps.Click(f, "btCancel"))
+        steps.Await("frmSimpleAddress", Sub(f) UserSteps.Click(f, "btSelect"))
         steps.Await("frmSimpleAddress", Sub(f) UserSteps.Click(f, "butOK"), Function(f) UserSteps.Ctl(Of Button)(f, "butOK").Enabled)
         Dim res As GazDialogResult = Show(steps, LocalConfig(), "LookupAddress", "Mill Road Ormbury")
         Assert.Equal(GazDialogResult.OpResult.eSuccess, res.ResultCode)
