@@ -278,7 +278,7 @@ Partial Friend Class frmAddress
     End Sub
 
     Private Sub ConfigureViewBasedOnResult()
-        Dim lRoad As Long
+        Dim lEntry As Long
         Dim sResult As String
         Dim olv As System.Windows.Forms.ListViewItem
         Dim oitem As XmlNode
@@ -379,7 +379,7 @@ Partial Friend Class frmAddress
                 txtMatch.Text = ""
                 lstPickList.Items.Clear()
                 lstPickList.Visible = True
-                lRoad = 0
+                lEntry = 0
                 For Each oitem In mDom.SelectNodes("//PICK_LIST_ENTRY")
                     ' Under Option Strict Off the FINAL text is converted to Boolean. It must read
                     ' as "True"/"False" or a number, or the conversion throws.
@@ -396,7 +396,7 @@ Partial Friend Class frmAddress
                         olv.Tag = oitem.Attributes.GetNamedItem("id").InnerText & "DD"
                         lstPickList.Items.Add(olv)
                     End If
-                    lRoad = lRoad + 1
+                    lEntry = lEntry + 1
                 Next
                 If lstPickList.Items.Count > 0 Then
                     ' Selecting the first row lets Select be enabled and lets Enter or activation

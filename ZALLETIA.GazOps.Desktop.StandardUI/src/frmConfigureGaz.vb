@@ -187,9 +187,9 @@ Partial Friend Class frmConfigureGaz
 
             out.SelectSingleNode("//LINKED_SERVICE").InnerText = "FALSE"
             out.SelectSingleNode("//CONFIG").InnerXml = mDVC.XMLConfiguration.DocumentElement.InnerXml
-            Dim xmlArc As Xml.XmlDocument = mDVC.InstantiateDriver(Nothing).DriverCapabilities
-            out.SelectSingleNode("//CAPABILITIES").InnerXml = xmlArc.SelectSingleNode("//OPERATIONS_SUPPORT").OuterXml & xmlArc.SelectSingleNode("//COORDINATE_TYPE").OuterXml
-            xmlArc = Nothing
+            Dim xmlCapabilities As Xml.XmlDocument = mDVC.InstantiateDriver(Nothing).DriverCapabilities
+            out.SelectSingleNode("//CAPABILITIES").InnerXml = xmlCapabilities.SelectSingleNode("//OPERATIONS_SUPPORT").OuterXml & xmlCapabilities.SelectSingleNode("//COORDINATE_TYPE").OuterXml
+            xmlCapabilities = Nothing
             Return out
         End If
     End Function

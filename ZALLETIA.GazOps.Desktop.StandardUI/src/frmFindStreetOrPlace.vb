@@ -645,11 +645,11 @@ Class frmFindStreetOrPlace
                 Me.Close()
                 Exit Sub
             Else
-                Dim dtest As String
-                dtest = oNode.SelectSingleNode("SCORE").InnerText
+                Dim sScore As String
+                sScore = oNode.SelectSingleNode("SCORE").InnerText
 
 
-                mdTempScore = Double.Parse(dtest, System.Globalization.CultureInfo.InvariantCulture)
+                mdTempScore = Double.Parse(sScore, System.Globalization.CultureInfo.InvariantCulture)
                 ' The fetch is keyed by the entry's IDENTITY child, not by the id attribute that
                 ' was used to find the node.
                 Me.DoFetchRecord(oNode.SelectSingleNode("IDENTITY").InnerText, mdTempScore)

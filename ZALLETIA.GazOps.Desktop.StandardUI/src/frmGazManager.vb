@@ -207,7 +207,7 @@ Friend Class frmGazManager
 
 #Region "Configure"
    Private Sub btConfigure_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btConfigure.Click
-       Dim thizNode As XmlNode = Nothing
+       Dim selectedNode As XmlNode = Nothing
        Dim gazNode As XmlNode
        Dim frmGazService As frmConfigureGaz
        Dim iResult As DialogResult
@@ -234,17 +234,17 @@ Friend Class frmGazManager
            '	<GAZ_SECGAZ />
            '</GAZETTEER>              
            If gazNode.SelectSingleNode("GAZ_LOCALNAME").InnerText = CType(Me.lstGaz.SelectedItem, String) Then
-               thizNode = gazNode
+               selectedNode = gazNode
                Exit For
            End If
        Next
-       If thizNode Is Nothing Then
+       If selectedNode Is Nothing Then
            Exit Sub
        End If
        bootGazXML = New XmlDocument
        ' The selected entry is copied into a separate document so edits made in the child dialog
        ' reach the configuration only when it returns OK.
-       bootGazXML.LoadXml(thizNode.OuterXml)
+       bootGazXML.LoadXml(selectedNode.OuterXml)
        frmGazService = New frmConfigureGaz(Me.UsingApplicationStorageFolder)
        frmGazService.HelpConnector = mHelp
        frmGazService.ErrorConnector = mError
@@ -256,10 +256,10 @@ Friend Class frmGazManager
            ' Only the child content is copied back, so the GAZETTEER element stays in its place
            ' in the list and keeps its own attributes; a cancelled dialog leaves the node
            ' untouched.
-           thizNode.InnerXml = frmGazService.ConfiguredGazetteer.DocumentElement.InnerXml
+           selectedNode.InnerXml = frmGazService.ConfiguredGazetteer.DocumentElement.InnerXml
            ' The name is read back from the node because the child dialog may have changed
            ' GAZ_LOCALNAME.
-           Me.BindExistingData(thizNode.SelectSingleNode("GAZ_LOCALNAME").InnerText)
+           Me.BindExistingData(selectedNode.SelectSingleNode("GAZ_LOCALNAME").InnerText)
        End If
        frmGazService.Dispose()
    End Sub
