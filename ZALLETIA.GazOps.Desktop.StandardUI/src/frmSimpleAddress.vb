@@ -362,7 +362,8 @@ Friend Class frmSimpleAddress
             resX = oFrmProcess.OperationResult
             oFrmProcess.Dispose()
             oFrmProcess = Nothing
-            ' On cancel the previous drill state is restored and the previous mDom is redrawn as it was.
+            ' On cancel the previous drill state is restored and the previous mDom is redrawn as it
+            ' was.
             If resX.ResultCode = GazDialogResult.OpResult.eCancelled Then
                 mSelectCriteria = mPrevSelectCriteria
                 mSingleSelect = mPrevSingleSelect
