@@ -262,10 +262,10 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                     break;
                 case MatchResultCodes.SingleMatch:
                     result.TypeOfResult = GeoCodeResultCodes.GeocodeSuccessful;
-                    // A matched record is expected to carry its point under LOCATOR_POINT;
-                    // FetchRecordLookupTag stores DBNull there when the easting or northing is
-                    // missing.
-                    result.GeocodedLocation = (Point)match.MatchedRecord["LOCATOR_POINT"];
+                    // A matched record carries its point under LOCATOR_POINT; FetchRecordLookupTag
+                    // stores DBNull there when the easting or northing is missing, and the result
+                    // then has no location.
+                    result.GeocodedLocation = match.MatchedRecord["LOCATOR_POINT"] as Point;
                     result.GeocodedRecordScore = match.MatchedRecordScore;
                     break;
                 case MatchResultCodes.Error:

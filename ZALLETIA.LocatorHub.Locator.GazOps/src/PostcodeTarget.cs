@@ -78,8 +78,15 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                 res.MatchedRecordScore = 100;
                 // The single row holds only the lookup columns, so the full record is fetched
                 // again by its LOCATOR_ID, which is the postcode, and treated as a family
-                // identifier.
-                res.MatchedRecord = base.ConvertDataTableToMatchedRecord(FetchRecord(lookup.Rows[0]["LOCATOR_ID"].ToString(), RecordIdentifierType.LocatorFamilyId).TableData.ToDataTable());
+                // identifier. A fetch that finds no record gives no result, or the service's message.
+                FetchRecordResult fetched = FetchRecord(lookup.Rows[0]["LOCATOR_ID"].ToString(), RecordIdentifierType.LocatorFamilyId);
+                if (fetched.TableData == null)
+                {
+                    res.TypeOfResult = String.IsNullOrEmpty(_CustomMessage) ? MatchResultCodes.NoMatchNoResult : MatchResultCodes.CustomMessage;
+                    res.CustomMessage = _CustomMessage;
+                }
+                else
+                    res.MatchedRecord = base.ConvertDataTableToMatchedRecord(fetched.TableData.ToDataTable());
                 return res;
             }
             else if (lookup.Rows.Count > 1)
@@ -174,7 +181,9 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             result.CacheIdentifier = "";
             // FetchRecord can set _CustomMessage, so the check after this line replaces the result
             // when the fetch reported a service error.
-            result.MatchedRecord = base.ConvertDataTableToMatchedRecord(FetchRecord(originalMatchRow["LOCATOR_ID"].ToString(), RecordIdentifierType.LocatorFamilyId).TableData.ToDataTable());
+            FetchRecordResult fetched = FetchRecord(originalMatchRow["LOCATOR_ID"].ToString(), RecordIdentifierType.LocatorFamilyId);
+            if (fetched.TableData == null) result.TypeOfResult = MatchResultCodes.NoMatchNoResult;
+            else result.MatchedRecord = base.ConvertDataTableToMatchedRecord(fetched.TableData.ToDataTable());
             
             if (!String.IsNullOrEmpty(_CustomMessage))
             {
@@ -194,10 +203,16 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             DataTable lookup = LookupTag(inQuery);
 
             RectifyResult res;
-            // A null table gives NoMatchTooVague here, while an empty table gives
-            // NoMatchNoResult. Service errors end in the empty-table branch because Rectify ignores
-            // _CustomMessage.
-            if (lookup == null)
+            // A service error is reported with its text, as Match does. A null table gives
+            // NoMatchTooVague here, while an empty table gives NoMatchNoResult.
+            if (!String.IsNullOrEmpty(_CustomMessage))
+            {
+                res = new RectifyResult();
+                res.TypeOfResult = RectifyResultCodes.CustomMessage;
+                res.CustomMessage = _CustomMessage;
+                return res;
+            }
+            else if (lookup == null)
             {
                 res = new RectifyResult();
                 res.TypeOfResult = RectifyResultCodes.NoMatchTooVague;
@@ -208,7 +223,14 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                 res = new RectifyResult();
                 res.TypeOfResult = RectifyResultCodes.SingleMatch;
                 res.RectifyRecordScore = 100;
-                res.MatchedRecord = base.ConvertDataTableToMatchedRecord(FetchRecord(lookup.Rows[0]["LOCATOR_ID"].ToString(), RecordIdentifierType.LocatorFamilyId).TableData.ToDataTable());
+                FetchRecordResult fetched = FetchRecord(lookup.Rows[0]["LOCATOR_ID"].ToString(), RecordIdentifierType.LocatorFamilyId);
+                if (fetched.TableData == null)
+                {
+                    res.TypeOfResult = String.IsNullOrEmpty(_CustomMessage) ? RectifyResultCodes.NoMatchNoResult : RectifyResultCodes.CustomMessage;
+                    res.CustomMessage = _CustomMessage;
+                }
+                else
+                    res.MatchedRecord = base.ConvertDataTableToMatchedRecord(fetched.TableData.ToDataTable());
                 return res;
             }
             else if (lookup.Rows.Count > 1)
@@ -230,8 +252,8 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
         }
 
         /// <summary>
-        /// Only a single row yields a point. The more-than-one branch reports NoMatchTooVague and
-        /// the empty-table branch reports NoMatchNoResult.
+        /// Only a single row yields a point. The more-than-one branch reports NoMatchTooVague,
+        /// the empty-table branch reports NoMatchNoResult, and a service error its text.
         /// </summary>
         public override GeocodeResult Geocode(string inQuery, bool inUseFuzzySearch)
         {
@@ -240,7 +262,12 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
 
             DataTable lookup = LookupTag(inQuery);
 
-            if (lookup == null)
+            if (!String.IsNullOrEmpty(_CustomMessage))
+            {
+                res.TypeOfResult = GeoCodeResultCodes.CustomMessage;
+                res.CustomMessage = _CustomMessage;
+            }
+            else if (lookup == null)
             {
                 res.TypeOfResult = GeoCodeResultCodes.NoMatchNoResult;
             }
@@ -249,9 +276,9 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                 {
                     res.TypeOfResult = GeoCodeResultCodes.GeocodeSuccessful;
                     res.GeocodedRecordScore = 100;
-                    // The cast assumes the point column is set. When the service gave no easting
-                    // or northing the column holds DBNull and this cast throws.
-                    res.GeocodedLocation = (Point)lookup.Rows[0]["LOCATOR_POINT"];
+                    // When the service gave no easting or northing the column holds DBNull, and
+                    // the result has no location.
+                    res.GeocodedLocation = lookup.Rows[0]["LOCATOR_POINT"] as Point;
 
                 }
                 else

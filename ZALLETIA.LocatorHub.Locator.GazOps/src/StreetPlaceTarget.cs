@@ -76,9 +76,15 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                 // Scores come from the lookup row, not the fetched record, because the fetch skips
                 // GAZOPS_SCORE.
                 r.MatchedRecordScore = Convert.ToDouble(tmp.Rows[0]["GAZOPS_SCORE"]);
-                // FetchRecord clears _CustomMessage itself, so a message raised by this fetch is
-                // not seen here.
-                r.MatchedRecord = ConvertDataTableToMatchedRecord(FetchRecord(tmp.Rows[0]["LOCATOR_ID"].ToString(), RecordIdentifierType.LocatorId).TableData.ToDataTable());
+                // A fetch that finds no record gives no result, or the message the fetch raised.
+                FetchRecordResult fetched = FetchRecord(tmp.Rows[0]["LOCATOR_ID"].ToString(), RecordIdentifierType.LocatorId);
+                if (fetched.TableData == null)
+                {
+                    r.TypeOfResult = string.IsNullOrEmpty(_CustomMessage) ? MatchResultCodes.NoMatchNoResult : MatchResultCodes.CustomMessage;
+                    r.CustomMessage = _CustomMessage;
+                }
+                else
+                    r.MatchedRecord = ConvertDataTableToMatchedRecord(fetched.TableData.ToDataTable());
                 return r;
             }
             // Multiple Locator/LocatorBas records
@@ -168,7 +174,9 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             MyMatch.CacheIdentifier = "";// no need for this as this is the end of the process
 
             // now return the selected match result and fetch the record.
-            MyMatch.MatchedRecord = ConvertDataTableToMatchedRecord(FetchRecord(SelectedMatch["LOCATOR_ID"].ToString(), RecordIdentifierType.LocatorId).TableData.ToDataTable());
+            FetchRecordResult fetched = FetchRecord(SelectedMatch["LOCATOR_ID"].ToString(), RecordIdentifierType.LocatorId);
+            if (fetched.TableData == null) MyMatch.TypeOfResult = MatchResultCodes.NoMatchNoResult;
+            else MyMatch.MatchedRecord = ConvertDataTableToMatchedRecord(fetched.TableData.ToDataTable());
 
             // If there is any custom messages, even if we have a match we should display the message first before
             // allowing the user to proceed with the match result.
@@ -190,9 +198,17 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
 
             // New Match. Lookup records.
             DataTable tmp = LookupTag(inQuery, inUseFuzzySearch);
+            // Check for any custom messages. If so display them and exit.
+            if (!string.IsNullOrEmpty(_CustomMessage))
+            {
+                RectifyResult TempRectify = new RectifyResult();
+                TempRectify.TypeOfResult = RectifyResultCodes.CustomMessage;
+                TempRectify.CustomMessage = _CustomMessage;
+                return TempRectify;
+            }
             // Create a match result
             // Null table means no match results. LocatorBad
-            if (tmp == null)
+            else if (tmp == null)
             {
                 RectifyResult rtn = new RectifyResult();
                 rtn.TypeOfResult = RectifyResultCodes.NoMatchNoResult;
@@ -204,7 +220,14 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                 RectifyResult r = new RectifyResult();
                 r.TypeOfResult = RectifyResultCodes.SingleMatch;
                 r.RectifyRecordScore = Convert.ToDouble(tmp.Rows[0]["GAZOPS_SCORE"]);
-                r.MatchedRecord = ConvertDataTableToMatchedRecord(FetchRecord(tmp.Rows[0]["LOCATOR_ID"].ToString(), RecordIdentifierType.LocatorId).TableData.ToDataTable());
+                FetchRecordResult fetched = FetchRecord(tmp.Rows[0]["LOCATOR_ID"].ToString(), RecordIdentifierType.LocatorId);
+                if (fetched.TableData == null)
+                {
+                    r.TypeOfResult = string.IsNullOrEmpty(_CustomMessage) ? RectifyResultCodes.NoMatchNoResult : RectifyResultCodes.CustomMessage;
+                    r.CustomMessage = _CustomMessage;
+                }
+                else
+                    r.MatchedRecord = ConvertDataTableToMatchedRecord(fetched.TableData.ToDataTable());
                 return r;
             }
             // Multiple Locator/LocatorBas records
@@ -236,9 +259,14 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             
             GeocodeResult rtn = new GeocodeResult();
             DataTable tmp = LookupTag(inQuery, inUseFuzzySearch);
-            // LookupTag never returns null, so an empty result lands in the integrity-issue branch
-            // below.
-            if (tmp == null)
+            // LookupTag never returns null, so an empty result lands in the last branch below. A
+            // service error is reported with its text.
+            if (!string.IsNullOrEmpty(_CustomMessage))
+            {
+                rtn.TypeOfResult = GeoCodeResultCodes.CustomMessage;
+                rtn.CustomMessage = _CustomMessage;
+            }
+            else if (tmp == null)
             {
                 rtn.TypeOfResult = GeoCodeResultCodes.NoMatchNoResult;
             }
@@ -246,9 +274,16 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             {
                 rtn.TypeOfResult = GeoCodeResultCodes.GeocodeSuccessful;
                 rtn.GeocodedRecordScore = Convert.ToDouble(tmp.Rows[0]["GAZOPS_SCORE"]);
-                // Assumes the fetch returned a row; a fetch that ends in NoMatchNoResult leaves
-                // TableData unset.
-                rtn.GeocodedLocation = (Point)FetchRecord(tmp.Rows[0]["LOCATOR_ID"].ToString(), RecordIdentifierType.LocatorId).TableData.Rows[0]["LOCATOR_POINT"];
+                // A fetch that ends in NoMatchNoResult leaves TableData unset, and a record
+                // without easting or northing has no location.
+                FetchRecordResult fetched = FetchRecord(tmp.Rows[0]["LOCATOR_ID"].ToString(), RecordIdentifierType.LocatorId);
+                if (fetched.TableData == null)
+                {
+                    rtn.TypeOfResult = string.IsNullOrEmpty(_CustomMessage) ? GeoCodeResultCodes.NoMatchNoResult : GeoCodeResultCodes.CustomMessage;
+                    rtn.CustomMessage = _CustomMessage;
+                }
+                else
+                    rtn.GeocodedLocation = fetched.TableData.Rows[0]["LOCATOR_POINT"] as Point;
             }
             else if (tmp.Rows.Count > 1)
             {

@@ -294,8 +294,29 @@ namespace ZALLETIA.Tests.GazOps
                 Assert.Equal(RectifyResultCodes.CustomMessage, r.TypeOfResult);
                 Assert.Equal("Not Subscribed", r.CustomMessage);
                 Assert.Equal(GeoCodeResultCodes.CustomMessage, locator.Geocode("ADDRESS", "1 High Street Ormbury", false, -1).TypeOfResult);
+                foreach (string target in new[] { "POSTCODE", "STREET" })
+                {
+                    Assert.Equal("Not Subscribed", locator.Rectify(target, "Mill Road", false, -1).CustomMessage);
+                    Assert.Equal("Not Subscribed", locator.Geocode(target, "Mill Road", false, -1).CustomMessage);
+                }
                 service.SetSubscription(GazopsServiceStub.AddressGazetteer, 0);
                 Assert.Equal("Insufficient Clicks", Match(locator, "POSTCODE", "ZX1 1AA").CustomMessage);
+
+                // The one click left is spent by the search, so the fetch of the found record is refused
+                Func<string>[] searches =
+                {
+                    () => Match(locator, "POSTCODE", "ZX1 1AA").CustomMessage,
+                    () => locator.Rectify("POSTCODE", "ZX1 1AA", false, -1).CustomMessage,
+                    () => Match(locator, "STREET", "Mill Road").CustomMessage,
+                    () => locator.Rectify("STREET", "Mill Road", false, -1).CustomMessage,
+                    () => locator.Geocode("STREET", "Mill Road", false, -1).CustomMessage,
+                    () => Match(locator, "STREET", "High Street", "0", Match(locator, "STREET", "High Street").CacheIdentifier).CustomMessage
+                };
+                foreach (Func<string> search in searches)
+                {
+                    service.SetSubscription(GazopsServiceStub.AddressGazetteer, 1);
+                    Assert.Equal("Insufficient Clicks", search());
+                }
             }
         }
 
