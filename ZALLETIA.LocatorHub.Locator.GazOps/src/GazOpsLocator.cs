@@ -17,8 +17,8 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
     public class GazOpsLocator : LocatorBase
     {
         /// <summary>
-        /// This stays null until Init runs, and remains null if client creation fails, so every
-        /// target created afterwards receives this same instance.
+        /// This stays null until Init runs, and every target created afterwards receives this same
+        /// instance.
         /// </summary>
         private GazopsClient _Gaz = null;
 
@@ -127,8 +127,7 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                 XmlNode driverDetails = inConfigDoc.DocumentElement;
 
                 // The flag is parsed with Convert.ToBoolean, so only "true" or "false" (any case,
-                // surrounding spaces allowed) are accepted; any other text throws and the method
-                // returns null.
+                // surrounding spaces allowed) are accepted; any other text throws.
                 if (Convert.ToBoolean(driverDetails.SelectSingleNode("LINKED_SERVICE").InnerText))
                 {
                     //Service
@@ -161,12 +160,12 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                     }
                 }
             }
-            catch (Exception)
+            catch (Exception ex)
             {
                 // Any failure here (malformed XML, a missing required element, a client
-                // constructor error) yields null rather than an exception, so Init then fails when
-                // it calls DriverCapabilities on a null client.
-                return null;
+                // constructor error) is thrown on with its cause, so Init stops before it calls
+                // DriverCapabilities.
+                throw new Exception("Could not open the GazOps driver: " + ex.Message, ex);
             }
         }
 

@@ -321,6 +321,14 @@ namespace ZALLETIA.Tests.GazOps
         }
 
         [Fact]
+        public void ADriverConfigurationThatCannotBeReadStopsTheLocatorWithItsCause()
+        {
+            Exception e = Record.Exception(() => Open("<GAZETTEER><LINKED_SERVICE>maybe</LINKED_SERVICE></GAZETTEER>"));
+            while (e is System.Reflection.TargetInvocationException) e = e.InnerException;
+            Assert.IsType<FormatException>(e.InnerException);
+        }
+
+        [Fact]
         public void AWrongPasswordListsNoTargetsAndSearchesAskToCheckTheSecuritySettings()
         {
             InOwnDomain(AWrongPasswordListsNoTargets);
