@@ -105,7 +105,7 @@ namespace ZALLETIA.LocatorHub.Client {
         internal static string GetToken(string url, string username, string password) {
             string returnValue = string.Empty;
             try {
-                string finalUrl = string.Format("{0}?Username={1}&Password={2}&format=pox", url, username.ToUpper().Trim(), password);
+                string finalUrl = string.Format("{0}?Username={1}&Password={2}&format=pox", url, Uri.EscapeDataString(username.ToUpper().Trim()), Uri.EscapeDataString(password));
                 lock (_CacheLock) {
                     if (CachedTokens != null && CachedTokens.ContainsKey(finalUrl)) {
                         if (CachedTokens[finalUrl].IsValid()) {

@@ -111,6 +111,7 @@ namespace ZALLETIA.Tests.Hub
                 using (Locator locator = LocatorFactory.OpenLocator("POSTCODES", Url, true, null, AuthenticationMode.Token, "hubuser", "hubpass"))
                     Assert.Equal(GeoCodeResultCodes.GeocodeSuccessful, locator.Geocode("POSTCODE", "ZZ1 1AB", false, 27700).TypeOfResult);
                 Assert.Equal(2, new HubInformation(Url, AuthenticationMode.Token, "hubuser", "hubpass").ListLocators().Length);
+                Assert.Equal(2, new HubInformation(Url, AuthenticationMode.Token, "mapper", "a&b+c").ListLocators().Length);
                 using (Locator locator = LocatorFactory.OpenLocator("POSTCODES", Url, false, null, AuthenticationMode.Token, "hubuser", "wrong"))
                     Assert.Equal("Unable to connect to Token Service", Assert.Throws<Exception>(() => locator.Match("POSTCODE", "ZZ1 1AB", false, "", 27700, "")).Message);
             }
