@@ -100,9 +100,12 @@ namespace ZALLETIA.LocatorHub.Framework.Text
                     else
                     {
                         int secondQualifierPos = tempRow.IndexOf(textQualifier, textQualifierPos + 1);
+                        // A doubled qualifier inside the quotes is an escaped qualifier, not the closing one.
+                        while (secondQualifierPos > -1 && tempRow.IndexOf(textQualifier + textQualifier, secondQualifierPos) == secondQualifierPos)
+                            secondQualifierPos = tempRow.IndexOf(textQualifier, secondQualifierPos + (textQualifier.Length * 2));
                         if (secondQualifierPos > -1)
                         {
-                            resultBuffer.Append(tempRow.Substring(textQualifierPos + textQualifier.Length, secondQualifierPos - (textQualifierPos + textQualifier.Length)).Trim());
+                            resultBuffer.Append(tempRow.Substring(textQualifierPos + textQualifier.Length, secondQualifierPos - (textQualifierPos + textQualifier.Length)).Replace(textQualifier + textQualifier, textQualifier).Trim());
                             tempRow = tempRow.Substring((secondQualifierPos + textQualifier.Length));
                         }
                         else

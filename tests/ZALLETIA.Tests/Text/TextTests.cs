@@ -89,6 +89,12 @@ namespace ZALLETIA.Tests.Text
         }
 
         [Fact]
+        public void DoubledQuotesInsideAQuotedFieldAreKeptAsOneQuote()
+        {
+            Assert.Equal(new[] { "a", "he said \"hi\" , ok", "b" }, CSV.ExtractRowColumnValues("a,\"he said \"\"hi\"\" , ok\",b", "\"", ","));
+        }
+
+        [Fact]
         public void AnUnclosedQualifierFailsTheRow()
         {
             Assert.ThrowsAny<System.Exception>(() => CSV.ExtractRowColumnValues("a,\"b,c", "\"", ","));
