@@ -509,10 +509,10 @@ namespace ZALLETIA.LocatorHub.Framework.Connectivity
             switch (TypeOfConnection)
             {
                 case ConnectionType.SqlLite:
-                    // The replacements act on the whole query text, not just the pattern, so any %
-                    // or ? elsewhere in the statement is changed too. Only " LIKE " with
-                    // surrounding spaces is converted.
-                    finalQuery = existingQuery.Replace('%', '*').Replace('?', '_').Replace(" LIKE ", " GLOB ");
+                    // Only " LIKE " with surrounding spaces followed by a quoted pattern is
+                    // converted, and the wildcards only inside that pattern, so a % or _ elsewhere
+                    // in the statement (such as in a column name) is left alone.
+                    finalQuery = System.Text.RegularExpressions.Regex.Replace(existingQuery, " LIKE ('(?:[^']|'')*')", m => " GLOB " + m.Groups[1].Value.Replace('%', '*').Replace('_', '?'));
                     break;
                 default: //All other kinds of query
                     //do nothing

@@ -116,5 +116,19 @@ namespace ZALLETIA.Tests.Connectivity
                 Assert.Equal(new[] { "10", "100" }, Column(conn.ExecuteDataTable("SELECT LEN FROM STREET WHERE SQRT(LEN) > ::COL0 ORDER BY SQRT(LEN)", 2.5)));
             }
         }
+
+        [Fact]
+        public void ALikeQueryRewrittenForSqliteMatchesOneCharacterWildcards()
+        {
+            string path;
+            using (var conn = Open(out path))
+            {
+                conn.ExecuteNonQuery("CREATE TABLE STREET_NAMES (STREET_NAME VARCHAR(20))", null);
+                foreach (var name in new[] { "HIGH ST", "HILL RD", "MILL LANE" })
+                    conn.ExecuteNonQuery("INSERT INTO STREET_NAMES (STREET_NAME) VALUES (::COL0)", new object[] { name });
+
+                Assert.Equal(new[] { "HILL RD", "MILL LANE" }, Column(conn.ExecuteDataTable(conn.LikeCondition("SELECT STREET_NAME FROM STREET_NAMES WHERE STREET_NAME LIKE '_ILL%' ORDER BY STREET_NAME"))));
+            }
+        }
     }
 }
