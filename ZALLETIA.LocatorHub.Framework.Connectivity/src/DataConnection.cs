@@ -1508,7 +1508,7 @@ namespace ZALLETIA.LocatorHub.Framework.Connectivity
             {
                 case ConnectionType.Oracle:
 
-                    using (var O = new OracleCommand("SELECT " + ColumnName + " FROM " + TableName + " WHERE rownum=1", _Connection as OracleConnection))
+                    using (var O = new OracleCommand("SELECT " + ColumnName + " FROM " + TableName + " WHERE rownum=1", _Connection as OracleConnection, (OracleTransaction)this._Transaction))
                     {
                         using (OracleDataReader OR = O.ExecuteReader())
                         {
@@ -1537,7 +1537,7 @@ namespace ZALLETIA.LocatorHub.Framework.Connectivity
                     break;
             case ConnectionType.SqlServer:
 
-                    using (var O = new SqlCommand("SELECT TOP (1) " + ColumnName + " FROM " + TableName, _Connection as SqlConnection))
+                    using (var O = new SqlCommand("SELECT TOP (1) " + ColumnName + " FROM " + TableName, _Connection as SqlConnection, (SqlTransaction)this._Transaction))
                     {
                         using (SqlDataReader OR = O.ExecuteReader())
                         {
