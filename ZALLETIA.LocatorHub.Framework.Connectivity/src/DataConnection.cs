@@ -1848,10 +1848,9 @@ namespace ZALLETIA.LocatorHub.Framework.Connectivity
                         D = ExecuteDataTable("SELECT * FROM USER_TAB_COLUMNS WHERE TABLE_NAME=::COL0 ORDER BY COLUMN_NAME", new object[] { inTableName });
                         break;
                     case ConnectionType.SqlServer:
-                        // SYS.TYPES is joined on SYSTEM_TYPE_ID, so a user-defined type based on a
-                        // system type can make a column appear once for each type that shares the
-                        // id.
-                        D = ExecuteDataTable("SELECT C.*, F.NAME as THETYPENAME FROM SYS.ALL_COLUMNS AS C, SYS.TABLES AS T, SYS.TYPES AS F WHERE C.OBJECT_ID = T.OBJECT_ID AND T.NAME=::COL0 AND SCHEMA_NAME()=SCHEMA_NAME(T.schema_id) AND F.SYSTEM_TYPE_ID=C.SYSTEM_TYPE_ID ORDER BY C.NAME", new object[] { inTableName });
+                        // SYS.TYPES is joined on USER_TYPE_ID, so each column appears once with its
+                        // own type, even where other types (such as sysname) share its system type id.
+                        D = ExecuteDataTable("SELECT C.*, F.NAME as THETYPENAME FROM SYS.ALL_COLUMNS AS C, SYS.TABLES AS T, SYS.TYPES AS F WHERE C.OBJECT_ID = T.OBJECT_ID AND T.NAME=::COL0 AND SCHEMA_NAME()=SCHEMA_NAME(T.schema_id) AND F.USER_TYPE_ID=C.USER_TYPE_ID ORDER BY C.NAME", new object[] { inTableName });
                         break;
                     case ConnectionType.SqlLite:
 
@@ -1870,7 +1869,7 @@ namespace ZALLETIA.LocatorHub.Framework.Connectivity
                             D = ExecuteDataTable("SELECT * FROM ALL_TAB_COLUMNS WHERE TABLE_NAME=::COL0 AND OWNER=::COL1 ORDER BY COLUMN_NAME", new object[] { TableDef[1], TableDef[0] });
                             break;
                         case ConnectionType.SqlServer:
-                            D = ExecuteDataTable("SELECT  C.*, F.NAME as THETYPENAME FROM SYS.ALL_COLUMNS AS C, SYS.TABLES AS T, SYS.TYPES AS F WHERE C.OBJECT_ID = T.OBJECT_ID AND T.NAME=::COL0 AND SCHEMA_NAME(T.schema_id)=::COL1 AND F.SYSTEM_TYPE_ID=C.SYSTEM_TYPE_ID ORDER BY C.NAME", new object[] { TableDef[1], TableDef[0] });
+                            D = ExecuteDataTable("SELECT  C.*, F.NAME as THETYPENAME FROM SYS.ALL_COLUMNS AS C, SYS.TABLES AS T, SYS.TYPES AS F WHERE C.OBJECT_ID = T.OBJECT_ID AND T.NAME=::COL0 AND SCHEMA_NAME(T.schema_id)=::COL1 AND F.USER_TYPE_ID=C.USER_TYPE_ID ORDER BY C.NAME", new object[] { TableDef[1], TableDef[0] });
                             break;
                         case ConnectionType.SqlLite:
                             D = ExecuteDataTable("SELECT * FROM sqlite_master WHERE type='column' AND TBL_NAME=::COL0 ORDER BY NAME", new object[] { TableDef[1] });
