@@ -922,8 +922,11 @@ namespace ZALLETIA.LocatorHub.Framework.Connectivity
         {
             if (!IndexExists(IndexName)) throw new IndexDoesNotExistException();
 
-            //Drop the index
-             this.ExecuteNonQuery("DROP INDEX " + IndexName,null);
+            //Drop the index. SQL Server needs the index's table named, so it is looked up
+            if (this.TypeOfConnection == ConnectionType.SqlServer)
+                this.ExecuteNonQuery("DROP INDEX " + IndexName + " ON " + ExecuteScalar("SELECT OBJECT_SCHEMA_NAME(OBJECT_ID) + '.' + OBJECT_NAME(OBJECT_ID) FROM SYS.INDEXES WHERE NAME=::COL0", new object[] { IndexName }), null);
+            else
+                this.ExecuteNonQuery("DROP INDEX " + IndexName,null);
         }
 
       
