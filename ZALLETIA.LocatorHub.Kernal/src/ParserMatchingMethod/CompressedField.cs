@@ -268,6 +268,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
                     return Convert.ToDouble(textString);
                 case LocatorColumnType.Integer:
                     return Convert.ToInt32(textString);
+                case LocatorColumnType.Text:
                 case LocatorColumnType.String:
                     return textString;
                 default:

@@ -123,13 +123,13 @@ namespace ZALLETIA.Tests.Kernal
         {
             WithDatabase((conn, _) =>
             {
-                conn.ExecuteNonQuery("CREATE TABLE SRC (ID INTEGER, STREET TEXT, NUM INTEGER)", null);
-                conn.ExecuteNonQuery("INSERT INTO SRC VALUES (7, 'MILL ROAD', 12)", null);
+                conn.ExecuteNonQuery("CREATE TABLE SRC (ID INTEGER, STREET TEXT, NUM INTEGER, NOTE TEXT)", null);
+                conn.ExecuteNonQuery("INSERT INTO SRC VALUES (7, 'MILL ROAD', 12, 'REAR OF 14')", null);
                 conn.ExecuteNonQuery("CREATE TABLE TERM (ID INTEGER, BUNDLEREC TEXT)", null);
-                DefaultCompressedField compressor = new DefaultCompressedField(new string[] { "STREET", "NUM" },
-                    new LocatorColumnType[] { LocatorColumnType.String, LocatorColumnType.Integer }, "BUNDLEREC", "SqlLite");
+                DefaultCompressedField compressor = new DefaultCompressedField(new string[] { "STREET", "NUM", "NOTE" },
+                    new LocatorColumnType[] { LocatorColumnType.String, LocatorColumnType.Integer, LocatorColumnType.Text }, "BUNDLEREC", "SqlLite");
 
-                new Loader(null).GenericCreateTermTable(conn, conn, 0, "SRC", "TERM", new string[] { "STREET", "NUM" }, compressor, -1, 100, "", null);
+                new Loader(null).GenericCreateTermTable(conn, conn, 0, "SRC", "TERM", new string[] { "STREET", "NUM", "NOTE" }, compressor, -1, 100, "", null);
 
                 DataTable term = conn.ExecuteDataTable("SELECT ID, BUNDLEREC FROM TERM");
                 Assert.Equal(7L, Convert.ToInt64(term.Rows[0]["ID"]));
@@ -137,6 +137,7 @@ namespace ZALLETIA.Tests.Kernal
                 Dictionary<string, object> values = compressor.ExtractFieldValues((string)term.Rows[0]["BUNDLEREC"]);
                 Assert.Equal("MILL ROAD", values["STREET"]);
                 Assert.Equal(12, values["NUM"]);
+                Assert.Equal("REAR OF 14", values["NOTE"]);
             });
         }
 
