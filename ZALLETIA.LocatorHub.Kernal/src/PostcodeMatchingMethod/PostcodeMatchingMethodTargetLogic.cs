@@ -255,12 +255,13 @@ namespace ZALLETIA.LocatorHub.Kernal.PostcodeMatchingMethod
             }
 
             DataTable ltable = this.LookupPostcode(Query);
-            if (ltable.Rows.Count == 1)
+            // The point comes from the locator point column that LookupPostcode fills. That
+            // column is only set when both X and Y were non-null, otherwise it holds DBNull and,
+            // as in averaged mode, there is no location to return.
+            if (ltable.Rows.Count == 1 && !ltable.Rows[0].IsNull(TargetLogic.Fields_LocatorPoint))
             {
                 lres.TypeOfResult = GeoCodeResultCodes.GeocodeSuccessful;
                 lres.GeocodedRecordScore = 100;
-                // The point comes from the locator point column that LookupPostcode fills. That
-                // column is only set when both X and Y were non-null, otherwise it holds DBNull.
                 lres.GeocodedLocation = (Point)(ltable.Rows[0][TargetLogic.Fields_LocatorPoint]);
                 return lres;
             }

@@ -166,6 +166,23 @@ namespace ZALLETIA.Tests.Kernal
         }
 
         [Fact]
+        public void GeocodeOfAPostcodeStoredWithoutCoordinatesFindsNoLocation()
+        {
+            WithDatabase((conn, connection) =>
+            {
+                conn.ExecuteNonQuery("CREATE TABLE PTS (FAMILY_ID TEXT, X REAL, Y REAL)", null);
+                conn.ExecuteNonQuery("INSERT INTO PTS VALUES ('ZZ1 1AB', 450030, NULL)", null);
+                PostcodeLocatorProperties properties = new PostcodeLocatorProperties();
+                properties.ConnectionString = connection;
+                using (PointsTarget target = new PointsTarget())
+                {
+                    target.Init(properties, null, null, new OperationCancelContext());
+                    Assert.Equal(GeoCodeResultCodes.NoMatchNoResult, target.Geocode("ZZ1 1AB", false).TypeOfResult);
+                }
+            });
+        }
+
+        [Fact]
         public void SettingsValidationExplainsEachFaultOfATableNameOrFolder()
         {
             Assert.Equal("", SettingsValidation.ValidateTargetTableName("ADDRESS_1", 10));
