@@ -166,14 +166,17 @@ namespace ZALLETIA.LocatorHub.Kernal
                 if (_ConversionFactors == null)
                 {
                     Dictionary<DistanceUnits, double> factors = new Dictionary<DistanceUnits, double>();
-                    // These factors are not all on the same scale as the Inches to NauticalMiles
-                    // entries, so converting between the two groups gives inconsistent results.
+                    // Each factor is metres per one unit. The ASCII_ factors are not on that
+                    // scale, so converting between them and the other units gives inconsistent
+                    // results.
                     factors.Add(DistanceUnits.ASCII_Inch, (1 / 1000.0));
                     factors.Add(DistanceUnits.ASCII_mm, (1 / 100.0));
                     factors.Add(DistanceUnits.ASCII_userunits, (1 / 10.0));
-                    factors.Add(DistanceUnits.Centimeters, 1.0);
+                    factors.Add(DistanceUnits.Millimeters, (1 / 1000.0));
+                    factors.Add(DistanceUnits.Centimeters, (1 / 100.0));
+                    factors.Add(DistanceUnits.Decimeters, (1 / 10.0));
                     factors.Add(DistanceUnits.Kilometers, 1000.0);
-                    factors.Add(DistanceUnits.Meters, (1 / 100.0));
+                    factors.Add(DistanceUnits.Meters, 1.0);
                     factors.Add(DistanceUnits.Inches, 0.0254); //Convert Inches To Metres
                     factors.Add(DistanceUnits.Feet, 0.3048); //Convert Feet To Metres
                     factors.Add(DistanceUnits.Yards, 0.9144); //Convert Yards To Metres

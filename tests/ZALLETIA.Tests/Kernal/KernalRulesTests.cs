@@ -183,6 +183,15 @@ namespace ZALLETIA.Tests.Kernal
         }
 
         [Fact]
+        public void DistancesConvertBetweenUnitsThroughTheMetre()
+        {
+            Assert.Equal(3.28084, ReverseGeocoding.ConvertDistanceUnits(1, DistanceUnits.Meters, DistanceUnits.Feet), 5);
+            Assert.Equal(1000.0, ReverseGeocoding.ConvertDistanceUnits(1, DistanceUnits.Kilometers, DistanceUnits.Meters), 9);
+            Assert.Equal(2.5, ReverseGeocoding.ConvertDistanceUnits(250, DistanceUnits.Centimeters, DistanceUnits.Meters), 9);
+            Assert.Equal(0.5, ReverseGeocoding.ConvertDistanceUnits(500, DistanceUnits.Millimeters, DistanceUnits.Meters), 9);
+        }
+
+        [Fact]
         public void SettingsValidationExplainsEachFaultOfATableNameOrFolder()
         {
             Assert.Equal("", SettingsValidation.ValidateTargetTableName("ADDRESS_1", 10));
