@@ -373,8 +373,8 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
                 }
                 PickList = PickList.Parent;
             }
-            // If no parent added a condition, "AND ()" is produced, which is not valid SQL.
-            WhereClause += "WHERE " + AreaMatch + " AND (" + ConditionForAll + ") " + (string.IsNullOrEmpty(_ExtraSelectResultItemClause) ? "" : " AND " + _ExtraSelectResultItemClause + " ") + " " + Connection.MaxRecordClause(_MaxAllowedRecords, MaxRecordClausePosition.WhereClause, true);
+            // If no parent added a condition, "1=1" stands in for it so the SQL stays valid.
+            WhereClause += "WHERE " + AreaMatch + " AND (" + (string.IsNullOrEmpty(ConditionForAll) ? "1=1" : ConditionForAll) + ") " + (string.IsNullOrEmpty(_ExtraSelectResultItemClause) ? "" : " AND " + _ExtraSelectResultItemClause + " ") + " " + Connection.MaxRecordClause(_MaxAllowedRecords, MaxRecordClausePosition.WhereClause, true);
             SQL += WhereClause;
             SQL = SQL.Replace("{P}", "P").Replace("{L}", "L").Replace("{NEWPIVOT}", "P");
 
@@ -383,7 +383,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
             if (_CheckOverVague && !Framework.Text.TextAlgorithm.ContainsAny(inItem.NextParseString, _MissingSet))
             {
                 //Count the candidates without the number condition - too many means the query is over vague.
-                string CountMissValues = CheckerSQL + " WHERE (" + ConditionForAll + ") " + (string.IsNullOrEmpty(_ExtraSelectResultItemClause) ? "" : " AND " + _ExtraSelectResultItemClause + " ") + " " + Connection.MaxRecordClause(this._MaxMissingSetCount, MaxRecordClausePosition.WhereClause, true);
+                string CountMissValues = CheckerSQL + " WHERE (" + (string.IsNullOrEmpty(ConditionForAll) ? "1=1" : ConditionForAll) + ") " + (string.IsNullOrEmpty(_ExtraSelectResultItemClause) ? "" : " AND " + _ExtraSelectResultItemClause + " ") + " " + Connection.MaxRecordClause(this._MaxMissingSetCount, MaxRecordClausePosition.WhereClause, true);
                 CountMissValues = CountMissValues.Replace("{P}", "P").Replace("{L}", "L").Replace("{NEWPIVOT}", "P");
                 DataTable CountMissValuesQueryResult = Target.CachingConnection.ExecuteDataTable(CountMissValues);
 

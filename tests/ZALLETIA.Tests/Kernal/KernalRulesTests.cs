@@ -13,6 +13,7 @@ using ZALLETIA.LocatorHub.Framework.Connectivity;
 using ZALLETIA.LocatorHub.Kernal;
 using ZALLETIA.LocatorHub.Kernal.CompressedFields;
 using ZALLETIA.LocatorHub.Kernal.Configuration;
+using ZALLETIA.LocatorHub.Kernal.Diagnostics;
 using ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod;
 using ZALLETIA.LocatorHub.Kernal.PostcodeMatchingMethod;
 using ZALLETIA.LocatorHub.Kernal.SpatialTheme;
@@ -189,6 +190,37 @@ namespace ZALLETIA.Tests.Kernal
             Assert.Equal(1000.0, ReverseGeocoding.ConvertDistanceUnits(1, DistanceUnits.Kilometers, DistanceUnits.Meters), 9);
             Assert.Equal(2.5, ReverseGeocoding.ConvertDistanceUnits(250, DistanceUnits.Centimeters, DistanceUnits.Meters), 9);
             Assert.Equal(0.5, ReverseGeocoding.ConvertDistanceUnits(500, DistanceUnits.Millimeters, DistanceUnits.Meters), 9);
+        }
+
+        [Fact]
+        public void TheNumberParserFindsTheCandidatesOfANumber()
+        {
+            WithDatabase((conn, connection) =>
+            {
+                conn.ExecuteNonQuery("CREATE TABLE PIV (ID INTEGER, NUMPATTERN TEXT, STREET TEXT)", null);
+                conn.ExecuteNonQuery("INSERT INTO PIV VALUES (1, ',12,12,', 'MILL LANE'), (2, ',12,12,', 'MILL ROAD'), (3, ',14,14,', 'MILL ROAD')", null);
+                PostcodeLocatorProperties properties = new PostcodeLocatorProperties();
+                properties.ConnectionString = connection;
+                using (PointsTarget target = new PointsTarget())
+                {
+                    target.Init(properties, null, null, new OperationCancelContext());
+                    NumberFieldParser numbers = new NumberFieldParser(null, "NUM", target, 'N', 100, "PIV", null,
+                        new CandidateMatchFieldMapping(new string[0], "ID", "ID", 0, new string[] { "ID", "STREET" }, "ADDRESS", null), 100, null);
+                    StackElement root = new StackElement("12 MILL ROAD", "", true, true, null, "", new Parser("ROOT", target, 'R', 0, null));
+                    DataTable required = new DataTable();
+                    required.Columns.Add("_____LOCATOR___ID");
+                    OperationContext context = new OperationContext(TypeOfLocatorOperation.Match, false, "12 MILL ROAD");
+                    List<Dictionary<string, object>> found = new List<Dictionary<string, object>>();
+
+                    Assert.False(numbers.ExpandItemAsResult(new StackElement("@@N MILL ROAD", "12", true, true, root, "", numbers), context, found, required.Columns));
+                    Assert.Equal("1,2", string.Join(",", found.ConvertAll(r => r["_____LOCATOR___ID"])));
+
+                    // all three candidates lie under no condition but the number's own
+                    numbers.SetOverVagueQueryCheck(3, new string[] { "FLAT" });
+                    Assert.True(numbers.ExpandItemAsResult(new StackElement("@@N MILL ROAD", "12", true, true, root, "", numbers),
+                        new OperationContext(TypeOfLocatorOperation.Match, false, "12 MILL ROAD"), found, required.Columns));
+                }
+            });
         }
 
         [Fact]
