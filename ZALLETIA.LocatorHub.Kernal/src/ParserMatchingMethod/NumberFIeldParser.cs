@@ -453,14 +453,14 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
 				// is left unchanged.
 				DataTable NumberFieldsFiltered = NumberFields.Clone();
 				NumberFieldsFiltered.Clear();
-                string Parsed = inItem.NextParseString;
                 foreach (DataRow DR in NumberFields.Rows)
                 {
                     bool Conforms = true;
+                    string Parsed = inItem.NextParseString;
                     foreach (StackElement SE in ParsesForCondition)
                     {
-                        // Parsed is passed by ref and rewritten by each scorer, and it is carried
-                        // across rows, so the order of rows and parses affects later scores.
+                        // Parsed is passed by ref and rewritten by each scorer; each row starts
+                        // again from the item's parse text.
                         if (SE.OwnerParser.StackElementScore(SE, DR, ref Parsed) <= 0)
                         {
                             Conforms = false;

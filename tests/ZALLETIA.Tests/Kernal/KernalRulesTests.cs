@@ -40,6 +40,26 @@ namespace ZALLETIA.Tests.Kernal
             protected override int RadiusLimit { get { return 2; } }
         }
 
+        /// <summary>
+        /// A street element's parser that, like the number parser, marks its place in the parse
+        /// text as not matched when a row's street differs, and scores 0 once its mark is gone.
+        /// </summary>
+        class StreetParser : Parser
+        {
+            public StreetParser(TargetLogic inTarget) : base("STREET", inTarget, 'S', 100, null) { }
+            public override double StackElementScore(StackElement inItem, DataRow inRow, ref string CurrentParsedEntry)
+            {
+                if (!CurrentParsedEntry.Contains("@@S"))
+                    return 0;
+                if (inRow["STREET"].ToString() != inItem.CurrentMatchString)
+                {
+                    CurrentParsedEntry = CurrentParsedEntry.Replace("@@S", "@@NOTMATCHED");
+                    return 0;
+                }
+                return 100;
+            }
+        }
+
         static void WithDatabase(Action<DataConnection, string> work)
         {
             string file = Path.GetTempFileName();
@@ -214,6 +234,12 @@ namespace ZALLETIA.Tests.Kernal
 
                     Assert.False(numbers.ExpandItemAsResult(new StackElement("@@N MILL ROAD", "12", true, true, root, "", numbers), context, found, required.Columns));
                     Assert.Equal("1,2", string.Join(",", found.ConvertAll(r => r["_____LOCATOR___ID"])));
+
+                    // under a street, the rows cached for the number alone are each scored from the same parse text
+                    StackElement street = new StackElement("@@N @@S", "MILL ROAD", true, true, root, "{NEWPIVOT}.STREET='MILL ROAD'", new StreetParser(target));
+                    found.Clear();
+                    Assert.False(numbers.ExpandItemAsResult(new StackElement("@@N @@S", "12", true, true, street, "", numbers), context, found, required.Columns));
+                    Assert.Equal("2", string.Join(",", found.ConvertAll(r => r["_____LOCATOR___ID"])));
 
                     // all three candidates lie under no condition but the number's own
                     numbers.SetOverVagueQueryCheck(3, new string[] { "FLAT" });
