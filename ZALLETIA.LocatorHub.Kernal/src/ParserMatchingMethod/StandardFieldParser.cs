@@ -950,12 +950,12 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
 					}
 					DataTable mismatchedTable = foundTable.Clone();
 					mismatchedTable.Clear();
-					string text = inItem.NextParseString;
 					// Keeps only the reused rows that every element in the chain still scores
-					// above zero.
+					// above zero, each row scored from the item's parse text.
 					foreach (DataRow dr in foundTable.Rows)
 					{
 						bool ok = true;
+						string text = inItem.NextParseString;
 						foreach (StackElement se in toUse)
 						{
 							if (se.OwnerParser.StackElementScore(se, dr, ref text) <= 0)

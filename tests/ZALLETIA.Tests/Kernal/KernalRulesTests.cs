@@ -213,7 +213,7 @@ namespace ZALLETIA.Tests.Kernal
         }
 
         [Fact]
-        public void TheNumberParserFindsTheCandidatesOfANumber()
+        public void ParsersFindTheCandidatesOfANumberOrFieldByQueryOrFromCachedRows()
         {
             WithDatabase((conn, connection) =>
             {
@@ -239,6 +239,18 @@ namespace ZALLETIA.Tests.Kernal
                     StackElement street = new StackElement("@@N @@S", "MILL ROAD", true, true, root, "{NEWPIVOT}.STREET='MILL ROAD'", new StreetParser(target));
                     found.Clear();
                     Assert.False(numbers.ExpandItemAsResult(new StackElement("@@N @@S", "12", true, true, street, "", numbers), context, found, required.Columns));
+                    Assert.Equal("2", string.Join(",", found.ConvertAll(r => r["_____LOCATOR___ID"])));
+
+                    // and so are the rows a town parser cached for its town alone
+                    StandardFieldParser towns = new StandardFieldParser(null, "TOWN", target, 'T', "PIV", "LKP", "ID", 0, null, 100, null,
+                        new CandidateMatchFieldMapping(new string[0], "ID", "ID", 0, new string[] { "ID", "STREET" }, "ADDRESS", null), null, "ID");
+                    towns.CanGetFullResultTable = true;
+                    context.SimilarQueryManager.AddSimilarQuery(new StackElement("@@T", "LEEDS", true, true, root, "", towns),
+                        conn.ExecuteDataTable("SELECT ID, STREET FROM PIV WHERE ID < 3"), "RESULTLOOKUP:");
+                    StackElement town = new StackElement("@@T @@S", "LEEDS", true, true, street, "", towns);
+                    town.OverrideScore = 100;
+                    found.Clear();
+                    Assert.False(towns.ExpandItemAsResult(town, context, found, required.Columns));
                     Assert.Equal("2", string.Join(",", found.ConvertAll(r => r["_____LOCATOR___ID"])));
 
                     // all three candidates lie under no condition but the number's own
