@@ -324,7 +324,7 @@ namespace ZALLETIA.LocatorHub.Kernal.ParserMatchingMethod
                 string SafeNumber = NumberElement.Replace("'", "''");
                 // Each number is searched for as ",n," inside NUMPATTERN, so "5" does not match
                 // within "15"; any one number is enough.
-                AreaMatch += (AreaMatch == "" ? "" : " OR ") + (Connection.TypeOfConnection == ConnectionType.Oracle ? "(CHARINDEX('," + SafeNumber + ",',{P}.NUMPATTERN) > 0)" :
+                AreaMatch += (AreaMatch == "" ? "" : " OR ") + (Connection.TypeOfConnection == ConnectionType.SqlLite ? "(CHARINDEX('," + SafeNumber + ",',{P}.NUMPATTERN) > 0)" :
                     "(" + Connection.FunctionExpansion(FunctionConversion.InStr, "{P}.NUMPATTERN", "'," + SafeNumber + ",'") + ">0)");
             }
             AreaMatch = "(" + AreaMatch + ")";
