@@ -261,10 +261,10 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                     result.TypeOfResult = GeoCodeResultCodes.NoMatchNoResult;
                     break;
                 case MatchResultCodes.SingleMatch:
-                    result.TypeOfResult = GeoCodeResultCodes.GeocodeSuccessful;
                     // A matched record carries its point under LOCATOR_POINT; FetchRecordLookupTag
-                    // stores DBNull there when the easting or northing is missing, and the result
-                    // then has no location.
+                    // stores DBNull there when the easting or northing is missing, and there is
+                    // then no location to return.
+                    result.TypeOfResult = match.MatchedRecord["LOCATOR_POINT"] is Point ? GeoCodeResultCodes.GeocodeSuccessful : GeoCodeResultCodes.NoMatchNoResult;
                     result.GeocodedLocation = match.MatchedRecord["LOCATOR_POINT"] as Point;
                     result.GeocodedRecordScore = match.MatchedRecordScore;
                     break;

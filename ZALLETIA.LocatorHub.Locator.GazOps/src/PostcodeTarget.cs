@@ -272,13 +272,13 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                 res.TypeOfResult = GeoCodeResultCodes.NoMatchNoResult;
             }
             else
-                if (lookup.Rows.Count == 1)
+                // When the service gave no easting or northing the point column holds DBNull,
+                // and there is no location to return.
+                if (lookup.Rows.Count == 1 && lookup.Rows[0]["LOCATOR_POINT"] is Point)
                 {
                     res.TypeOfResult = GeoCodeResultCodes.GeocodeSuccessful;
                     res.GeocodedRecordScore = 100;
-                    // When the service gave no easting or northing the column holds DBNull, and
-                    // the result has no location.
-                    res.GeocodedLocation = lookup.Rows[0]["LOCATOR_POINT"] as Point;
+                    res.GeocodedLocation = (Point)lookup.Rows[0]["LOCATOR_POINT"];
 
                 }
                 else

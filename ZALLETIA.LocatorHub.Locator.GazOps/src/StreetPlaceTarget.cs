@@ -275,15 +275,15 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
                 rtn.TypeOfResult = GeoCodeResultCodes.GeocodeSuccessful;
                 rtn.GeocodedRecordScore = Convert.ToDouble(tmp.Rows[0]["GAZOPS_SCORE"]);
                 // A fetch that ends in NoMatchNoResult leaves TableData unset, and a record
-                // without easting or northing has no location.
+                // without easting or northing has no location to return.
                 FetchRecordResult fetched = FetchRecord(tmp.Rows[0]["LOCATOR_ID"].ToString(), RecordIdentifierType.LocatorId);
-                if (fetched.TableData == null)
+                if (fetched.TableData == null || !(fetched.TableData.Rows[0]["LOCATOR_POINT"] is Point))
                 {
                     rtn.TypeOfResult = string.IsNullOrEmpty(_CustomMessage) ? GeoCodeResultCodes.NoMatchNoResult : GeoCodeResultCodes.CustomMessage;
                     rtn.CustomMessage = _CustomMessage;
                 }
                 else
-                    rtn.GeocodedLocation = fetched.TableData.Rows[0]["LOCATOR_POINT"] as Point;
+                    rtn.GeocodedLocation = (Point)fetched.TableData.Rows[0]["LOCATOR_POINT"];
             }
             else if (tmp.Rows.Count > 1)
             {
