@@ -182,8 +182,10 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
             // FetchRecord can set _CustomMessage, so the check after this line replaces the result
             // when the fetch reported a service error.
             FetchRecordResult fetched = FetchRecord(originalMatchRow["LOCATOR_ID"].ToString(), RecordIdentifierType.LocatorFamilyId);
-            if (fetched.TableData == null) result.TypeOfResult = MatchResultCodes.NoMatchNoResult;
-            else result.MatchedRecord = base.ConvertDataTableToMatchedRecord(fetched.TableData.ToDataTable());
+            if (fetched.TableData == null)
+                result.TypeOfResult = MatchResultCodes.NoMatchNoResult;
+            else
+                result.MatchedRecord = base.ConvertDataTableToMatchedRecord(fetched.TableData.ToDataTable());
             
             if (!String.IsNullOrEmpty(_CustomMessage))
             {

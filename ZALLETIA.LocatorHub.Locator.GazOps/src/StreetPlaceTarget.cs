@@ -175,8 +175,10 @@ namespace ZALLETIA.LocatorHub.Locator.GazOps
 
             // now return the selected match result and fetch the record.
             FetchRecordResult fetched = FetchRecord(SelectedMatch["LOCATOR_ID"].ToString(), RecordIdentifierType.LocatorId);
-            if (fetched.TableData == null) MyMatch.TypeOfResult = MatchResultCodes.NoMatchNoResult;
-            else MyMatch.MatchedRecord = ConvertDataTableToMatchedRecord(fetched.TableData.ToDataTable());
+            if (fetched.TableData == null)
+                MyMatch.TypeOfResult = MatchResultCodes.NoMatchNoResult;
+            else
+                MyMatch.MatchedRecord = ConvertDataTableToMatchedRecord(fetched.TableData.ToDataTable());
 
             // If there is any custom messages, even if we have a match we should display the message first before
             // allowing the user to proceed with the match result.
