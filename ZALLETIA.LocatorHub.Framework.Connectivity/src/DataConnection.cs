@@ -2168,7 +2168,7 @@ namespace ZALLETIA.LocatorHub.Framework.Connectivity
             {
                 case ConnectionType.Oracle:
                     sql = "SELECT TABLESPACE_NAME FROM USER_TABLES WHERE TABLE_NAME = ::COL0";
-                    returnValue =  (string)ExecuteScalar(sql, new object[] { tableName });
+                    returnValue =  ExecuteScalar(sql, new object[] { tableName }) as string;
                     break;
 
                 case ConnectionType.SqlServer:
@@ -2197,7 +2197,7 @@ namespace ZALLETIA.LocatorHub.Framework.Connectivity
             {
                 case ConnectionType.Oracle:
                     sql = "SELECT TABLESPACE_NAME FROM USER_INDEXES WHERE INDEX_NAME = ::COL0";
-                    returnValue = (string)ExecuteScalar(sql, new object[] { indexName });
+                    returnValue = ExecuteScalar(sql, new object[] { indexName }) as string;
                     break;
 
                 case ConnectionType.SqlServer:

@@ -190,9 +190,9 @@ namespace ZALLETIA.LocatorHub.Framework.Connectivity {
 				{
 					// Dispose managed resources.
 					try {
-						// Only the command is disposed; the connection is left open even when
-						// _ShouldDisposeConnection is set.
+						// The connection is disposed too when this command owns it.
 						_Command.Dispose();
+						if (_ShouldDisposeConnection) _Connection.Dispose();
 					}
 					catch (Exception)
 					{}
